@@ -1,0 +1,586 @@
+Imports InteractiveStudios.QlmLicenseLib
+Imports Sage.Accounting.Exceptions
+Imports Sage.Accounting.Stock
+Imports Sage.ObjectStore
+
+Partial Public Class Form1
+    Inherits System.Windows.Forms.Form
+
+#Region "Upload Products To Sage"
+    ' declare Qlm license class
+
+    ''' <summary>
+    ''' Reads product rows from Excel and posts each as a stock item with an optional warehouse and
+    ''' bin. Each row is handled on its own, so a failed row is logged and counted and the next row
+    ''' still runs. Only rows that carry a ProductCode count toward LoadLimit.
+    ''' </summary>
+    Public Sub UploadProductsToSage()
+        Dim ProdCode As String
+        Dim Counter As Integer
+        Dim ProductsCounter As Integer
+        Dim FailedProductsCounter As Integer
+        Dim SkipRecord As Boolean = False
+        Dim HasWarehouse As Boolean
+
+        Dim PurchaselineCmd As New OleDb.OleDbCommand
+        Dim PurchaseLineDR As OleDb.OleDbDataReader
+
+        Try
+            WriteLog("Starting loading Products To Sage", "No", "Products", "INFO", "", "")
+
+            ProductsCounter = 0
+            Counter = 0
+            FailedProductsCounter = 0
+
+            PurchaselineCmd = ExcelProductConnection()
+            PurchaseLineDR = PurchaselineCmd.ExecuteReader()
+
+            If PurchaseLineDR.HasRows Then
+
+                While PurchaseLineDR.Read()
+
+                    ' Rows with a null or empty ProductCode are skipped silently and do not count
+                    ' toward the load limit.
+                    If Not (PurchaseLineDR("ProductCode") Is DBNull.Value Or PurchaseLineDR("ProductCode").ToString = "") Then 'Check if a key value has been supplied and if so proceed
+                        ProdCode = Trim(CStr(PurchaseLineDR("ProductCode")))
+
+                        ' ProductsCounter counts attempts, not successes, so failed rows use up
+                        ' the limit too. With LoadLimit = 100, the first 100 keyed rows are tried
+                        ' and the rest are skipped.
+                        If ProductsCounter < LoadLimit Then
+                            Dim Products As New Sage.Accounting.Stock.StockItems
+#Region "Create Account"
+                            SkipRecord = False
+                            Try
+                                If Not SkipRecord Then
+                                    Dim Product As New Sage.Accounting.Stock.StockItem
+                                    Dim warehouse As Warehouse
+
+                                    Product.Code = ProdCode
+                                    ' The name is cut to 60 characters before trimming, so leading
+                                    ' spaces count toward the 60.
+                                    Product.Name = Trim(Strings.Left(PurchaseLineDR("Name"), 60))
+
+                                    ' set other supplied properties if they exist
+                                    Try
+
+                                        ' Or does not short-circuit, so the empty-string test also
+                                        ' runs on DBNull. If that throws, the catch retries with
+                                        ' only the DBNull test. Any failure in the retry is
+                                        ' swallowed, so a missing column leaves the property unset
+                                        ' rather than failing the row. Manufacturer, PartNo, WH
+                                        ' and Bin follow the same pattern.
+                                        If Not (PurchaseLineDR("Description") Is DBNull.Value Or PurchaseLineDR("Description") = "") Then
+                                            Product.Description = Trim(PurchaseLineDR("Description"))
+                                        End If
+
+                                    Catch ex As Exception
+
+                                        Try
+                                            If Not (PurchaseLineDR("Description") Is DBNull.Value) Then
+                                                Product.Description = Trim(PurchaseLineDR("Description"))
+                                            End If
+
+                                        Catch ex2 As Exception
+
+                                        End Try
+
+                                    End Try
+
+                                    Try
+                                        If Not (PurchaseLineDR("Manufacturer") Is DBNull.Value Or PurchaseLineDR("Manufacturer") = "") Then
+                                            Product.Manufacturer = Trim(CStr(PurchaseLineDR("Manufacturer")))
+                                        End If
+
+                                    Catch ex As Exception
+
+                                        Try
+                                            If Not (PurchaseLineDR("Manufacturer") Is DBNull.Value) Then
+                                                Product.Manufacturer = Trim(CStr(PurchaseLineDR("Manufacturer")))
+                                            End If
+
+                                        Catch ex2 As Exception
+
+                                        End Try
+
+                                    End Try
+
+                                    Try
+                                        If Not (PurchaseLineDR("PartNo") Is DBNull.Value Or PurchaseLineDR("PartNo") = "") Then
+                                            Product.PartNumber = Trim(CStr(PurchaseLineDR("PartNo")))
+                                        End If
+                                    Catch ex As Exception
+
+                                        Try
+                                            If Not (PurchaseLineDR("PartNo") Is DBNull.Value) Then
+                                                Product.PartNumber = Trim(CStr(PurchaseLineDR("PartNo")))
+                                            End If
+
+                                        Catch ex2 As Exception
+
+                                        End Try
+
+                                    End Try
+
+                                    Dim prodGroups As New ProductGroups
+                                    ' The group lookup is not wrapped like the fields above. A
+                                    ' failure here reaches the outer catch, and the whole row is
+                                    ' logged as FAIL and counted.
+                                    If Not prodGroups.IsEmpty Then
+                                        Product.ProductGroup = prodGroups.Item(Trim(PurchaseLineDR("ProductGroup")))
+                                    End If
+
+                                    'Set Product Warehouse and Bin
+                                    HasWarehouse = False
+                                    Dim warehouses As New Warehouses
+                                    Try
+                                        ' HasWarehouse becomes True only after AddWarehouse has
+                                        ' run. The bin step needs that warehouse object, so a row
+                                        ' with no usable WH never gets a bin.
+                                        If Not (PurchaseLineDR("WH") Is DBNull.Value Or PurchaseLineDR("WH") = "") Then
+                                            warehouse = warehouses.Item(Trim(PurchaseLineDR("WH")))
+                                            Product.AddWarehouse(warehouse)
+                                            HasWarehouse = True
+                                        End If
+                                    Catch ex As Exception
+                                        Try
+                                            If Not (PurchaseLineDR("WH") Is DBNull.Value) Then
+                                                warehouse = warehouses.Item(Trim(PurchaseLineDR("WH")))
+                                                Product.AddWarehouse(warehouse)
+                                                HasWarehouse = True
+                                            End If
+                                        Catch ex2 As Exception
+
+                                        End Try
+                                    End Try
+
+                                    If HasWarehouse Then
+                                        Try
+                                            If Not (PurchaseLineDR("Bin") Is DBNull.Value Or PurchaseLineDR("Bin") = "") Then
+
+                                                ' A bin named "unspecified", in any letter case, is
+                                                ' not added as a location.
+                                                If Trim(CStr(PurchaseLineDR("Bin"))).ToLower <> "unspecified" Then
+                                                    Product.AddLocation(Trim(CStr(PurchaseLineDR("Bin"))), warehouse)
+                                                End If
+
+                                            End If
+                                        Catch ex As Exception
+
+                                            Try
+                                                If Not (PurchaseLineDR("Bin") Is DBNull.Value) Then
+
+                                                    If Trim(CStr(PurchaseLineDR("Bin"))).ToLower <> "unspecified" Then
+                                                        Product.AddLocation(Trim(CStr(PurchaseLineDR("Bin"))), warehouse)
+                                                    End If
+
+                                                End If
+                                            Catch ex2 As Exception
+
+                                            End Try
+                                        End Try
+
+                                    End If
+
+                                    Try
+                                        Using Transaction As Sage.ObjectStore.PersistentObjectTransaction = New PersistentObjectTransaction
+                                            ' With a warehouse, an Update error skips Commit and
+                                            ' goes to the FAIL handler below, which adds it to
+                                            ' FailedProductsCounter. Without one, the error is
+                                            ' logged here as ERROR and execution carries on to
+                                            ' Commit.
+                                            If HasWarehouse Then
+                                                Product.Update(CType(4, Sage.ObjectStore.UpdateFlags))
+                                            Else
+                                                Try
+                                                    Product.Update(CType(4, Sage.ObjectStore.UpdateFlags))
+                                                Catch ex As Exception
+                                                    WriteLog("Product " & CStr(ProdCode) & " Error " & ex.Message.ToString, "Yes", "Products", "ERROR", ProdCode, "")
+                                                End Try
+                                            End If
+
+                                            ' Commit runs only when nothing above it in the Using
+                                            ' block has thrown.
+                                            Transaction.Commit()
+                                            WriteLog("Product " & CStr(ProdCode) & " Posted successfully", "No", "Products", "SUCCESS", ProdCode, "")
+                                            txtMessage.Text = "Product " & CStr(ProdCode) & " Posted successfully"
+                                        End Using
+                                    Catch ex As SageAccountingException
+                                        WriteLog("Product " & CStr(ProdCode) & " Post Failed " & ex.Message.ToString, "Yes", "Products", "FAIL", ProdCode, "")
+                                        FailedProductsCounter += 1
+                                    Catch ex As Exception
+                                        WriteLog("Product " & CStr(ProdCode) & " Post Failed " & ex.Message.ToString, "Yes", "Products", "FAIL", ProdCode, "")
+                                        FailedProductsCounter += 1
+                                    End Try
+
+                                    ' References are dropped so the garbage collection at the end
+                                    ' of the method can release the Sage objects.
+                                    Product = Nothing
+                                    warehouses = Nothing
+                                    warehouse = Nothing
+
+                                End If
+                            Catch ex As SageAccountingException
+                                WriteLog("Product " & CStr(ProdCode) & " Post Failed " & ex.Message.ToString, "Yes", "Products", "FAIL", ProdCode, "")
+                                FailedProductsCounter += 1
+                            Catch ex As Exception
+                                WriteLog("Product " & CStr(ProdCode) & " Post Failed " & ex.Message.ToString, "Yes", "Products", "FAIL", ProdCode, "")
+                                FailedProductsCounter += 1
+                            Finally
+
+                            End Try
+
+#End Region
+                            ' Counter advances only for rows inside the limit. The screen repaints
+                            ' once every 10 of them. ProductsCounter is raised after this point,
+                            ' so the first repaint shows "Uploaded 9".
+                            Counter += 1
+                            If Counter = 10 Then
+                                txtMessage.Text = "Uploaded " & ProductsCounter.ToString & " products To Sage"
+                                ' DoEvents lets the form repaint during this long loop on the UI
+                                ' thread.
+                                Application.DoEvents()
+                                Refresh()
+                                Counter = 0
+                            End If
+                        Else
+                            ' ProductsCounter equals LoadLimit only on the first keyed row past
+                            ' the limit, because it is raised on every row. So the limit message
+                            ' is logged once, while later rows are still read and skipped.
+                            If ProductsCounter = LoadLimit Then
+                                WriteLog("You have reached the record load limit for this license code", "Yes", "Products", "INFO", "", "")
+                            End If
+                        End If
+                        ProductsCounter += 1
+                    End If
+                    'End of Account Details
+                End While
+                PurchaseLineDR.Close()
+                PurchaselineCmd.Dispose()
+            End If
+
+            ' The error count covers rows that reached a FAIL handler. Rows skipped by the limit
+            ' are not counted.
+            If FailedProductsCounter > 0 Then
+                WriteLog("Finished loading Products To Sage with " & CStr(FailedProductsCounter.ToString) & " errors.", "Yes", "Products", "ERROR", "", "")
+                txtMessage.Text = "Finished loading Products To Sage with " & CStr(FailedProductsCounter.ToString) & " errors. Check log file."
+            Else
+                WriteLog("Finished loading Products To Sage", "No", "", "", "", "")
+                txtMessage.Text = "Finished loading Products To Sage"
+            End If
+
+        Catch ex As Exception
+
+            WriteLog("Finished loading Products To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "Products", "ERROR", "", "")
+            txtMessage.Text = "Finished loading Products To Sage with errors "
+
+        End Try
+
+        ' Performs garbage collection to release all Sage 200 components
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        ' A second collection reclaims objects whose finalizers ran during the first wait.
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+    End Sub
+
+    ''' <summary>
+    ''' Reads transfer rows from Excel. Each row becomes a goods-out movement from the source bin
+    ''' and a goods-in movement to the target bin, posted together in one transaction. Each row is
+    ''' handled and cleaned up independently.
+    ''' </summary>
+    Private Sub UploadStockTransToSage()
+        Dim CreditAmount As Double
+        Dim DebitAmount As Double
+        Dim ProdCode As String
+        Dim Description As String
+
+
+        Try
+            WriteLog("Starting Stock Transfer process", "No", "StockTrans", "INFO", "", "")
+
+            Dim movementBalances As Sage.Accounting.Stock.MovementBalances
+
+            Dim StockTransQty As String
+
+            Dim proTrander As String
+
+            Dim stdRef As String
+            Dim atQty As String
+
+            Dim atSrcLo As String
+            Dim atLo As String
+
+            Dim atWh As String
+            Dim atDestWh As String
+
+            Dim FailedTransferCount As Integer = 0
+
+
+            ' Instantiate movement globals
+            movementBalances = New Sage.Accounting.Stock.MovementBalances
+
+            Dim StockTransCmd As New OleDb.OleDbCommand
+            Dim StockTransDR As OleDb.OleDbDataReader
+
+            StockTransCmd = ExcelStkTransConnection()
+            StockTransDR = StockTransCmd.ExecuteReader()
+
+            ' Read returns False at once on an empty sheet, so no HasRows check is needed here.
+            While StockTransDR.Read()
+                Dim warehouse2 As New Warehouses
+
+                Dim creditMovements As Sage.Accounting.Stock.StockGoodsOutMovementActivity = Nothing
+                Dim debitMovements As Sage.Accounting.Stock.StockGoodsInMovementActivity = Nothing
+                Dim feItems1 As Sage.Accounting.Stock.StockItems = Nothing
+                Dim feItem2 As Sage.Accounting.Stock.StockItem = Nothing
+                Dim feItems4 As Sage.Accounting.Stock.StockItems = Nothing
+                Dim feItems5 As Sage.Accounting.Stock.StockItem = Nothing
+
+                Dim beitems As Sage.ObjectStore.Query = Nothing
+                Dim ueitems As Sage.ObjectStore.Query = Nothing
+
+                Dim trans1 As Sage.Accounting.Stock.Views.BinItemWarehouseViews = Nothing
+                Dim tran1 As Sage.Accounting.Stock.Views.BinItemWarehouseView = Nothing
+                Dim trans2 As Sage.Accounting.Stock.Views.BinItemWarehouseViews = Nothing
+                Dim tran2 As Sage.Accounting.Stock.Views.BinItemWarehouseView = Nothing
+
+                Try
+
+                    ProdCode = Trim(Convert.ToString(StockTransDR("Product")))
+                    ' Both values come from the Product column, so the out and in movements always
+                    ' use the same stock item code.
+                    Description = Trim(Convert.ToString(StockTransDR("Product")))
+
+                    ' Rows with a blank Product are skipped without a log entry and without
+                    ' counting as failed.
+                    If ProdCode <> "" And Description <> "" Then
+
+                        atQty = Convert.ToString(StockTransDR("Qty"))
+                        ' Both quantities come from the same Qty cell, so the out and in
+                        ' quantities are always equal. A non-numeric value fails at CDbl below,
+                        ' and the row is logged by the outer catch.
+                        StockTransQty = Convert.ToString(StockTransDR("Qty"))
+                        stdRef = Convert.ToString(StockTransDR("Ref"))
+                        ' Every movement from this loader carries E2S as its second reference.
+                        proTrander = "E2S"
+
+                        atSrcLo = Trim(Convert.ToString(StockTransDR("BinFrom")))
+                        atLo = Trim(Convert.ToString(StockTransDR("BinTo")))
+                        atWh = Trim(Convert.ToString(StockTransDR("WHFrom")))
+                        atDestWh = Trim(Convert.ToString(StockTransDR("WHTo")))
+
+                        creditMovements = New Sage.Accounting.Stock.StockGoodsOutMovementActivity()
+                        debitMovements = New Sage.Accounting.Stock.StockGoodsInMovementActivity()
+
+                        ' Get credit product
+                        feItems1 = New Sage.Accounting.Stock.StockItems()
+                        feItem2 = feItems1.Item(ProdCode)
+
+                        ' Get debit product
+                        feItems4 = New Sage.Accounting.Stock.StockItems()
+                        feItems5 = feItems4.Item(Description)
+
+                        ' Instantiate query 
+                        beitems = New Sage.ObjectStore.Query()
+                        ueitems = New Sage.ObjectStore.Query()
+
+                        ' Add filters for item, warehouse and bin
+                        beitems.Filters.Add(New Sage.ObjectStore.Filter("ItemDbKey", feItem2.PrimaryKey.GetDbKey()))
+                        ' "Name" filters on the warehouse name and "BinName" on the bin. A match
+                        ' exists only if the item is already set up in that warehouse and bin, for
+                        ' example by the product upload.
+                        beitems.Filters.Add(New Sage.ObjectStore.Filter("Name", atWh))
+                        beitems.Filters.Add(New Sage.ObjectStore.Filter("BinName", atSrcLo))
+
+                        ' Load view collection
+                        trans1 = New Sage.Accounting.Stock.Views.BinItemWarehouseViews()
+                        trans1.Find(beitems)
+                        ' If several views match, the first is used.
+                        tran1 = trans1.First
+
+                        ueitems.Filters.Add(New Sage.ObjectStore.Filter("ItemDbKey", feItems5.PrimaryKey.GetDbKey()))
+                        ueitems.Filters.Add(New Sage.ObjectStore.Filter("Name", atDestWh))
+                        ueitems.Filters.Add(New Sage.ObjectStore.Filter("BinName", atLo))
+
+                        ' Load view collection
+                        trans2 = New Sage.Accounting.Stock.Views.BinItemWarehouseViews()
+                        trans2.Find(ueitems)
+                        tran2 = trans2.First
+                        ' These three cases log an error but are not added to FailedTransferCount.
+                        If tran1 Is Nothing And tran2 Is Nothing Then
+                            WriteLog("Stock Trans error - Failed to setup both in & out transactions/locations", "Yes", "StockTrans", "ERROR", stdRef, "")
+                        ElseIf tran1 Is Nothing Then
+                            WriteLog("Stock Trans error - Failed to setup out transaction/location", "Yes", "StockTrans", "ERROR", stdRef, "")
+                        ElseIf tran2 Is Nothing Then
+                            WriteLog("Stock Trans error - Failed to setup in transaction/location", "Yes", "StockTrans", "ERROR", stdRef, "")
+                        Else
+                            ' set allowable warnings
+                            Dim QQuantityExceedsFreeStockAvailableException_type As Type = GetType(Sage.Accounting.Exceptions.QuantityExceedsFreeStockAvailableException)
+                            Dim StockItemHasNoFreeStockException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHasNoFreeStockException)
+                            Dim StockItemHoldingBelowMinimumLevelException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHoldingBelowMinimumLevelException)
+                            Dim StockItemHoldingBelowReorderLevelException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHoldingBelowReorderLevelException)
+                            Dim StockItemHoldingInsufficientException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHoldingInsufficientException)
+                            Dim StockItemHoldingInsufficientReduceQuantityException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHoldingInsufficientReduceQuantityException)
+                            Dim StockLevelBelowZeroException_type As Type = GetType(Sage.Accounting.Exceptions.StockLevelBelowZeroException)
+
+                            ' The warnings are registered against this movement object only and
+                            ' removed in Finally. This lets the goods-out post go ahead when free
+                            ' stock is short or the level would drop below zero, minimum or
+                            ' reorder level.
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, QQuantityExceedsFreeStockAvailableException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, StockItemHasNoFreeStockException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, StockItemHoldingBelowMinimumLevelException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, StockItemHoldingBelowReorderLevelException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, StockItemHoldingInsufficientException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, StockItemHoldingInsufficientReduceQuantityException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, StockLevelBelowZeroException_type)
+
+                            Dim InsufficientFreeStockException_type As Type = GetType(Sage.Accounting.Exceptions.InsufficientFreeStockException)
+                            Dim IdenticalCreditDebitCodesException_type As Type = GetType(Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException)
+
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, InsufficientFreeStockException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, IdenticalCreditDebitCodesException_type)
+
+                            ' set allowable warnings
+                            Dim StockItemHoldingExceedsMaximumException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHoldingExceedsMaximumException)
+                            ' This holds IdenticalCreditDebitCodesException, the same type allowed
+                            ' on the credit side.
+                            Dim UnresolvedTransferException_type As Type = GetType(Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException)
+
+                            Sage.Accounting.Application.AllowableWarnings.Add(debitMovements, StockItemHoldingExceedsMaximumException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(debitMovements, UnresolvedTransferException_type)
+
+                            ' Set key values on stock activity objects
+                            ' Credit movement
+                            creditMovements.StockItem = feItem2
+                            creditMovements.Location = tran1.BinItem
+                            creditMovements.Quantity = CDbl(atQty)
+                            creditMovements.CostPrice = CreditAmount
+                            creditMovements.IssuePrice = CreditAmount
+                            ' Only the date part is kept, so both movements carry today's date
+                            ' with no time.
+                            creditMovements.ActivityDate = DateTime.Now.Date
+                            creditMovements.Reference = Trim(stdRef)
+                            creditMovements.SecondReference = Trim(proTrander)
+
+                            ' Debit movement
+                            debitMovements.StockItem = feItems5
+                            debitMovements.Location = tran2.BinItem
+                            debitMovements.Quantity = CDbl(StockTransQty)
+                            debitMovements.CostPrice = DebitAmount
+                            debitMovements.ActivityDate = DateTime.Now.Date
+                            debitMovements.Reference = Trim(stdRef)
+                            debitMovements.SecondReference = Trim(proTrander)
+
+                            ' Update stock activities
+                            Try
+                                ' Goods-out is updated before goods-in, and the Commit comes only
+                                ' after both succeed. A failure in either one skips the Commit for
+                                ' the pair.
+                                Using trans As PersistentObjectTransaction = New PersistentObjectTransaction()
+                                    creditMovements.Update()
+                                    debitMovements.Update()
+                                    trans.Commit()
+                                    WriteLog("Stock Trans from " & Trim(atWh) & " - " & Trim(atSrcLo) & " - " & Trim(ProdCode) & " - " & Trim(atQty) & "... to " & Trim(atDestWh) & " - " & Trim(atLo) & " - " & Trim(Description) & " - " & Trim(StockTransQty) & " added", "No", "StockTrans", "SUCCESS", stdRef, "")
+                                End Using
+                            Catch SAEx As SageAccountingException
+                                WriteLog("Stock Trans from " & Trim(atWh) & " - " & Trim(atSrcLo) & " - " & Trim(ProdCode) & " - " & Trim(atQty) & "... to " & Trim(atDestWh) & " - " & Trim(atLo) & " - " & Trim(Description) & " - " & Trim(StockTransQty) & " failed " + SAEx.Message.ToString, "Yes", "StockTrans", "FAIL", stdRef, "")
+                                FailedTransferCount += 1
+                            Catch ex As Exception
+                                WriteLog("Stock Trans from " & Trim(atWh) & " - " & Trim(atSrcLo) & " - " & Trim(ProdCode) & " - " & Trim(atQty) & "... to " & Trim(atDestWh) & " - " & Trim(atLo) & " - " & Trim(Description) & " - " & Trim(StockTransQty) & " failed " + ex.Message.ToString, "Yes", "StockTrans", "FAIL", stdRef, "")
+                                FailedTransferCount += 1
+                            End Try
+                        End If 'end in
+
+                    End If
+                Catch ex As Exception
+
+                    ' stdRef is declared outside the loop. An error before the Ref cell is read in
+                    ' this row logs the previous row's reference, or none on the first row.
+                    WriteLog("Stock Trans error - " & ex.Message, "Yes", "StockTrans", "ERROR", stdRef, "")
+                    FailedTransferCount += 1
+                Finally
+
+                    ' Revert to default warning settings
+                    Sage.Accounting.Application.AllowableWarnings.DeleteAll(creditMovements)
+                    Sage.Accounting.Application.AllowableWarnings.DeleteAll(debitMovements)
+
+                    ' Dispose of objects
+                    If creditMovements IsNot Nothing Then
+                        DirectCast(creditMovements, Sage.ObjectStore.MetaDataObject).Dispose()
+                    End If
+
+                    If debitMovements IsNot Nothing Then
+                        DirectCast(debitMovements, Sage.ObjectStore.MetaDataObject).Dispose()
+                    End If
+
+                    If feItem2 IsNot Nothing Then
+                        DirectCast(feItem2, Sage.ObjectStore.MetaDataObject).Dispose()
+                    End If
+
+                    If feItems1 IsNot Nothing Then
+                        DirectCast(feItems1, Sage.ObjectStore.PersistentObjectCollection).Dispose()
+                    End If
+
+                    If feItems5 IsNot Nothing Then
+                        DirectCast(feItems5, Sage.ObjectStore.MetaDataObject).Dispose()
+                    End If
+
+                    If feItems4 IsNot Nothing Then
+                        DirectCast(feItems4, Sage.ObjectStore.PersistentObjectCollection).Dispose()
+                    End If
+
+                    If trans1 IsNot Nothing Then
+                        DirectCast(trans1, Sage.ObjectStore.PersistentObjectCollection).Dispose()
+                    End If
+
+                    If tran1 IsNot Nothing Then
+                        DirectCast(tran1, Sage.ObjectStore.MetaDataObject).Dispose()
+                    End If
+
+                    If trans2 IsNot Nothing Then
+                        DirectCast(trans2, Sage.ObjectStore.PersistentObjectCollection).Dispose()
+                    End If
+
+                    If tran2 IsNot Nothing Then
+                        DirectCast(tran2, Sage.ObjectStore.MetaDataObject).Dispose()
+                    End If
+
+                    beitems = Nothing
+                    ueitems = Nothing
+                End Try
+
+
+            End While
+
+            ' The reader is closed here only when the loop ends normally. An exception from Read
+            ' goes straight to the outer catch.
+            StockTransDR.Close()
+            StockTransCmd.Dispose()
+
+            If FailedTransferCount > 0 Then
+                WriteLog("Finished loading Stock Trans To Sage with " & CStr(FailedTransferCount.ToString) & " errors.", "Yes", "StockTrans", "ERROR", "", "")
+                txtMessage.Text = "Finished loading Stock Trans To Sage with " & CStr(FailedTransferCount.ToString) & " errors. Check log file."
+            Else
+                WriteLog("Finished loading Stock Trans To Sage", "No", "StockTrans", "INFO", "", "")
+                txtMessage.Text = "Finished loading Stock Trans To Sage"
+            End If
+
+
+        Catch ex As Exception
+
+            WriteLog("Finished loading Stock Trans To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "StockTrans", "ERROR", "", "")
+            txtMessage.Text = "Finished loading Stock Trans To Sage with errors "
+
+        End Try
+        ' Performs garbage collection to release all Sage 200 components
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+    End Sub
+
+#End Region
+
+End Class

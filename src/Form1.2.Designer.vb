@@ -1,0 +1,56 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents chkDeleteExcelOnExit As CheckBox
+    Friend WithEvents Label22 As Label
+    Friend WithEvents GroupBoxMultiCustomers As GroupBox
+    Friend WithEvents GroupBoxMultiNominal As GroupBox
+    Friend WithEvents GroupBoxMultiProducts As GroupBox
+    Friend WithEvents btnSelectExcelFile As Button
+    Friend WithEvents btnSelectInstallPath As Button
+    Friend WithEvents OpenFileDialog1 As OpenFileDialog
+    Friend WithEvents OpenFileDialog2 As OpenFileDialog
+    Friend WithEvents SplitContainer1 As SplitContainer
+    Friend WithEvents btnTestPO As Button
+    Friend WithEvents GroupBoxMisc As GroupBox
+    Friend WithEvents btnUploadProjects As Button
+    Friend WithEvents btnUploadPriceLists As Button
+    Friend WithEvents GroupBoxNominal As GroupBox
+    Friend WithEvents btnUploadJournals As Button
+    Friend WithEvents GroupBoxmanufacturing As GroupBox
+    Friend WithEvents btnUploadBOMs As Button
+    Friend WithEvents btnUploadPurchasePayments As Button
+    Friend WithEvents btnUploadSalesReceiptsOnAccount As Button
+    Friend WithEvents btnUploadPurchaseReceipts As Button
+    Friend WithEvents GroupBoxProducts As GroupBox
+    Friend WithEvents btnUploadCreditNotes As Button
+    Friend WithEvents btnUploadStockTransfers As Button
+    Friend WithEvents btnUploadProducts As Button
+    Friend WithEvents btnUploadProductInvoices As Button
+    Friend WithEvents btnUploadServiceInvoices As Button
+    Friend WithEvents btnUploadStkAdjs As Button
+    Friend WithEvents GroupBoxSuppliers As GroupBox
+    Friend WithEvents btnUploadSuppliers As Button
+    Friend WithEvents btnUploadPOInvoices As Button
+    Friend WithEvents btnUploadPurchaseCredits As Button
+    Friend WithEvents btnUploadPurchaseOrders As Button
+    Friend WithEvents GroupBoxCustomers As GroupBox
+    Friend WithEvents btnUploadSalesOrderReturns As Button
+    Friend WithEvents btnUploadCustomers As Button
+    Friend WithEvents btnUploadSOInvoices As Button
+    Friend WithEvents btnUploadSalesOrders As Button
+    Friend WithEvents btnUploadSalesCredits As Button
+    Friend WithEvents btnUploadSalesReceipts As Button
+    Friend WithEvents btnUploadSalesPayments As Button
+    Friend WithEvents SplitContainer2 As SplitContainer
+    Friend WithEvents txtDisplayLog As TextBox
+    Friend WithEvents ChkShowErrorLinesOnly As CheckBox
+    Friend WithEvents btnStartNewLogFile As Button
+    Friend WithEvents btnLogSearch As Button
+    Friend WithEvents txtSearchText As TextBox
+    Friend WithEvents chkConfigSMTPUseSSL As CheckBox
+    Friend WithEvents txtConfigSMTPPassword As TextBox
+    Friend WithEvents Label2 As Label
+    Friend WithEvents Label7 As Label
+    Friend WithEvents btnSageLogin As Button
+End Class

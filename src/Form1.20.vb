@@ -1,5 +1,4 @@
 Imports System.Data.OleDb
-Imports System.Configuration
 Imports System.IO
 Imports Sage.Accounting.Stock
 Imports Sage.Accounting.Exceptions

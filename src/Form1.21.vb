@@ -14,14 +14,6 @@ Partial Public Class Form1
 
 #Region "Global Variables"
 
-    ''' <summary>
-    ''' The numeric values of these four constants are not explained in this file. PurchaseInvoices
-    ''' and SalesReceipts share one value, and SalesInvoices and SalesCredits share another.
-    ''' </summary>
-    Const PurchaseInvoices As Integer = (128)
-    Const SalesInvoices As Integer = (1)
-    Const SalesReceipts As Integer = (128)
-    Const SalesCredits As Integer = (1)
 
 #End Region
 

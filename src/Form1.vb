@@ -161,7 +161,9 @@ Partial Public Class Form1
         ' InvalidOperationException. False makes controls draw text with GDI TextRenderer rather
         ' than GDI+.
         System.Windows.Forms.Application.SetCompatibleTextRenderingDefault(False)
-        System.Windows.Forms.Application.Run(New Form1())
+        Dim splash As New SplashScreen1 : splash.Show() : splash.Refresh()
+        Dim mainForm As New Form1() : splash.Close()
+        System.Windows.Forms.Application.Run(mainForm)
     End Sub
 
 End Class

@@ -304,7 +304,7 @@ NextRec:
                 txtMessage.Text = "Finished loading Suppliers To Sage"
             End If
         Catch ex As Exception
-            WriteLog("Finished loading Suppliers To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "", "Suppliers", "ERROR", "")
+            WriteLog("Finished loading Suppliers To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "Suppliers", "ERROR", "", "")
             txtMessage.Text = "Finished loading Suppliers To Sage with errors "
         End Try
         ' Collecting twice with a finalizer wait in between also reclaims objects that only become
@@ -463,7 +463,7 @@ NextRec:
                     ' The limit message is written once, when the counter first equals LoadLimit.
                     ' Later rows are read but not posted.
                     If rec = LoadLimit Then
-                        WriteLog("You have reached the record load limit for this license code", "Yes", "", "Journals", "INFO", "")
+                        WriteLog("You have reached the record load limit for this license code", "Yes", "Journals", "INFO", "", "")
                     End If
                     rec += 1
                 Loop

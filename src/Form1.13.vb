@@ -91,6 +91,7 @@ Partial Public Class Form1
                     ' Get Supplier Code
                     '++++++++++++++++++++++++++++++++++++++
                     SupplierCode = Trim(ExcelHeadersrdr.Item("AccountRef"))
+                    InvRef = Trim(ExcelHeadersrdr.Item("InvRef"))
 
                     '++++++++++++++++++++++++++++++++++++++
                     ' Get Delivery Address

@@ -367,9 +367,9 @@ Partial Public Class Form1
                                                     nominalAnalysisItem.Amount = NominalValue
 
 
-                                                    WriteLog("Batch added " & BatchRef, "Yes", "SalesCredits", "INFO", SIH_Ref, "")
+                                                    WriteLog("Batch added " & BatchRef, "No", "SalesCredits", "INFO", SIH_Ref, "")
                                                 Catch ex As Exception
-                                                    WriteLog("Problem adding Batch " & BatchRef & " Nominal details incorrect - " & NOMCode & ":" & CCode & ":" & DCode & "", "No", "", "", "", "")
+                                                    WriteLog("Problem adding Batch " & BatchRef & " Nominal details incorrect - " & NOMCode & ":" & CCode & ":" & DCode & "", "Yes", "SalesCredits", "ERROR", SIH_Ref, "")
                                                 End Try
                                             End If
 

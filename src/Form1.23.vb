@@ -30,8 +30,8 @@ Partial Public Class Form1
             Mail = New System.Net.Mail.MailMessage
             Mail.From = New Net.Mail.MailAddress(ConfigurationManager.AppSettings("SMTP_From_Address"))
             ' MailAddressCollection.Add accepts a comma-separated list, so several recipients can
-            ' be set in the one setting.
-            Mail.To.Add(ConfigurationManager.AppSettings("SMTP_To_Address"))
+            ' be set in the one setting. An address given as command-line parameter 4 replaces it.
+            Mail.To.Add(If(String.IsNullOrEmpty(EmailAddressProvided), ConfigurationManager.AppSettings("SMTP_To_Address"), EmailAddressProvided))
             Mail.Subject = "EMail from E2S"
             Mail.Body = BodyText
             SmtpServer.Send(Mail)

@@ -371,8 +371,8 @@ Partial Public Class Form1
 
                                         ' A missing TaxCode is tolerated only for a carriage
                                         ' row, matched case-insensitively after trimming. On
-                                        ' any other row the order is marked incorrect, but the
-                                        ' row is still processed.
+                                        ' any other row the order is marked incorrect, counted
+                                        ' as an error and cancelled, and the row is skipped.
                                         If OleReader("TaxCode") Is System.DBNull.Value Then 'not a good entry
                                             If Trim(OleReader("Product")).ToLower = "carriage" Then
                                                 WriteLog("Tax code missing Or does Not exist - ignored, System Default For Carriage used " & OleReader("TaxCode") & "", "No", "SalesOrders", "INFO", strInvRef, "")
@@ -380,6 +380,9 @@ Partial Public Class Form1
                                                 WriteLog("Error loading Sales Order Return To Sage - missing TaxCode", "Yes", "SalesOrders", "Error", strInvRef, "")
                                                 txtMessage.Text = "Error loading Sales Order Return To Sage - missing TaxCode"
                                                 blnCorrectLines = False
+                                                intError = intError + 1
+                                                objSOPHeader.Cancel()
+                                                Continue While
                                             End If
                                         End If
 
@@ -990,6 +993,7 @@ Partial Public Class Form1
                                 End If
                             End If
 
+                            intLineCount = intLineCount + 1
                         End If
                     End If
 
@@ -1000,9 +1004,9 @@ Partial Public Class Form1
             End If
 
 
-            ' intError counts missing or rejected customers, failed commits and 2 per bad
-            ' line. Skipped header rows, unreadable detail rows and lines without price
-            ' permission are not counted.
+            ' intError counts missing or rejected customers, failed commits, lines without a
+            ' TaxCode and 2 per bad line. Skipped header rows, unreadable detail rows and
+            ' lines without price permission are not counted.
             If intError > 0 Then
                 WriteLog("Finished loading Sales Orders To Sage with " & intError.ToString & " errors.", "Yes", "SalesOrders", "ERROR", "", "")
                 txtMessage.Text = "Finished loading Sales Orders To Sage with " & intError.ToString & " errors. Check log file."

@@ -316,8 +316,8 @@ Partial Public Class Form1
 
                             If blnValidDetail = True Then
                                 ' The header is saved and locked before any detail row is
-                                ' read. A return whose lines later fail, or whose detail read
-                                ' fails, is still left as a saved, unconfirmed document.
+                                ' read. A return whose lines later fail is cancelled; one whose
+                                ' detail read fails is still left as a saved, unconfirmed document.
                                 objSOPReturn.Update()
                                 Sage.Accounting.Application.Lock(objSOPReturn)
                                 ' Load Detail Lines
@@ -349,24 +349,29 @@ Partial Public Class Form1
                                         blnValidNomcode = True
 
                                         ' A missing VATAmount, Value or TaxCode blocks posting
-                                        ' of the whole return. The loop carries on, so every
-                                        ' missing value on the return is logged.
+                                        ' of the whole return and counts an error. The loop
+                                        ' carries on, so every missing value on the return is
+                                        ' logged; a row without TaxCode is skipped.
                                         If dtrExcelDetail("VATAmount") Is DBNull.Value Then
                                             WriteLog("Error loading Sales Order Return To Sage - missing VATAmount", "Yes", "SalesOrdersReturns", "ERROR", strInvoiceRef, "")
                                             txtMessage.Text = "Error loading Sales Order Return To Sage - missing VATAmount"
                                             blnValidSOPOrderReturnLine = False
+                                            intError = intError + 1
                                         End If
 
                                         If dtrExcelDetail("Value") Is DBNull.Value Then
                                             WriteLog("Error loading Sales Order Return To Sage  - missing Value", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                             txtMessage.Text = "Error loading Sales Order Return To Sage - missing Value"
                                             blnValidSOPOrderReturnLine = False
+                                            intError = intError + 1
                                         End If
 
                                         If dtrExcelDetail("TaxCode") Is DBNull.Value Then
                                             WriteLog("Error loading Sales Order Return To Sage - missing TaxCode", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                             txtMessage.Text = "Error loading Sales Order Return To Sage - missing TaxCode"
                                             blnValidSOPOrderReturnLine = False
+                                            intError = intError + 1
+                                            Continue Do
                                         End If
 
                                         If dtrExcelDetail("PickingListComment") Is DBNull.Value Then
@@ -789,6 +794,10 @@ Partial Public Class Form1
                                                 intError = intError + 1
                                                 WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & "  - Bad WH/Product combination " & strWH & "/" & Trim(dtrExcelDetail("Product")) & " ", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                             End If
+                                        Else
+                                            blnValidSOPOrderReturnLine = False
+                                            intError = intError + 1
+                                            WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & "  - Product not found " & Trim(dtrExcelDetail("Product")) & " ", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                         End If
                                     Loop
 
@@ -824,9 +833,11 @@ Partial Public Class Form1
                                         End If
                                     End If
 
-                                    ' Returns with any invalid line are not confirmed or
-                                    ' posted here.
+                                    ' Returns with any invalid line are cancelled here, not
+                                    ' confirmed or posted.
                                     If Not blnValidSOPOrderReturnLine = True Then
+                                        objSOPReturn.Cancel()
+                                        WriteLog("Sales Order Return cancelled", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                     Else
                                         WriteLog("Post Sales Order Returns transaction started", "No", "SalesOrderReturns", "INFO", strInvoiceRef, "")
                                         Try
@@ -847,15 +858,17 @@ Partial Public Class Form1
 
                                         Catch ex As Exception
                                             ' A failed confirm or post is logged with the Sage
-                                            ' message and counted. The loop then moves to the
-                                            ' next header.
+                                            ' message, counted and the return cancelled. The loop
+                                            ' then moves to the next header.
                                             WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & " commit failed " & ex.Message.ToString, "Yes", "SalesOrderReturns", "FAIL", strInvoiceRef, "")
                                             txtMessage.Text = "Sales Order Returns " & strAccountRef & " " & strInvoiceRef & " commit failed"
                                             intError += 1
+                                            objSOPReturn.Cancel()
                                         End Try
                                     End If
                                 End If
                             End If
+                            intLoadCount = intLoadCount + 1
                         End If
                     End If
                     ' Lets the form repaint between headers so txtMessage updates show while

@@ -302,11 +302,14 @@ Partial Public Class Form1
                                     'validate data types before attempting transfer. if fails, then error the
                                     'record and log for later correction in sage
                                     If (sqlDataReaderInvoice("TaxCode") Is System.DBNull.Value) Then  'spreadsheet is missing TaxCode so cancel transaction
-                                        ' A missing TaxCode clears the flag, but the rest of the
-                                        ' line is still read and processed.
+                                        ' A missing TaxCode clears the flag, counts an error,
+                                        ' cancels the invoice and skips the rest of the line.
                                         WriteLog("Error loading Product Invoice To Sage - missing TaxCode", "Yes", "ProductInvoices", "ERROR", strTransref, "")
                                         txtMessage.Text = "Error loading Product Invoice To Sage - missing TaxCode"
                                         ProductInvoiceLinesloaded = False
+                                        ErrorCount = ErrorCount + 1
+                                        SOPInvoice.Cancel()
+                                        Continue While
                                     End If
 
                                     If sqlDataReaderInvoice("Description") Is System.DBNull.Value Then
@@ -710,6 +713,7 @@ Partial Public Class Form1
 
                             End If
                         End If
+                        Counter = Counter + 1
                     End If
                 End While
 

@@ -314,6 +314,9 @@ Partial Public Class Form1
                                             WriteLog("Error loading ProductCredit Note To Sage - missing TaxCode", "Yes", "ProductCredits", "ERROR", "", "")
                                             txtMessage.Text = "Error loading Product Credit Note To Sage - missing TaxCode"
                                             GoodToPost = False
+                                            NIL = NIL + 1
+                                            CreditNoteReturn.Cancel()
+                                            Continue While
                                         End If
 
 
@@ -731,6 +734,7 @@ Partial Public Class Form1
 
                                 End If
                             End If
+                            i = i + 1
                         End If
                     End If
 

@@ -1,8 +1,9 @@
 ' Test harness: starts Form1 as Main does, behind the refusing licence stand-in, connects to the Sage 200
 ' stand-in, writes the workbook the jobs read (Excel_File_Path) and reads the log (LogFile.txt).
-' Run one area's tests:  xvfb-run -a dotnet test -p:IntermediateOutputPath=obj/<me>/ -p:OutputPath=bin/<me>/ --filter "FullyQualifiedName~<Area>"
+' Run one area's tests:  MONO_IOMAP=all xvfb-run -a dotnet test -p:IntermediateOutputPath=obj/<me>/ -p:OutputPath=bin/<me>/ --filter "FullyQualifiedName~<Area>"
 Imports System.IO.Compression
 Imports System.Reflection
+Imports System.Runtime.InteropServices
 Imports System.Security
 Imports ZenneTec
 
@@ -53,6 +54,92 @@ Public Module Harness
     Public Sub SetField(form As Form1, name As String, value As Object)
         GetType(Form1).GetField(name, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, value)
     End Sub
+
+    <DllImport("__Internal")>
+    Private Function mono_runtime_set_main_args(argc As Integer, argv As IntPtr()) As Integer
+    End Function
+
+    ''' <summary>The program saves settings to OpenExeConfiguration(Application.ExecutablePath): under the test runner that is
+    ''' the test host's own config (without these keys), not the test assembly's that ConfigurationManager.AppSettings reads.
+    ''' This makes Application.ExecutablePath (on Mono the process's first argument) name the test assembly, so the program
+    ''' writes the file it reads, as ZenneTec.exe writes ZenneTec.exe.config; and makes a refresh read it anew (below).
+    ''' Returns that config file's path.</summary>
+    Public Function UseOwnConfig() As String
+        Dim config As String = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
+        If Windows.Forms.Application.ExecutablePath <> Path.ChangeExtension(config, Nothing) Then
+            Dim arg As IntPtr = Marshal.StringToHGlobalAnsi(Path.ChangeExtension(config, Nothing))
+            mono_runtime_set_main_args(1, {arg})
+            Marshal.FreeHGlobal(arg)
+            Dim field As FieldInfo = GetType(Configuration.ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic Or BindingFlags.Static)
+            field.SetValue(Nothing, New RefreshingConfigSystem(DirectCast(field.GetValue(Nothing), Configuration.Internal.IInternalConfigSystem)))
+        End If
+        Return config
+    End Function
+
+    ''' <summary>Mono's ConfigurationManager.RefreshSection does nothing, so settings saved in a run are not read again
+    ''' in it. This gives the test process .NET's behaviour: a refresh makes AppSettings read the config file anew.</summary>
+    Private Class RefreshingConfigSystem
+        Implements Configuration.Internal.IInternalConfigSystem
+        Private system As Configuration.Internal.IInternalConfigSystem
+        Public Sub New(system As Configuration.Internal.IInternalConfigSystem)
+            Me.system = system
+        End Sub
+        Public Function GetSection(key As String) As Object Implements Configuration.Internal.IInternalConfigSystem.GetSection
+            Return system.GetSection(key)
+        End Function
+        Public Sub RefreshConfig(name As String) Implements Configuration.Internal.IInternalConfigSystem.RefreshConfig
+            system = DirectCast(Activator.CreateInstance(system.GetType(), True), Configuration.Internal.IInternalConfigSystem)
+        End Sub
+        Public ReadOnly Property SupportsUserConfig As Boolean Implements Configuration.Internal.IInternalConfigSystem.SupportsUserConfig
+            Get
+                Return system.SupportsUserConfig
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>Sets appSettings (key, value, key, value …; a value Nothing removes the key) in the config the program
+    ''' reads and writes; disposing puts the file back as it was.</summary>
+    Public Function ChangeSettings(ParamArray keyValues As String()) As IDisposable
+        Dim config As String = UseOwnConfig()
+        Dim restore As New SavedFile(config)
+        Dim doc As XDocument = XDocument.Load(config)
+        Dim settings As XElement = doc.Root.Element("appSettings")
+        For i As Integer = 0 To keyValues.Length - 1 Step 2
+            Dim key As String = keyValues(i)
+            Dim add As XElement = settings.Elements("add").FirstOrDefault(Function(a) a.@key = key)
+            If add Is Nothing Then add = New XElement("add", New XAttribute("key", key)) : settings.Add(add)
+            If keyValues(i + 1) Is Nothing Then add.Remove() Else add.@value = keyValues(i + 1)
+        Next
+        doc.Save(config)
+        Configuration.ConfigurationManager.RefreshSection("appSettings")
+        Return restore
+    End Function
+
+    Private Class SavedFile
+        Implements IDisposable
+        Private ReadOnly file As String, text As String
+        Public Sub New(file As String)
+            Me.file = file : text = IO.File.ReadAllText(file)
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            IO.File.WriteAllText(file, text)
+            Configuration.ConfigurationManager.RefreshSection("appSettings")
+        End Sub
+    End Class
+
+    ''' <summary>While in use, answers each message box the program shows (MsgBox blocks) with the given button and
+    ''' adds its text to shown.</summary>
+    Public Function AnswerMessageBoxes(answer As Windows.Forms.DialogResult, shown As List(Of String)) As IDisposable
+        Dim timer As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each box As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                       shown.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                                       box.DialogResult = answer
+                                   Next
+                               End Sub
+        timer.Start()
+        Return timer
+    End Function
 
     ''' <summary>Starts an empty log, so a test reads only its own lines.</summary>
     Public Sub NewLog()

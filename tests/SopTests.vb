@@ -1,0 +1,186 @@
+' Tests of the sales order processing uploads (issue 10): sales orders, sales order returns, product invoices and
+' product credits. Each runs Form1's own routine against the Sage 200 stand-in and reads back the documents it made.
+Imports Sage.ObjectStore
+Imports Sage.Accounting.SOP
+Imports ZenneTec
+
+Public Class SopTests
+
+    Private Shared ReadOnly Day As New Date(2026, 3, 2)
+
+    Private Shared ReadOnly Columns As String() = {"AccountRef", "Date", "DateRequested", "DatePromised", "OrderDiscountPercentage", "CustOrderNo", "InvRef",
+        "DefaultSupplyWH", "DelName", "DelAdd1", "DelAdd2", "DelAdd3", "DelAdd4", "DelPostCode", "DelCountryCode", "DelTaxCode", "DelPhoneNo",
+        "RetName", "RetAdd1", "RetAdd2", "RetAdd3", "RetAdd4", "RetPostCode", "RetCountryCode", "RetTaxCode",
+        "Product", "Description", "WH", "Qty", "UnitPrice", "DiscountAmount", "Value", "VATAmount", "TaxCode", "NomCode", "CostCentre", "Dept",
+        "PickingListComment", "DespatchNoteComment"}.Concat(Enumerable.Range(1, 20).Select(Function(i) "Analysis" & i)).ToArray()
+
+    ''' <summary>A sheet with every column the four jobs read.</summary>
+    Private Shared Function DocumentSheet(name As String) As Sheet
+        Return New Sheet(name, Columns)
+    End Function
+
+    ''' <summary>One detail row: the document's InvRef (also its CustOrderNo) and account, then column/value pairs (other cells empty).</summary>
+    Private Shared Function Line(sheet As Sheet, invRef As String, account As String, ParamArray pairs As Object()) As Sheet
+        Dim values(Columns.Length - 1) As Object
+        values(0) = account : values(1) = Day : values(5) = invRef : values(6) = invRef
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            values(Array.IndexOf(Columns, pairs(i))) = pairs(i + 1)
+        Next
+        Return sheet.Row(values)
+    End Function
+
+    ''' <summary>The documents of type T with this number: the document number of orders and returns, the customer order
+    ''' number of invoices and credits (which the program leaves to Sage to number).</summary>
+    Private Shared Function Documents(Of T As {SOPOrderReturn, New})(number As String) As List(Of T)
+        Dim records As New PersistentObjectCollection(Of T)
+        Dim field As String = If(GetType(T) Is GetType(SOPOrder) OrElse GetType(T) Is GetType(SOPReturn), "DocumentNo", "CustomerDocumentNo")
+        records.Query.Filters.Add(New Filter(field, number))
+        Return records.Items()
+    End Function
+
+    Private Shared Function Run(optionName As String, sheet As Sheet, Optional loadLimit As Integer = 0) As String
+        NewLog()
+        UseWorkbook(sheet)
+        Dim form As Form1 = Connect()
+        If loadLimit > 0 Then SetField(form, "LoadLimit", loadLimit)
+        RunOption(form, optionName)
+        form.Dispose()
+        Return Log()
+    End Function
+
+    <Fact>
+    Public Sub SalesOrdersPostOneOrderPerInvRefWithCarriageAndCancelTheOneWithAnUnknownProduct()
+        Dim sheet As Sheet = DocumentSheet("SalesOrders")
+        Line(sheet, "SO-1", "C001", "CustOrderNo", "PO77", "DelName", "Depot", "DelAdd1", "1 Quay St", "DelPostCode", "BS1 1AA", "DelCountryCode", "FR", "DelTaxCode", 5, "DefaultSupplyWH", "HOME",
+             "Product", "P001", "WH", "HOME", "Qty", 3, "UnitPrice", 12, "TaxCode", 1, "NomCode", "4000", "Analysis1", "Red")
+        Line(sheet, "SO-1", "C001", "CustOrderNo", "PO77", "Product", "P002", "WH", "STORE2", "Qty", 1, "TaxCode", 1)
+        Line(sheet, "SO-1", "C001", "CustOrderNo", "PO77", "Product", "Carriage", "UnitPrice", 7.5)
+        Line(sheet, "SO-2", "C002", "Product", "P001", "WH", "HOME", "Qty", 2, "TaxCode", 0)
+        Line(sheet, "SO-3", "C001", "Product", "NOPE", "WH", "HOME", "Qty", 1, "TaxCode", 1)
+        Line(sheet, "SO-3", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "TaxCode", 1)
+        Dim log As String = Run("salesorders", sheet)
+
+        Dim order As SOPOrder = Documents(Of SOPOrder)("SO-1").Single()
+        Assert.Equal({"C001", "PO77", "HOME"}, {order.Customer.Reference, order.CustomerDocumentNo, order.Warehouse.Name})
+        Dim items = order.Lines.OfType(Of SOPStandardItemLine)().ToList()
+        Assert.Equal({"P001", "P002"}, items.Select(Function(l) l.Item.Code))
+        Assert.Equal({3D, 1D}, items.Select(Function(l) l.LineQuantity))
+        Assert.Equal({12D, 30D}, items.Select(Function(l) l.UnitSellingPrice))   ' no price in the sheet: the item's best price
+        Assert.Equal({"HOME", "STORE2"}, items.Select(Function(l) l.WarehouseItem.Warehouse.Name))
+        Assert.Equal("4000", items(0).NominalSpecification.Reference)
+        Assert.Equal("Red", items(0).AnalysisCode1)
+        Dim carriage As SOPAdditionalChargeLine = order.Lines.OfType(Of SOPAdditionalChargeLine)().Single()
+        Assert.Equal({"Carriage", "7.5"}, {carriage.StoredCharge.Code, carriage.ChargeValue.ToString(Globalization.CultureInfo.InvariantCulture)})
+        Assert.False(order.UseInvoiceAddress)
+        Assert.Equal({"Depot", "1 Quay St", "BS1 1AA", "France", "5"}, {order.SOPDocDelAddress.PostalName, order.SOPDocDelAddress.AddressLine1,
+                     order.SOPDocDelAddress.PostCode, order.SOPDocDelAddress.Country, order.SOPDocDelAddress.TaxCode.Code.ToString()})
+        Assert.True(Documents(Of SOPOrder)("SO-2").Single().UseInvoiceAddress)
+        Assert.Empty(Documents(Of SOPOrder)("SO-3"))
+        Assert.Contains("Sales Order C001 / SO-1 posted to Sage", log)
+        Assert.Contains("Sales Order C002 / SO-2 posted to Sage", log)
+        Assert.Contains("Sales Order C001 / SO-3  - Product not found NOPE", log)
+        Assert.Contains("Order cancelled", log)
+        Assert.DoesNotContain("SO-3 posted", log)
+        Assert.Contains("Finished loading Sales Orders To Sage with 2 errors.", log)
+    End Sub
+
+    <Fact>
+    Public Sub SalesOrderReturnsPostOneReturnPerInvRefAndCancelThoseWithABadWarehouseOrProduct()
+        Dim sheet As Sheet = DocumentSheet("SalesOrderReturns")
+        Line(sheet, "RET-1", "C001", "RetName", "Returns Dept", "RetAdd1", "2 Mill Lane", "Product", "P001", "WH", "HOME", "Qty", 2, "UnitPrice", 12.5,
+             "DiscountAmount", 0, "Value", 25, "VATAmount", 5, "TaxCode", 1)
+        Line(sheet, "RET-1", "C001", "Product", "P002", "WH", "HOME", "Qty", 1, "UnitPrice", 30, "DiscountAmount", 1, "Value", 30, "VATAmount", 6, "TaxCode", 1)
+        Line(sheet, "RET-2", "C002", "Product", "C100", "WH", "HOME", "Qty", 10, "UnitPrice", 0.2, "DiscountAmount", 0, "Value", 2, "VATAmount", 0, "TaxCode", 0)
+        Line(sheet, "RET-3", "C001", "Product", "C100", "WH", "STORE2", "Qty", 1, "UnitPrice", 0.2, "DiscountAmount", 0, "Value", 0.2, "VATAmount", 0, "TaxCode", 1)
+        Line(sheet, "RET-4", "C002", "Product", "GONE", "WH", "HOME", "Qty", 1, "UnitPrice", 1, "DiscountAmount", 0, "Value", 1, "VATAmount", 0, "TaxCode", 1)
+        Dim log As String = Run("salesorderreturns", sheet)
+
+        Dim ret As SOPReturn = Documents(Of SOPReturn)("RET-1").Single()
+        Assert.Equal("C001", ret.Customer.Reference)
+        Dim items = ret.Lines.OfType(Of SOPStandardItemLine)().ToList()
+        Assert.Equal({"P001", "P002"}, items.Select(Function(l) l.Item.Code))
+        Assert.Equal({12.5D, 30D}, items.Select(Function(l) l.UnitSellingPrice))
+        Assert.Equal({0D, 1D}, items.Select(Function(l) l.UnitDiscountValue))
+        Assert.Equal({"Returns Dept", "2 Mill Lane"}, {ret.SOPDocDelAddress.PostalName, ret.SOPDocDelAddress.AddressLine1})
+        Assert.Equal(10D, Documents(Of SOPReturn)("RET-2").Single().Lines.OfType(Of SOPStandardItemLine)().Single().LineQuantity)
+        Assert.Empty(Documents(Of SOPReturn)("RET-3"))
+        Assert.Empty(Documents(Of SOPReturn)("RET-4"))
+        Assert.Contains("Sales Order Returns C001 / RET-1 posted to Sage", log)
+        Assert.Contains("Sales Order Returns C002 / RET-2 posted to Sage", log)
+        Assert.Contains("Sales Order Returns C001 / RET-3  - Bad WH/Product combination STORE2/C100", log)
+        Assert.Contains("Sales Order Returns C002 / RET-4  - Product not found GONE", log)
+        Assert.Contains("Finished loading Sales Order Returns To Sage with 2 errors.", log)
+    End Sub
+
+    <Fact>
+    Public Sub ProductInvoicesPostOneInvoicePerInvRefAndLogTheUnknownCustomer()
+        Dim sheet As Sheet = DocumentSheet("ProductInvoices")
+        Line(sheet, "PINV-1", "C001", "OrderDiscountPercentage", 5, "Product", "P001", "Description", "Blue widget", "WH", "HOME", "Qty", 4, "UnitPrice", 12, "TaxCode", 1)
+        Line(sheet, "PINV-1", "C001", "Product", "C200", "WH", "HOME", "Qty", 100, "UnitPrice", 0.1, "TaxCode", 0)
+        Line(sheet, "PINV-2", "C002", "DelName", "Site B", "DelPostCode", "M1 1AA", "Product", "P002", "WH", "STORE2", "Qty", 2, "UnitPrice", 29, "TaxCode", 1)
+        Line(sheet, "PINV-3", "C999", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
+        Dim log As String = Run("productinvoices", sheet)
+
+        Dim invoice As SOPInvoiceOrder = Documents(Of SOPInvoiceOrder)("PINV-1").Single()
+        Assert.Equal({"C001", "5"}, {invoice.Customer.Reference, invoice.DocumentDiscountPercentValue.ToString()})
+        Dim items = invoice.Lines.OfType(Of SOPStandardItemLine)().ToList()
+        Assert.Equal({"Blue widget", "Nut M6"}, items.Select(Function(l) l.ItemDescription))
+        Assert.Equal({4D, 100D}, items.Select(Function(l) l.LineQuantity))
+        Assert.Equal({1, 0}, items.Select(Function(l) CInt(l.TaxCode.Code)))
+        Assert.Equal("Site B", Documents(Of SOPInvoiceOrder)("PINV-2").Single().SOPDocDelAddress.PostalName)
+        Assert.Empty(Documents(Of SOPInvoiceOrder)("PINV-3"))
+        Assert.Contains("Product Invoice C001 / PINV-1 uploaded to Sage", log)
+        Assert.Contains("Product Invoice C002 / PINV-2 uploaded to Sage", log)
+        Assert.Contains("On InvRef PINV-3 Customer C999  does not exist, invoice cannot be processed.", log)
+        Assert.Contains("Finished loading Product Invoices To Sage with 1 errors.", log)
+    End Sub
+
+    <Fact>
+    Public Sub ProductCreditsPostOneCreditPerInvRefAndCancelTheOneWithAnUnknownProduct()
+        Dim sheet As Sheet = DocumentSheet("ProductCredits")
+        Line(sheet, "PCRN-1", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "TaxCode", 1, "PickingListComment", "Damaged")
+        Line(sheet, "PCRN-2", "C002", "Product", "P002", "WH", "HOME", "Qty", 2, "UnitPrice", 30, "TaxCode", 1)
+        Line(sheet, "PCRN-3", "C002", "Product", "P002", "WH", "HOME", "Qty", 2, "UnitPrice", 30, "TaxCode", 1)
+        Line(sheet, "PCRN-3", "C002", "Product", "ZZZ", "WH", "HOME", "Qty", 1, "UnitPrice", 1, "TaxCode", 1)
+        Dim log As String = Run("productcredits", sheet)
+
+        Dim credit As SOPCreditNoteReturn = Documents(Of SOPCreditNoteReturn)("PCRN-1").Single()
+        Assert.Equal("C001", credit.Customer.Reference)
+        Assert.Equal("Damaged", credit.Lines.OfType(Of SOPStandardItemLine)().Single().PickingListComment)
+        Assert.Equal(60D, Documents(Of SOPCreditNoteReturn)("PCRN-2").Single().Lines.OfType(Of SOPStandardItemLine)().Sum(Function(l) l.LineQuantity * l.UnitSellingPrice))
+        Assert.Empty(Documents(Of SOPCreditNoteReturn)("PCRN-3"))
+        Assert.Contains("Product Credit Note C001 / PCRN-1 posted to Sage", log)
+        Assert.Contains("Product Credit Note C002 / PCRN-2 posted to Sage", log)
+        Assert.Contains("Product Credit Note C002 / PCRN-3  - Product not found ZZZ", log)
+        Assert.Contains("Finished loading Product Credit Notes To Sage with 2 errors.", log)
+    End Sub
+
+    ''' <summary>Three documents of one account: A has a line without TaxCode, B and C are good; the load limit is 2.</summary>
+    <Theory>
+    <InlineData("salesorders", "SalesOrders")>
+    <InlineData("salesorderreturns", "SalesOrderReturns")>
+    <InlineData("productinvoices", "ProductInvoices")>
+    <InlineData("productcredits", "ProductCredits")>
+    Public Sub ALineWithoutTaxCodeCancelsItsDocumentAndTheLoadLimitCountsDocuments(optionName As String, sheetName As String)
+        Dim sheet As Sheet = DocumentSheet(sheetName)
+        For Each letter As String In {"A", "B", "C"}
+            Line(sheet, "TX-" & optionName & "-" & letter, "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", 0,
+                 "Value", 12, "VATAmount", 2.4, "TaxCode", If(letter = "A", Nothing, CObj(1)))
+        Next
+        Dim log As String = Run(optionName, sheet, loadLimit:=2)
+
+        Assert.Equal({"B"}, {"A", "B", "C"}.Where(Function(letter) Loaded(optionName, "TX-" & optionName & "-" & letter)))
+        Assert.Contains("missing TaxCode", log)
+        Assert.Contains("To Sage with 1 errors.", log)
+    End Sub
+
+    Private Shared Function Loaded(optionName As String, number As String) As Boolean
+        Select Case optionName
+            Case "salesorders" : Return Documents(Of SOPOrder)(number).Any()
+            Case "salesorderreturns" : Return Documents(Of SOPReturn)(number).Any()
+            Case "productinvoices" : Return Documents(Of SOPInvoiceOrder)(number).Any()
+            Case Else : Return Documents(Of SOPCreditNoteReturn)(number).Any()
+        End Select
+    End Function
+
+End Class

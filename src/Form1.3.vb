@@ -32,10 +32,10 @@ Partial Public Class Form1
         Dim strExt = Path.GetExtension(strFilePath)
 
         'Define default destination folder for safe copies
-        Dim strDestinationFolder = Trim(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path").ToString) & "\Safe Copies"
+        Dim strDestinationFolder = Trim(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path").ToString) & IO.Path.DirectorySeparatorChar & "Safe Copies"
 
         'Append date stamp before file extension
-        newFileName = strDestinationFolder & "\" & strFileName & "_" & Format(DateTime.Now, "yyyyMMddHHmmss") & strExt
+        newFileName = IO.Path.Combine(strDestinationFolder, strFileName) & "_" & Format(DateTime.Now, "yyyyMMddHHmmss") & strExt
 
         ' Check if the destination folder exists and create it if not
         If System.IO.Directory.Exists(strDestinationFolder) = False Then
@@ -618,13 +618,13 @@ Partial Public Class Form1
             If ErrorLog = "Yes" Then
                 'write a error to file
                 StrPath = ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path")
-                WriteData(strData, LoadType, SuccessOrFail, SourceID, SageID, StrPath, StrPath & "\LogFile.txt", True)
+                WriteData(strData, LoadType, SuccessOrFail, SourceID, SageID, StrPath, IO.Path.Combine(StrPath, "LogFile.txt"), True)
             End If
         End If
         If LogInfo = "True" Or LogInfo = "Yes" Then
             'write everything to file
             StrPath = ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path")
-            WriteData(strData, LoadType, SuccessOrFail, SourceID, SageID, StrPath, StrPath & "\LogFile.txt", True)
+            WriteData(strData, LoadType, SuccessOrFail, SourceID, SageID, StrPath, IO.Path.Combine(StrPath, "LogFile.txt"), True)
         End If
 
         'If emails are enabled write the email information to the email queue
@@ -670,23 +670,23 @@ Partial Public Class Form1
         Dim logFile, newLogFileName, oldLogFileDirPath, logFileDirPath As String
         logFileDirPath = ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path")
 
-        If Not IO.Directory.Exists(logFileDirPath & "\Old Logs") Then
+        If Not IO.Directory.Exists(IO.Path.Combine(logFileDirPath, "Old Logs")) Then
             'Create a copy directory if it does not exist
-            System.IO.Directory.CreateDirectory(logFileDirPath & "\Old Logs")
+            System.IO.Directory.CreateDirectory(IO.Path.Combine(logFileDirPath, "Old Logs"))
 
             'move all the old log files to the old logs directory just in case they were created in error accidently.
             Dim logDir As New IO.DirectoryInfo(logFileDirPath)
             Dim logfileInfoArr() As IO.FileInfo = logDir.GetFiles("LogFile_*.txt", IO.SearchOption.TopDirectoryOnly)
 
             For Each logFileInfo As IO.FileInfo In logfileInfoArr
-                logFile = logFileDirPath & "\" & logFileInfo.Name
-                newLogFileName = logFileDirPath & "\Old Logs\" & logFileInfo.Name
+                logFile = IO.Path.Combine(logFileDirPath, logFileInfo.Name)
+                newLogFileName = IO.Path.Combine(logFileDirPath, "Old Logs", logFileInfo.Name)
                 My.Computer.FileSystem.MoveFile(logFile, newLogFileName)
             Next
         End If
         'Move the current log file into the Old Logs folder
-        logFile = ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path") & "\LogFile.txt"
-        newLogFileName = ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path") & "\Old Logs\LogFile_" & Format(DateTime.Now, "yyyyMMddHHmmss") & ".txt"
+        logFile = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "LogFile.txt")
+        newLogFileName = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "Old Logs", "LogFile_" & Format(DateTime.Now, "yyyyMMddHHmmss") & ".txt")
         My.Computer.FileSystem.MoveFile(logFile, newLogFileName)
 
         WriteLog("New log file created automatically for Command Line Execution", "No", "System", "INFO")

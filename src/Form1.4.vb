@@ -21,7 +21,7 @@ Partial Public Class Form1
 
         'first move all the logs files into the old logs file
         Dim ConnectorInstallationFolderPath As String = ConfigurationManager.AppSettings("Connector_Installation_Folder_Path")
-        OldLogPath = ConnectorInstallationFolderPath & "\Old Logs"
+        OldLogPath = Path.Combine(ConnectorInstallationFolderPath, "Old Logs")
         ' Existing LogFile_*.txt files are swept into Old Logs only on the run that first creates
         ' that folder; once it exists, this block is skipped.
         If Not Directory.Exists(OldLogPath) Then
@@ -32,8 +32,8 @@ Partial Public Class Form1
             Dim aryFi As IO.FileInfo() = di.GetFiles("LogFile_*.txt", SearchOption.TopDirectoryOnly)
             Dim fi As IO.FileInfo
             For Each fi In aryFi
-                LogFile = ConnectorInstallationFolderPath & "\" & fi.Name
-                OldLogFile = ConnectorInstallationFolderPath & "\Old Logs\" & fi.Name
+                LogFile = Path.Combine(ConnectorInstallationFolderPath, fi.Name)
+                OldLogFile = Path.Combine(ConnectorInstallationFolderPath, "Old Logs", fi.Name)
                 My.Computer.FileSystem.MoveFile(LogFile, OldLogFile)
             Next
 
@@ -41,10 +41,10 @@ Partial Public Class Form1
 
 
         'now start new log file, move any current one first.
-        LogFile = ConfigurationManager.AppSettings("Connector_Installation_Folder_Path") & "\LogFile.txt"
+        LogFile = Path.Combine(ConfigurationManager.AppSettings("Connector_Installation_Folder_Path"), "LogFile.txt")
         ' The archive name carries a 14-digit stamp to the second, so two restarts within the same
         ' second produce the same target name.
-        OldLogFile = ConfigurationManager.AppSettings("Connector_Installation_Folder_Path") & "\Old Logs\LogFile_" & Format(Date.Now, "yyyyMMddHHmmss") & ".txt"
+        OldLogFile = Path.Combine(ConfigurationManager.AppSettings("Connector_Installation_Folder_Path"), "Old Logs", "LogFile_" & Format(Date.Now, "yyyyMMddHHmmss") & ".txt")
 
         Try
             My.Computer.FileSystem.MoveFile(LogFile, OldLogFile)
@@ -73,7 +73,7 @@ Partial Public Class Form1
     Private Sub ReadWholeLogFile()
         Dim LogFile As String
         Dim LogReader As StreamReader
-        LogFile = ConfigurationManager.AppSettings("Connector_Installation_Folder_Path") & "\LogFile.txt"
+        LogFile = Path.Combine(ConfigurationManager.AppSettings("Connector_Installation_Folder_Path"), "LogFile.txt")
         ' When the log file is missing, the box keeps whatever it showed before.
         If File.Exists(LogFile) Then
             LogReader = New StreamReader(LogFile)
@@ -93,7 +93,7 @@ Partial Public Class Form1
         Dim strText As String
         Dim LogReader As StreamReader
 
-        LogFile = ConfigurationManager.AppSettings("Connector_Installation_Folder_Path") & "\LogFile.txt"
+        LogFile = Path.Combine(ConfigurationManager.AppSettings("Connector_Installation_Folder_Path"), "LogFile.txt")
         If File.Exists(LogFile) Then
             ' This header is always shown, so the box is never blank even when no lines match.
             txtDisplayLog.Text = "Showing Log File with Error Lines only"

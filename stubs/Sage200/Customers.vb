@@ -24,31 +24,8 @@ Namespace Sage.Accounting
         Public Property AddressLine4 As String = ""
     End Class
 
-    ''' <summary>What customers and suppliers share when they are read from the data file and checked on Update.</summary>
-    Friend Module TraderRules
-        Friend Sub Load(ByVal element As XElement, ByVal store As RecordStore, ByVal account As TraderAccount, ByVal setCountry As Action(Of SystemManager.CountryCode))
-            account.Currency = store.All(Of SystemManager.FinancialCurrency)().FirstOrDefault(Function(c) c.IsBaseCurrency)
-            If element.@CreditLimit IsNot Nothing Then account.CreditLimit = Decimal.Parse(element.@CreditLimit, Globalization.CultureInfo.InvariantCulture)
-            If element.@Country IsNot Nothing Then setCountry(store.All(Of SystemManager.CountryCode)().FirstOrDefault(Function(c) c.Code = element.@Country))
-        End Sub
-
-        Friend Sub Check(Of T As PersistentObject)(ByVal record As T, ByVal kind As String, ByVal reference As String, ByVal name As String, ByVal nominal As String, ByVal referenceOf As Func(Of T, String))
-            If String.IsNullOrWhiteSpace(reference) Then Throw New SageAccountingException(kind & " account reference is required")
-            If RecordStore.Active.All(Of T)().Any(Function(r) r IsNot record AndAlso String.Equals(referenceOf(r), reference, StringComparison.OrdinalIgnoreCase)) Then
-                Throw New SageAccountingException(kind & " account " & reference & " already exists")
-            End If
-            If String.IsNullOrWhiteSpace(name) Then Throw New SageAccountingException(kind & " account " & reference & " has no name")
-            If Not String.IsNullOrEmpty(nominal) AndAlso Not RecordStore.Active.All(Of NominalLedger.NominalCode)().Any(Function(n) String.Equals(n.Reference, nominal, StringComparison.OrdinalIgnoreCase)) Then
-                Throw New SageAccountingException("Nominal code " & nominal & " does not exist")
-            End If
-        End Sub
-    End Module
-
-End Namespace
-
-Namespace Sage.Accounting.SalesLedger
-
-    Partial Public Class Customer
+    ''' <summary>What customers and suppliers share: their details, how they are read from the data file and checked on Update.</summary>
+    Public MustInherit Class Trader
         Inherits PersistentObject
 
         Public Property Reference As String
@@ -62,19 +39,51 @@ Namespace Sage.Accounting.SalesLedger
         Public Property PaymentTermsBasis As TraderPaymentDueFromEnum
         Public Property PaymentTermsDays As Integer
         Public Property OnHold As Boolean
-        Public ReadOnly Property CustomerAccount As New TraderAccount
+
+        ''' <summary>The company's standard tax code (the first one in the data file).</summary>
+        Public ReadOnly Property DefaultTaxCode As TaxModule.TaxCode
+            Get
+                Return RecordStore.Active.All(Of TaxModule.TaxCode)().FirstOrDefault()
+            End Get
+        End Property
+
+        Protected MustOverride Function Account() As TraderAccount
 
         Protected Friend Overrides Function KeyText() As String
             Return Reference
         End Function
 
         Protected Friend Overrides Sub LoadFrom(ByVal element As XElement, ByVal store As RecordStore)
-            TraderRules.Load(element, store, CustomerAccount, Sub(c) CountryCode = c)
+            Account.Currency = store.All(Of SystemManager.FinancialCurrency)().FirstOrDefault(Function(c) c.IsBaseCurrency)
+            If element.@CreditLimit IsNot Nothing Then Account.CreditLimit = Decimal.Parse(element.@CreditLimit, Globalization.CultureInfo.InvariantCulture)
+            If element.@Country IsNot Nothing Then CountryCode = store.All(Of SystemManager.CountryCode)().FirstOrDefault(Function(c) c.Code = element.@Country)
         End Sub
 
         Public Overrides Sub Validate()
-            TraderRules.Check(Me, "Customer", Reference, Name, DefaultNominalAccountNumber, Function(c) c.Reference)
+            Dim kind As String = [GetType]().Name
+            If String.IsNullOrWhiteSpace(Reference) Then Throw New SageAccountingException(kind & " account reference is required")
+            If RecordStore.Active.All(Of Trader)().Any(Function(r) r IsNot Me AndAlso r.GetType() Is [GetType]() AndAlso String.Equals(r.Reference, Reference, StringComparison.OrdinalIgnoreCase)) Then
+                Throw New SageAccountingException(kind & " account " & Reference & " already exists")
+            End If
+            If String.IsNullOrWhiteSpace(Name) Then Throw New SageAccountingException(kind & " account " & Reference & " has no name")
+            If Not String.IsNullOrEmpty(DefaultNominalAccountNumber) AndAlso Not RecordStore.Active.All(Of NominalLedger.NominalCode)().Any(Function(n) String.Equals(n.Reference, DefaultNominalAccountNumber, StringComparison.OrdinalIgnoreCase)) Then
+                Throw New SageAccountingException("Nominal code " & DefaultNominalAccountNumber & " does not exist")
+            End If
         End Sub
+    End Class
+
+End Namespace
+
+Namespace Sage.Accounting.SalesLedger
+
+    Partial Public Class Customer
+        Inherits Trader
+
+        Public ReadOnly Property CustomerAccount As New TraderAccount
+
+        Protected Overrides Function Account() As TraderAccount
+            Return CustomerAccount
+        End Function
     End Class
 
     Partial Public Class Customers
@@ -99,32 +108,13 @@ End Namespace
 Namespace Sage.Accounting.PurchaseLedger
 
     Partial Public Class Supplier
-        Inherits PersistentObject
+        Inherits Trader
 
-        Public Property Reference As String
-        Public Property Name As String
-        Public Property ShortName As String
-        Public ReadOnly Property MainAddress As New TraderAddress
-        Public Property MainTelephoneSubscriberNumber As String
-        Public Property MainFaxSubscriberNumber As String
-        Public Property DefaultNominalAccountNumber As String
-        Public Property CountryCode As SystemManager.CountryCode
-        Public Property PaymentTermsBasis As TraderPaymentDueFromEnum
-        Public Property PaymentTermsDays As Integer
-        Public Property OnHold As Boolean
         Public ReadOnly Property SupplierAccount As New TraderAccount
 
-        Protected Friend Overrides Function KeyText() As String
-            Return Reference
+        Protected Overrides Function Account() As TraderAccount
+            Return SupplierAccount
         End Function
-
-        Protected Friend Overrides Sub LoadFrom(ByVal element As XElement, ByVal store As RecordStore)
-            TraderRules.Load(element, store, SupplierAccount, Sub(c) CountryCode = c)
-        End Sub
-
-        Public Overrides Sub Validate()
-            TraderRules.Check(Me, "Supplier", Reference, Name, DefaultNominalAccountNumber, Function(s) s.Reference)
-        End Sub
     End Class
 
     Partial Public Class Suppliers

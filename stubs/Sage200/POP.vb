@@ -22,19 +22,6 @@ Namespace Sage.Accounting
 
 End Namespace
 
-Namespace Sage.Accounting.PurchaseLedger
-
-    Partial Public Class Supplier
-        ''' <summary>The company's standard tax code (the first one in the data file).</summary>
-        Public ReadOnly Property DefaultTaxCode As TaxModule.TaxCode
-            Get
-                Return RecordStore.Active.All(Of TaxModule.TaxCode)().FirstOrDefault()
-            End Get
-        End Property
-    End Class
-
-End Namespace
-
 Namespace Sage.Accounting.POP
 
     ''' <summary>The POP settings; the data file may hold one POPSetting element, else numbers are generated.</summary>

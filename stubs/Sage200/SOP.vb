@@ -266,16 +266,3 @@ Namespace Sage.Accounting.SOP
     End Class
 
 End Namespace
-
-Namespace Sage.Accounting.SalesLedger
-
-    Partial Public Class Customer
-        ''' <summary>The company's standard tax code (the first one in the data file), as for suppliers.</summary>
-        Public ReadOnly Property DefaultTaxCode As Sage.Accounting.TaxModule.TaxCode
-            Get
-                Return RecordStore.Active.All(Of Sage.Accounting.TaxModule.TaxCode)().FirstOrDefault()
-            End Get
-        End Property
-    End Class
-
-End Namespace

@@ -687,7 +687,7 @@ Partial Public Class Form1
         'Move the current log file into the Old Logs folder
         logFile = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "LogFile.txt")
         newLogFileName = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "Old Logs", "LogFile_" & Format(DateTime.Now, "yyyyMMddHHmmss") & ".txt")
-        My.Computer.FileSystem.MoveFile(logFile, newLogFileName)
+        If IO.File.Exists(logFile) Then My.Computer.FileSystem.MoveFile(logFile, newLogFileName)
 
         WriteLog("New log file created automatically for Command Line Execution", "No", "System", "INFO")
         WriteLog("LORNETRA Starting up. Version no :  " & VersionNumber, "No", "System", "INFO")

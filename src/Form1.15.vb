@@ -381,7 +381,7 @@ Partial Public Class Form1
                                 BOMReference = ""
                             End Try
                         End Try
-                        If BOMHeaderReader("Description") Is DBNull.Value Or BOMHeaderReader("Description") = "" Then
+                        If BOMHeaderReader("Description") Is DBNull.Value OrElse BOMHeaderReader("Description") = "" Then
                             WriteLog("Error loading BOMs To Sage - missing Description", "Yes", "BOMs", "ERROR", "", "")
                             txtMessage.Text = "Error loading BOMs To Sage - missing Description"
                             ValidBOM = False
@@ -412,7 +412,7 @@ Partial Public Class Form1
                                 ' keeps the whole BOM from being saved.
                                 ValidBOM = True
                                 Do While BOMDetailReader.Read()
-                                    If BOMDetailReader("CompCode") Is DBNull.Value Or BOMDetailReader("CompCode") = "" Then
+                                    If BOMDetailReader("CompCode") Is DBNull.Value OrElse BOMDetailReader("CompCode") = "" Then
                                         WriteLog("Error loading BOMs To Sage - missing CompCode", "Yes", "BOMs", "ERROR", BOMReference, "")
                                         txtMessage.Text = "Error loading BOMs To Sage - missing CompCode"
                                         ValidBOM = False

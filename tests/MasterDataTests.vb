@@ -184,9 +184,10 @@ Public Class MasterDataTests
     End Sub
 
     <Fact>
-    Public Sub ABomIsBuiltPerReferenceWithOneComponentLinePerRowAndAnUnknownComponentStopsItsBom()
+    Public Sub ABomIsBuiltPerReferenceWithOneComponentLinePerRowAndAMissingOrUnknownComponentStopsItsBom()
         NewLog()
         UseWorkbook(New Sheet("BOMs", "Reference", "Description", "CompCode", "Qty", "Operation") _
+            .Row("BOM0", "Empty kit", Nothing, 1, Nothing) _
             .Row("BOM1", "Widget kit", "C100", 4, "ASSEMBLY") _
             .Row("BOM2", "Gadget kit", "C100", 2, Nothing) _
             .Row("BOM1", "Widget kit", "C200", 4, "PAINT") _
@@ -199,6 +200,8 @@ Public Class MasterDataTests
         Assert.Equal({"ASSEMBLY", "PAINT"}, package.BomOperationLineCollection.Select(Function(l) l.BomOperationObject.Code).ToArray())
         Assert.Equal("Gadget kit", Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories.BomRecordFactory.Factory.Fetch("BOM2").Description)
         Assert.Null(Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories.BomRecordFactory.Factory.Fetch("BOM3"))
+        Assert.Null(Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories.BomRecordFactory.Factory.Fetch("BOM0"))
+        Assert.Contains("Error loading BOMs To Sage - missing CompCode", Log())
         Assert.Contains("Stock Item NOSUCH for BOM record BOM3 is not a valid Component Code", Log())
         Assert.Contains("Finished loading BOMs To Sage with 1 errors.", Log())
         form.Dispose()

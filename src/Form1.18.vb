@@ -375,13 +375,13 @@ Partial Public Class Form1
                                         ' Zero-padded to ten characters exactly as for receipts,
                                         ' e.g. "1234" becomes "0000001234".
                                         Dim filter As New Sage.ObjectStore.Filter("InstrumentNo", invoiceNumber.PadLeft(10, "0"c))
-                                        salesAllocationAdjustment.DebitEntries.Query.Filters.Add(filter)
+                                        salesAllocationAdjustment.DebitEntries.Query.Filters.Add(New Sage.ObjectStore.Filter("InstrumentNo", reference))
                                         salesAllocationAdjustment.DebitEntries.Find()
                                         salesAllocationAdjustment.ResetDebitAllocationHandler(salesAllocationAdjustment.SalesDebitEntries)
 
                                         salesAllocationAdjustment.DebitEntries.First.AllocateThisTime = value
 
-                                        salesAllocationAdjustment.CreditEntries.Query.Filters.Add(New Sage.ObjectStore.Filter("InstrumentNo", reference))
+                                        salesAllocationAdjustment.CreditEntries.Query.Filters.Add(filter)
                                         salesAllocationAdjustment.CreditEntries.Find()
                                         salesAllocationAdjustment.ResetCreditAllocationHandler(salesAllocationAdjustment.SalesCreditEntries)
 

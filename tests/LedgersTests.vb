@@ -192,18 +192,21 @@ Public Class LedgersTests
     End Sub
 
     <Fact>
-    Public Sub SalesPaymentsArePostedToTheBankForTheCustomer()
+    Public Sub SalesPaymentsArePostedToTheBankForTheCustomerAndAllocatedToTheNamedCredit()
         NewLog()
-        UseWorkbook(BankSheet("SalesPayments") _
-            .Row("C001", Day, "LSP-1", "Refund", 30, "Current Account", Nothing) _
+        UseWorkbook(DocumentSheet("SalesCredits").Row("C001", Day, Nothing, "LSPCRN0001", "", 25, 5, 1, "4000", Nothing, Nothing, "Refunded"),
+                    BankSheet("SalesPayments") _
+            .Row("C001", Day, "LSP-1", "Refund", 30, "Current Account", "LSPCRN0001") _
             .Row("C002", Day, "LSP-2", "Refund", 45.5, "Deposit Account", Nothing) _
             .Row("C999", Day, "LSP-3", "Refund", 5, "Current Account", Nothing))
-        Dim text As String = Run("salespayments")
+        Dim text As String = Run("salescredits", "salespayments")
 
         Dim payment As SalesBankPaymentInstrument = Posted(Of SalesBankPaymentInstrument)("LSP-2").Single()
         Assert.Equal({"C002", "Deposit Account", "Refund"}, {payment.Customer.Reference, payment.Bank.Name, payment.SecondReferenceNo})
         Assert.Equal({45.5D, Day}, {payment.NetValue, payment.InstrumentDate})
-        Assert.Equal("C001", Posted(Of SalesBankPaymentInstrument)("LSP-1").Single().Customer.Reference)
+        Dim allocated As SalesBankPaymentInstrument = Posted(Of SalesBankPaymentInstrument)("LSP-1").Single()
+        Assert.Equal({"C001", "30", "30"}, {allocated.Customer.Reference, allocated.AllocatedValue.ToString(), Posted(Of SalesCreditNoteInstrument)("LSPCRN0001").Single().AllocatedValue.ToString()})
+        Assert.Contains("Sales Payment C001 LSP-1 Allocation committed for invoice LSPCRN0001", text)
         Assert.Empty(Posted(Of SalesBankPaymentInstrument)("LSP-3"))
         Assert.Contains("Sales Payment C001 LSP-1 saved", text)
         Assert.Contains("Sales Payment C002 LSP-2 saved", text)

@@ -62,40 +62,30 @@ Public Module Harness
     ''' <summary>The program saves settings to OpenExeConfiguration(Application.ExecutablePath): under the test runner that is
     ''' the test host's own config (without these keys), not the test assembly's that ConfigurationManager.AppSettings reads.
     ''' This makes Application.ExecutablePath (on Mono the process's first argument) name the test assembly, so the program
-    ''' writes the file it reads, as ZenneTec.exe writes ZenneTec.exe.config; and makes a refresh read it anew (below).
-    ''' Returns that config file's path.</summary>
+    ''' writes the file it reads, as ZenneTec.exe writes ZenneTec.exe.config. Returns that config file's path.</summary>
     Public Function UseOwnConfig() As String
         Dim config As String = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
         If Windows.Forms.Application.ExecutablePath <> Path.ChangeExtension(config, Nothing) Then
             Dim arg As IntPtr = Marshal.StringToHGlobalAnsi(Path.ChangeExtension(config, Nothing))
             mono_runtime_set_main_args(1, {arg})
             Marshal.FreeHGlobal(arg)
-            Dim field As FieldInfo = GetType(Configuration.ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic Or BindingFlags.Static)
-            field.SetValue(Nothing, New RefreshingConfigSystem(DirectCast(field.GetValue(Nothing), Configuration.Internal.IInternalConfigSystem)))
         End If
         Return config
     End Function
 
-    ''' <summary>Mono's ConfigurationManager.RefreshSection does nothing, so settings saved in a run are not read again
-    ''' in it. This gives the test process .NET's behaviour: a refresh makes AppSettings read the config file anew.</summary>
-    Private Class RefreshingConfigSystem
-        Implements Configuration.Internal.IInternalConfigSystem
-        Private system As Configuration.Internal.IInternalConfigSystem
-        Public Sub New(system As Configuration.Internal.IInternalConfigSystem)
-            Me.system = system
-        End Sub
-        Public Function GetSection(key As String) As Object Implements Configuration.Internal.IInternalConfigSystem.GetSection
-            Return system.GetSection(key)
-        End Function
-        Public Sub RefreshConfig(name As String) Implements Configuration.Internal.IInternalConfigSystem.RefreshConfig
-            system = DirectCast(Activator.CreateInstance(system.GetType(), True), Configuration.Internal.IInternalConfigSystem)
-        End Sub
-        Public ReadOnly Property SupportsUserConfig As Boolean Implements Configuration.Internal.IInternalConfigSystem.SupportsUserConfig
-            Get
-                Return system.SupportsUserConfig
-            End Get
-        End Property
-    End Class
+    ''' <summary>The program's own ConfigurationManager (stubs/Configuration): it hides the library's in the program, and
+    ''' makes the name ambiguous here.</summary>
+    Private ReadOnly ProgramConfigurationManager As Type = GetType(Form1).Assembly.GetType("System.Configuration.ConfigurationManager")
+
+    ''' <summary>A setting as the program reads it.</summary>
+    Public Function Setting(key As String) As String
+        Return DirectCast(ProgramConfigurationManager.GetProperty("AppSettings").GetValue(Nothing), Specialized.NameValueCollection)(key)
+    End Function
+
+    ''' <summary>Has the program read its settings anew, through its own RefreshSection.</summary>
+    Private Sub RefreshSettings()
+        ProgramConfigurationManager.GetMethod("RefreshSection").Invoke(Nothing, {"appSettings"})
+    End Sub
 
     ''' <summary>Sets appSettings (key, value, key, value …; a value Nothing removes the key) in the config the program
     ''' reads and writes; disposing puts the file back as it was.</summary>
@@ -111,7 +101,7 @@ Public Module Harness
             If keyValues(i + 1) Is Nothing Then add.Remove() Else add.@value = keyValues(i + 1)
         Next
         doc.Save(config)
-        Configuration.ConfigurationManager.RefreshSection("appSettings")
+        RefreshSettings()
         Return restore
     End Function
 
@@ -123,7 +113,7 @@ Public Module Harness
         End Sub
         Public Sub Dispose() Implements IDisposable.Dispose
             IO.File.WriteAllText(file, text)
-            Configuration.ConfigurationManager.RefreshSection("appSettings")
+            RefreshSettings()
         End Sub
     End Class
 

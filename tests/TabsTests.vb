@@ -1,5 +1,4 @@
 ' Issue 13: the login and the window's tabs: companies, settings, log, licence request.
-Imports System.Configuration
 Imports System.Windows.Forms
 Imports ZenneTec
 
@@ -53,7 +52,7 @@ Public Class TabsTests
 
             form.DataGridView1.CurrentCell = form.DataGridView1.Rows(1).Cells(0)
             Invoke(form, "btnSelectComp_Click", form, EventArgs.Empty)
-            Assert.Equal("1", ConfigurationManager.AppSettings("Company"))
+            Assert.Equal("1", Setting("Company"))
 
             form.DataGridView1.Rows(0).Cells("nominal").Value = "4000"
             Invoke(form, "btnCompUpdate_Click", form, EventArgs.Empty)
@@ -68,8 +67,8 @@ Public Class TabsTests
             Dim form As Form1 = StartForm()
             form.txtConfigSMTPHost.Text = ""
             Invoke(form, "TabPage5_Enter", form, EventArgs.Empty)
-            Assert.Equal(ConfigurationManager.AppSettings("SMTP_Host"), form.txtConfigSMTPHost.Text)
-            Assert.Equal(ConfigurationManager.AppSettings("Excel_File_Path"), form.txtConfigExcelFilePath.Text)
+            Assert.Equal(Setting("SMTP_Host"), form.txtConfigSMTPHost.Text)
+            Assert.Equal(Setting("Excel_File_Path"), form.txtConfigExcelFilePath.Text)
 
             form.txtConfigSMTPPort.Text = "2526"
             form.txtConfigSageInstallFolder.Text = "1"
@@ -81,7 +80,7 @@ Public Class TabsTests
             Dim saved = XDocument.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile).Root.Element("appSettings").Elements("add").ToDictionary(Function(a) a.@key, Function(a) a.@value)
             For Each pair In {("SMTP_Port", "2526"), ("Company", "1"), ("Send_Emails_YN", "Yes"), ("SMTP_Use_SSL", "Yes"), ("SMTP_Host", form.txtConfigSMTPHost.Text)}
                 Assert.Equal(pair.Item2, saved(pair.Item1))
-                Assert.Equal(pair.Item2, ConfigurationManager.AppSettings(pair.Item1))
+                Assert.Equal(pair.Item2, Setting(pair.Item1))
             Next
             form.Dispose()
         End Using
@@ -94,8 +93,8 @@ Public Class TabsTests
             NewLog()
             Dim form As Form1 = StartForm()
 
-            Assert.Equal("password", ConfigurationManager.AppSettings("SMTP_Password"))
-            Assert.Equal("No", ConfigurationManager.AppSettings("SMTP_Use_SSL"))
+            Assert.Equal("password", Setting("SMTP_Password"))
+            Assert.Equal("No", Setting("SMTP_Use_SSL"))
             Assert.Contains("Configuration Settings updated and missing keys added", Log())
             form.Dispose()
         End Using
@@ -119,7 +118,7 @@ Public Class TabsTests
             End Using
 
             Assert.Equal({"Not a valid Excel file.", "Excel file location changed to " & book}, shown)
-            Assert.Equal(book, ConfigurationManager.AppSettings("Excel_File_Path"))
+            Assert.Equal(book, Setting("Excel_File_Path"))
             Assert.Equal(book, form.txtConfigExcelFilePath.Text)
             form.Dispose()
         End Using

@@ -1,5 +1,4 @@
 ' Issue 12: the unattended run (command line), Exit, the workbook's backup and the e-mail, against a local SMTP listener.
-Imports System.Configuration
 Imports netDumbster.smtp
 Imports ZenneTec
 
@@ -73,17 +72,18 @@ Public Class UnattendedTests
     <Fact>
     Public Sub BehindTheLicenceTheRunUsesParameter1RunsEachOptionInOrderSetsTheWorkbookBackAndBacksItUp()
         Using settings = ChangeSettings(), mail As New Mailbox()
-            UseWorkbook(New Sheet("Customers", "AccountRef"))
-            Dim configured As String = ConfigurationManager.AppSettings("Excel_File_Path")
+            Dim configured As String = Setting("Excel_File_Path")
             Dim night As String = Path.Combine(Folder, "Night.xlsx")
+            UseWorkbook(New Sheet("Customers", "AccountRef", "Name").Row("C131", "Night Owls Ltd"))
             File.Copy(WorkbookPath, night, True)
+            UseWorkbook(New Sheet("Customers", "AccountRef", "Name").Row("C132", "Day Larks Ltd"))
             If Directory.Exists(SafeCopies) Then Directory.Delete(SafeCopies, True)
             NewLog()
             Dim form As Form1 = StartForm()
             SetField(form, "SendEmails", True)
 
             Invoke(form, "UpdateExcelLocation", night)
-            Assert.Equal(night, ConfigurationManager.AppSettings("Excel_File_Path"))
+            Assert.Equal(night, Setting("Excel_File_Path"))
             form.ConnectToSage(999)
             For Each name As String In "suppliers,nightly,customers".Split(","c)
                 RunOption(form, name)
@@ -97,7 +97,9 @@ Public Class UnattendedTests
             Assert.True(text.IndexOf("Starting loading Suppliers") < text.IndexOf("Invalid upload type ""nightly"" specified"))
             Assert.True(text.IndexOf("Invalid upload type ""nightly"" specified") < text.IndexOf("Starting loading Customers"))
             Assert.Matches("\| FAIL \|.*Invalid upload type ""nightly""", text)
-            Assert.Equal(configured, ConfigurationManager.AppSettings("Excel_File_Path"))
+            Assert.Equal(configured, Setting("Excel_File_Path"))
+            Assert.Contains("| Customers | INFO | C131 |", text)
+            Assert.DoesNotContain("C132", text)
             Assert.Single(Directory.GetFiles(SafeCopies, "Night.xlsx_*.xlsx"))
             Assert.Contains("Excel File Backed up to safe copies", Body(mail.ReceivedEmail.Single()))
         End Using

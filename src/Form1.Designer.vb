@@ -12,6 +12,8 @@ Partial Class Form1
     Friend WithEvents DataGridView1 As System.Windows.Forms.DataGridView
     Friend WithEvents btnCompUpdate As System.Windows.Forms.Button
     Friend WithEvents TabPage5 As System.Windows.Forms.TabPage
+    Friend WithEvents PanelCompanies As System.Windows.Forms.Panel
+    Friend WithEvents PanelSettings As System.Windows.Forms.Panel
     Friend WithEvents Label6 As System.Windows.Forms.Label
     Friend WithEvents txtConfigSageInstallFolder As System.Windows.Forms.TextBox
     Friend WithEvents Label15 As System.Windows.Forms.Label
@@ -129,12 +131,14 @@ Partial Class Form1
         Me.Label5 = New System.Windows.Forms.Label()
         Me.btnUploadInterStkTrans = New System.Windows.Forms.Button()
         Me.TabPage3 = New System.Windows.Forms.TabPage()
+        Me.PanelCompanies = New System.Windows.Forms.Panel()
         Me.Label34 = New System.Windows.Forms.Label()
         Me.DataGridView1 = New System.Windows.Forms.DataGridView()
         Me.btnReadSageCompanies = New System.Windows.Forms.Button()
         Me.btnSelectComp = New System.Windows.Forms.Button()
         Me.btnCompUpdate = New System.Windows.Forms.Button()
         Me.TabPage5 = New System.Windows.Forms.TabPage()
+        Me.PanelSettings = New System.Windows.Forms.Panel()
         Me.Label16 = New System.Windows.Forms.Label()
         Me.GroupBox2 = New System.Windows.Forms.GroupBox()
         Me.Label6 = New System.Windows.Forms.Label()
@@ -213,8 +217,10 @@ Partial Class Form1
         Me.GroupBoxMultiNominal.SuspendLayout()
         Me.GroupBoxMultiProducts.SuspendLayout()
         Me.TabPage3.SuspendLayout()
+        Me.PanelCompanies.SuspendLayout()
         CType(Me.DataGridView1, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.TabPage5.SuspendLayout()
+        Me.PanelSettings.SuspendLayout()
         Me.GroupBox2.SuspendLayout()
         Me.GroupBox1.SuspendLayout()
         Me.TabPage6.SuspendLayout()
@@ -611,12 +617,18 @@ Partial Class Form1
         Me.btnUploadInterStkTrans.TabIndex = 1
         Me.btnUploadInterStkTrans.Text = "Upload Inter-company Stock Trans"
         Me.btnUploadInterStkTrans.Visible = False
-        'TabPage3: companies
-        Me.TabPage3.Controls.Add(Me.Label34)
-        Me.TabPage3.Controls.Add(Me.DataGridView1)
-        Me.TabPage3.Controls.Add(Me.btnReadSageCompanies)
-        Me.TabPage3.Controls.Add(Me.btnSelectComp)
-        Me.TabPage3.Controls.Add(Me.btnCompUpdate)
+        'TabPage3: companies. The page's controls stand in one panel that fills it, so that moving the focus between
+        'them stays inside the panel: Mono raises Enter on the container that holds both the old and the new focus,
+        'and the page's Enter reloads the grid.
+        Me.TabPage3.Controls.Add(Me.PanelCompanies)
+        Me.PanelCompanies.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.PanelCompanies.Name = "PanelCompanies"
+        Me.PanelCompanies.Size = New System.Drawing.Size(572, 632)
+        Me.PanelCompanies.Controls.Add(Me.Label34)
+        Me.PanelCompanies.Controls.Add(Me.DataGridView1)
+        Me.PanelCompanies.Controls.Add(Me.btnReadSageCompanies)
+        Me.PanelCompanies.Controls.Add(Me.btnSelectComp)
+        Me.PanelCompanies.Controls.Add(Me.btnCompUpdate)
         Me.TabPage3.Name = "TabPage3"
         Me.TabPage3.Size = New System.Drawing.Size(572, 632)
         Me.TabPage3.TabIndex = 2
@@ -650,11 +662,16 @@ Partial Class Form1
         Me.btnCompUpdate.Size = New System.Drawing.Size(180, 30)
         Me.btnCompUpdate.TabIndex = 4
         Me.btnCompUpdate.Text = "Save Company Changes"
-        'TabPage5: settings (app.config); labels 150 wide at x 8, boxes from x 160
-        Me.TabPage5.Controls.Add(Me.Label16)
-        Me.TabPage5.Controls.Add(Me.GroupBox2)
-        Me.TabPage5.Controls.Add(Me.GroupBox1)
-        Me.TabPage5.Controls.Add(Me.btnSaveConfig)
+        'TabPage5: settings (app.config); labels 150 wide at x 8, boxes from x 160. In one panel that fills the page,
+        'as on TabPage3, so that the page's Enter (which reloads the boxes) is not raised by focus moves inside it.
+        Me.TabPage5.Controls.Add(Me.PanelSettings)
+        Me.PanelSettings.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.PanelSettings.Name = "PanelSettings"
+        Me.PanelSettings.Size = New System.Drawing.Size(572, 632)
+        Me.PanelSettings.Controls.Add(Me.Label16)
+        Me.PanelSettings.Controls.Add(Me.GroupBox2)
+        Me.PanelSettings.Controls.Add(Me.GroupBox1)
+        Me.PanelSettings.Controls.Add(Me.btnSaveConfig)
         Me.TabPage5.Name = "TabPage5"
         Me.TabPage5.Size = New System.Drawing.Size(572, 632)
         Me.TabPage5.TabIndex = 3
@@ -1009,8 +1026,10 @@ Partial Class Form1
         Me.GroupBoxMultiNominal.ResumeLayout(False)
         Me.GroupBoxMultiProducts.ResumeLayout(False)
         Me.TabPage3.ResumeLayout(False)
+        Me.PanelCompanies.ResumeLayout(False)
         CType(Me.DataGridView1, System.ComponentModel.ISupportInitialize).EndInit()
         Me.TabPage5.ResumeLayout(False)
+        Me.PanelSettings.ResumeLayout(False)
         Me.GroupBox2.ResumeLayout(False)
         Me.GroupBox2.PerformLayout()
         Me.GroupBox1.ResumeLayout(False)

@@ -49,10 +49,15 @@ Public Class TabsTests
         Using ChangeSettings("Company", "0")
             Dim form As Form1 = StartForm()
             Invoke(form, "CompSetSageCompDefaults")
+            form.TabControl1.SelectedTab = form.TabPage3
 
+            form.DataGridView1.Focus()
             form.DataGridView1.CurrentCell = form.DataGridView1.Rows(1).Cells(0)
+            form.btnSelectComp.Focus()
             Invoke(form, "btnSelectComp_Click", form, EventArgs.Empty)
             Assert.Equal("1", Setting("Company"))
+            form.ConnectToSage(999)
+            Assert.Equal("You are connected to " & CompanyNames()(1) & " and are ready to use the system", form.txtMessage.Text)
 
             form.DataGridView1.Rows(0).Cells("nominal").Value = "4000"
             Invoke(form, "btnCompUpdate_Click", form, EventArgs.Empty)
@@ -70,10 +75,13 @@ Public Class TabsTests
             Assert.Equal(Setting("SMTP_Host"), form.txtConfigSMTPHost.Text)
             Assert.Equal(Setting("Excel_File_Path"), form.txtConfigExcelFilePath.Text)
 
+            form.TabControl1.SelectedTab = form.TabPage5
+            form.txtConfigSMTPPort.Focus()
             form.txtConfigSMTPPort.Text = "2526"
             form.txtConfigSageInstallFolder.Text = "1"
             form.chkSendEmails.Checked = True
             form.chkConfigSMTPUseSSL.Checked = True
+            form.btnSaveConfig.Focus()
             Invoke(form, "btnSaveConfig_Click", form, EventArgs.Empty)
 
             Assert.Equal("Configuration Settings Updated", form.txtMessage.Text)

@@ -208,8 +208,8 @@ Partial Public Class Form1
     End Sub
 
     'If Company tab is clicked then refresh the console data
-    Private Sub TabPage3_Enter(sender As Object, e As EventArgs) Handles TabPage3.Enter
-        Call CompGridGetData()
+    Private Sub TabPage3_Selected(sender As Object, e As EventArgs) Handles TabControl1.SelectedIndexChanged
+        If TabControl1.SelectedTab Is TabPage3 Then Call CompGridGetData()
     End Sub
 
     'If Settings tab is clicked then refresh the console data

@@ -1,4 +1,5 @@
 ' Issue 13: the login and the window's tabs: companies, settings, log, licence request.
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports ZenneTec
 
@@ -32,7 +33,9 @@ Public Class TabsTests
             Dim form As Form1 = StartForm()
 
             Invoke(form, "CompSetSageCompDefaults")
-            Invoke(form, "TabPage3_Enter", form, EventArgs.Empty)
+            form.Dispose()
+            form = StartForm()
+            form.TabControl1.SelectedTab = form.TabPage3
 
             Dim rows = XDocument.Load(CompanyFile).Root.Elements("company").ToList()
             Assert.Equal(CompanyNames(), rows.Select(Function(r) r.Element("name").Value))
@@ -59,9 +62,16 @@ Public Class TabsTests
             form.ConnectToSage(999)
             Assert.Equal("You are connected to " & CompanyNames()(1) & " and are ready to use the system", form.txtMessage.Text)
 
-            form.DataGridView1.Rows(0).Cells("nominal").Value = "4000"
+            ' Typed into a cell and ended with Enter, as a user does: the grid moves on and is not bound anew (issue 22).
+            form.DataGridView1.Focus()
+            form.DataGridView1.CurrentCell = form.DataGridView1.Rows(0).Cells("nominal")
+            form.DataGridView1.BeginEdit(True)
+            form.DataGridView1.EditingControl.Text = "4011"
+            GetType(Control).GetMethod("ProcessDialogKey", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form.DataGridView1.EditingControl, {Keys.Enter})
+            Assert.Equal(1, form.DataGridView1.CurrentCell.RowIndex)
+            form.btnCompUpdate.Focus()
             Invoke(form, "btnCompUpdate_Click", form, EventArgs.Empty)
-            Assert.Equal("4000", XDocument.Load(CompanyFile).Root.Elements("company").First().Element("nominal").Value)
+            Assert.Equal("4011", XDocument.Load(CompanyFile).Root.Elements("company").First().Element("nominal").Value)
             form.Dispose()
         End Using
     End Sub

@@ -131,8 +131,9 @@ Partial Public Class Form1
                             End Try
                             If DetailsErrorPurchaseInvoice Then
                                 ' This flag is True while every detail line so far has VATAmount,
-                                ' Value and TaxCode. It is never reset inside the loop, so one bad
-                                ' line skips that line, every later line, and the commit at 269.
+                                ' Value and TaxCode, and known nominal codes. It is never reset
+                                ' inside the loop, so one bad line skips every later line and the
+                                ' commit below.
                                 ErrorPurchaseInvoice = True
                                 While reader2.Read 'this will loop thrugh the lines
                                     If Strings.Left(Convert.ToString(reader2("ExtRef")), 30) Is DBNull.Value Then
@@ -223,8 +224,8 @@ Partial Public Class Form1
 
                                             ' Account, cost centre and department must all match,
                                             ' and the first match is taken. If none match, First
-                                            ' fails, the error is logged, and the Amount is still
-                                            ' set below.
+                                            ' fails, the error is logged, the Amount is still set
+                                            ' below, and the invoice is not committed.
                                             Dim nominalfilter As NominalCodes = NominalCodesFactory.Factory.CreateNew
                                             nominalfilter.Query.Filters.Add(New Filter("Reference", NominalCode))
                                             nominalfilter.Query.Filters.Add(New Filter("CostCentreCode", CC))
@@ -242,6 +243,7 @@ Partial Public Class Form1
                                                 Catch ex As System.Exception
 
                                                     WriteLog("Nominal information Is Not valid", "Yes", "PurchaseInvoices", "Error", PInumber, "")
+                                                    If nominalfilter.First Is Nothing Then ErrorPurchaseInvoice = False
 
                                                 End Try
                                                 ' A null Value cell cannot convert to Double. The
@@ -265,6 +267,7 @@ Partial Public Class Form1
 
                                                 Catch ex As System.Exception
                                                     WriteLog("Nominal information Is Not valid", "Yes", "PurchaseInvoices", "Error", PInumber, "")
+                                                    If nominalfilter.First Is Nothing Then ErrorPurchaseInvoice = False
 
                                                 End Try
                                                 NominalValue = reader1("Value")

@@ -209,7 +209,7 @@ Partial Public Class Form1
                                                 Dim NominalItemAnalysis As Sage.Accounting.TradeLedger.NominalAnalysisItem = PCCredit.NominalAnalysisItems(0)
                                                 Try
                                                     ' If no nominal matches, First throws. The error is
-                                                    ' logged and the line keeps no specification, and
+                                                    ' logged and the credit is not committed, and
                                                     ' Narrative keeps whatever it held from the previous
                                                     ' line.
                                                     NominalItemAnalysis.NominalSpecification = NewNominalQuery.First.NominalSpecification
@@ -217,6 +217,7 @@ Partial Public Class Form1
                                                     NominalItemAnalysis.Narrative = Narrative
                                                 Catch ex As Exception
                                                     WriteLog("Nominal information is not valid", "Yes", "PurchaseCredits", "ERROR", POReference, "")
+                                                    If NewNominalQuery.First Is Nothing Then ValidDetail = False
                                                 End Try
                                                 ' The amount is set outside the Try, so it is
                                                 ' applied even when the nominal lookup failed. A
@@ -235,6 +236,7 @@ Partial Public Class Form1
                                                     NominalItemAnalysis.Narrative = Strings.Left(Narrative, 60)
                                                 Catch ex As Exception
                                                     WriteLog("Nominal information is not valid", "Yes", "PurchaseCredits", "ERROR", POReference, "")
+                                                    If NewNominalQuery.First Is Nothing Then ValidDetail = False
                                                 End Try
                                                 PODetailValue = CDbl(PCNominalReader("Value"))
                                                 NominalItemAnalysis.Amount = PODetailValue

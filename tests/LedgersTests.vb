@@ -57,8 +57,8 @@ Public Class LedgersTests
         Assert.Contains("Purchase Invoice S001 LPI-1 committed", text)
         Assert.Contains("Purchase Invoice S002 LPI-2 committed", text)
         Assert.Contains("Nominal information Is Not valid", text)
-        Assert.Contains("Purchase Invoice S001 LPI-3 commit failed", text)
-        Assert.Contains("Finished loading Purchase Invoices To Sage With 1 errors.", text)
+        Assert.DoesNotContain("LPI-3 commit", text)
+        Assert.DoesNotContain("Finished loading Purchase Invoices To Sage With", text)
     End Sub
 
     <Fact>
@@ -68,7 +68,8 @@ Public Class LedgersTests
             .Row("S001", Day, Nothing, "LPC-1", "RET1", 25, 5, 1, "5000", Nothing, Nothing, "Returned widgets") _
             .Row("S002", Day, Nothing, "LPC-2", "RET2", 10, 0, 0, "5000", Nothing, Nothing, "Short delivery") _
             .Row("S002", Day, Nothing, "LPC-2", "RET2", 5, 0, 0, "7500", Nothing, Nothing, "Carriage") _
-            .Row("S999", Day, Nothing, "LPC-3", "RET3", 8, 1.6, 1, "5000", Nothing, Nothing, "Nobody"))
+            .Row("S999", Day, Nothing, "LPC-3", "RET3", 8, 1.6, 1, "5000", Nothing, Nothing, "Nobody") _
+            .Row("S001", Day, Nothing, "LPC-4", "RET4", 7, 1.4, 1, "9999", Nothing, Nothing, "Unknown"))
         Dim text As String = Run("purchasecredits")
 
         Dim credit As PurchaseCreditNoteInstrument = Posted(Of PurchaseCreditNoteInstrument)("LPC-2").Single()
@@ -76,9 +77,12 @@ Public Class LedgersTests
         Assert.Equal({15D, 0D, 0D}, {credit.NetValue, credit.TaxValue, credit.TaxAnalysisItems.First.TaxCode.Code})
         Assert.Equal(25D, Posted(Of PurchaseCreditNoteInstrument)("LPC-1").Single().NetValue)
         Assert.Empty(Posted(Of PurchaseCreditNoteInstrument)("LPC-3"))
+        Assert.Empty(Posted(Of PurchaseCreditNoteInstrument)("LPC-4"))
         Assert.Contains("Purchase Credit S001 LPC-1 committed", text)
         Assert.Contains("Purchase Credit S002 LPC-2 committed", text)
         Assert.Contains("Purchase Credit S999 LPC-3 commit failed", text)
+        Assert.Contains("Nominal information is not valid", text)
+        Assert.DoesNotContain("LPC-4 commit", text)
         Assert.Contains("Finished loading Purchase Credits To Sage with 1 errors.", text)
     End Sub
 

@@ -206,9 +206,9 @@ Partial Public Class Form1
                         '+++++++++++++++++++++++++++++++++++++++++++++++++
 
                         Dim ExcelDetailConn As New OleDbCommand
-                        ' Detail rows are selected by the header's InvRef. Every line for an order
-                        ' must carry the same InvRef as its header row.
-                        ExcelDetailConn = ExcelPODetailConnection(InvRef)
+                        ' Detail rows are selected by the header's InvRef and AccountRef. Every line
+                        ' for an order must carry the same InvRef and AccountRef as its header row.
+                        ExcelDetailConn = ExcelPODetailConnection(InvRef, ExcelHeadersrdr.Item("AccountRef"))
                         Dim ExcelDetailsrdr As OleDbDataReader
 
                         Try

@@ -252,7 +252,7 @@ Partial Public Class Form1
 
     End Function
 
-    Protected Function ExcelPODetailConnection(ByVal InvRef As String) As OleDbCommand
+    Protected Function ExcelPODetailConnection(ByVal InvRef As String, ByVal AccountRef As String) As OleDbCommand
 
         Dim filePath As String = Trim(ConfigurationManager.AppSettings("Excel_File_Path").ToString)
 
@@ -264,13 +264,16 @@ Partial Public Class Form1
             Dim xlsConnection = New OleDbConnection(xlsConnectionString)
             xlsConnection.Open()
 
-            ' The filter here is on InvRef alone, unlike the sales detail queries. Rows sharing an
-            ' InvRef under two AccountRefs are therefore all returned for each of their headers.
+            ' The filter is on InvRef and AccountRef, as in the sales detail queries, so rows sharing
+            ' an InvRef under two AccountRefs go to their own headers. AccountRef is bound to the ?.
             Dim sel As String = "SELECT * FROM [PurchaseOrders$]" &
             " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "'"
+            sel &= " and AccountRef = ?"
 
 
-            Return New OleDbCommand(sel, xlsConnection)
+            Dim xlsCommand As New OleDbCommand(sel, xlsConnection)
+            xlsCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            Return xlsCommand
 
         ElseIf extension = ".XLSX" Then
             Dim xlsxConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & filePath &
@@ -280,8 +283,11 @@ Partial Public Class Form1
 
             Dim sel As String = "SELECT * FROM [PurchaseOrders$]" &
             " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "'"
+            sel &= " and AccountRef = ?"
 
-            Return New OleDbCommand(sel, xlsxConnection)
+            Dim xlsxCommand As New OleDbCommand(sel, xlsxConnection)
+            xlsxCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            Return xlsxCommand
 
         Else
             WriteLog("This File Version is not Supported : " & filePath & "", "Yes", "SalesOrders", "ERROR", "", "")

@@ -255,21 +255,21 @@ Partial Public Class Form1
                                         '-----------------------------------------------------
                                         'Get Item details
                                         '-----------------------------------------------------
-                                        If Trim(ExcelDetailsrdr.Item("Product")) Is DBNull.Value Or Trim(ExcelDetailsrdr.Item("Product")) = "" Then
+                                        If ExcelDetailsrdr.Item("Product") Is DBNull.Value OrElse Trim(ExcelDetailsrdr.Item("Product")) = "" Then
                                             PostHeader = False
                                             Error_Message &= "Invalid or missing Product code "
                                         Else
                                             ItemCode = Trim(ExcelDetailsrdr.Item("Product"))
                                         End If
 
-                                        If Trim(ExcelDetailsrdr.Item("WH")) Is DBNull.Value Or Trim(ExcelDetailsrdr.Item("WH")) = "" Then
+                                        If ExcelDetailsrdr.Item("WH") Is DBNull.Value OrElse Trim(ExcelDetailsrdr.Item("WH")) = "" Then
                                             PostHeader = False
                                             Error_Message &= "Invalid or missing WH code "
                                         Else
                                             WHCode = Trim(ExcelDetailsrdr.Item("WH"))
                                         End If
 
-                                        If Trim(ExcelDetailsrdr.Item("Qty")) Is Nothing Or Trim(ExcelDetailsrdr.Item("Qty")) = "" Then
+                                        If ExcelDetailsrdr.Item("Qty") Is DBNull.Value OrElse Trim(ExcelDetailsrdr.Item("Qty")) = "" Then
                                             PostHeader = False
                                             Error_Message &= "Invalid or missing Qty "
                                         Else
@@ -287,9 +287,11 @@ Partial Public Class Form1
 
                                         ' Price parsing is tried twice. The first attempt also
                                         ' compares the cell with "", and that comparison can throw
-                                        ' for a numeric cell. The retry checks only for DBNull. If
-                                        ' both attempts throw, the error is swallowed and
-                                        ' UnitSellPrice stays 0.
+                                        ' for a numeric cell. The retry checks only for DBNull. An
+                                        ' empty cell can still reach the inner catch and keeps the
+                                        ' best supplier price. If both attempts throw for a cell
+                                        ' with a value, the price is invalid and the order is
+                                        ' cancelled.
                                         Try
 
                                             If ExcelDetailsrdr.Item("UnitPrice") Is DBNull.Value Or ExcelDetailsrdr.Item("UnitPrice") = "" Then
@@ -308,7 +310,10 @@ Partial Public Class Form1
                                                     UnitSellPrice = Trim(CDec(ExcelDetailsrdr.Item("UnitPrice")))
                                                 End If
                                             Catch ex2 As Exception
-
+                                                If Not ExcelDetailsrdr.Item("UnitPrice") Is DBNull.Value Then
+                                                    PostHeader = False
+                                                    Error_Message &= "Invalid UnitPrice "
+                                                End If
                                             End Try
                                         End Try
 
@@ -321,7 +326,7 @@ Partial Public Class Form1
                                         '-----------------------------------------------------
                                         'Get Tax Code
                                         '-----------------------------------------------------
-                                        If Trim(ExcelDetailsrdr.Item("TaxCode")) Is Nothing Or Trim(ExcelDetailsrdr.Item("TaxCode")) = "" Then
+                                        If ExcelDetailsrdr.Item("TaxCode") Is DBNull.Value OrElse Trim(ExcelDetailsrdr.Item("TaxCode")) = "" Then
                                             PostHeader = False
                                             Error_Message &= "Invalid or missing Tax Code "
                                         Else
@@ -412,7 +417,7 @@ Partial Public Class Form1
                                         ' Find stock code for this item/warehouse
                                         '-----------------------------------------------------
 
-                                        Dim CurrentStockItem As StockItem
+                                        Dim CurrentStockItem As StockItem = Nothing
 
                                         Try
                                             ' A lookup that throws is recorded here. A lookup that
@@ -484,8 +489,7 @@ Partial Public Class Form1
 
                                                 ' A price of 0 is never written, so the line keeps
                                                 ' the price it already has. This covers a missing
-                                                ' price, a price that failed to parse, and a price
-                                                ' of 0 given in the sheet.
+                                                ' price and a price of 0 given in the sheet.
                                                 If UnitSellPrice <> 0 Then ol.UnitBuyingPrice = UnitSellPrice
 
                                                 ' DiscountAmount is applied per unit. A missing cell

@@ -673,11 +673,6 @@ Partial Public Class Form1
 
                                     End While    ' Lines
 
-                                    ' The detail reader is closed here only when every line has
-                                    ' been handled without an exception.
-                                    ExcelDetailsrdr.Close()
-                                    ExcelDetailConn.Dispose()
-
                                 Catch ex As SageAccountingException
 
                                     WriteLog("Purchase Order " & InvRef & " posting failed - DocNo " & order.DocumentNo.ToString & " " & ex.Message.ToString, "Yes", "PurchaseOrders", "FAIL", InvRef, order.DocumentNo.ToString)
@@ -704,6 +699,11 @@ Partial Public Class Form1
                             WriteLog("Purchase Order " & POPOrderNo & " No rows found To load", "Yes", "PurchaseOrders", "FAIL", InvRef, order.DocumentNo.ToString)
 
                         End If
+
+                        ' The detail reader is closed whether it had rows or not, and also after an
+                        ' exception in the lines.
+                        If DetailDataOK Then ExcelDetailsrdr.Close()
+                        ExcelDetailConn.Dispose()
 
 
                         ' The order is confirmed before it is posted. If either step throws, the
@@ -743,13 +743,12 @@ Partial Public Class Form1
 
                 End While
 
-                ' These are reached only when header rows existed and the loop finished without an
-                ' exception.
-                ExcelHeadersrdr.Close()
-                ExcelHeadersrdr = Nothing
-                ExcelHeaderConn.Dispose()
-
             End If
+
+            ' These are reached only when the loop finished without an exception.
+            ExcelHeadersrdr.Close()
+            ExcelHeadersrdr = Nothing
+            ExcelHeaderConn.Dispose()
 
         Catch ex As SageAccountingException
 

@@ -350,10 +350,10 @@ Partial Public Class Form1
                     End If
                 End While
 
-                reader.Close()
-                reader.Dispose()
-                cmd.Dispose()
             End If
+            reader.Close()
+            reader.Dispose()
+            cmd.Dispose()
             ' Only commit failures are counted here. Lines skipped for missing fields are logged
             ' but not included in this figure.
             If ErrorLoadingPurchaseInvoiceBatch > 0 Then

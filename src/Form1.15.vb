@@ -296,10 +296,10 @@ Partial Public Class Form1
                         TotalRecords = TotalRecords + 1
                     End If
                 Loop
-                PCHeaderReader.Close()
-                PCHeaderReader = Nothing
-                PCHeader.Dispose()
             End If
+            PCHeaderReader.Close()
+            PCHeaderReader = Nothing
+            PCHeader.Dispose()
             If ErrorTotal > 0 Then
                 WriteLog("Finished loading Purchase Credits To Sage with " & ErrorTotal.ToString & " errors.", "Yes", "PurchaseCredits", "ERROR", "", "")
                 txtMessage.Text = "Finished loading Purchase Credits To Sage with " & ErrorTotal.ToString & " errors. Check log file."
@@ -479,7 +479,6 @@ Partial Public Class Form1
                                     End If
                                 Loop
                                 BOMDetailReader.Close()
-                                BOMDetail.Dispose()
                                 If ValidBOM = True Then
                                     Try
                                         ' Components are sequenced before the BOM is updated, so
@@ -505,6 +504,7 @@ Partial Public Class Form1
                                     End Try
                                 End If
                             End If
+                            BOMDetail.Dispose()
                         End If
                         ProgressTotal = ProgressTotal + 1
                         If ProgressTotal = 10 Then

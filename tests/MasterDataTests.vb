@@ -191,7 +191,8 @@ Public Class MasterDataTests
             .Row("BOM1", "Widget kit", "C100", 4, "ASSEMBLY") _
             .Row("BOM2", "Gadget kit", "C100", 2, Nothing) _
             .Row("BOM1", "Widget kit", "C200", 4, "PAINT") _
-            .Row("BOM3", "Broken kit", "NOSUCH", 1, Nothing))
+            .Row("BOM3", "Broken kit", "NOSUCH", 1, Nothing) _
+            .Row("BOM4", Nothing, "C100", 1, Nothing))
         Dim form = Connect()
         Invoke(form, "btnUploadBOMs_Click", form, EventArgs.Empty)
 
@@ -201,6 +202,8 @@ Public Class MasterDataTests
         Assert.Equal("Gadget kit", Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories.BomRecordFactory.Factory.Fetch("BOM2").Description)
         Assert.Null(Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories.BomRecordFactory.Factory.Fetch("BOM3"))
         Assert.Null(Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories.BomRecordFactory.Factory.Fetch("BOM0"))
+        Assert.Null(Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories.BomRecordFactory.Factory.Fetch("BOM4"))
+        Assert.Contains("Error loading BOMs To Sage - missing Description", Log())
         Assert.Contains("Error loading BOMs To Sage - missing CompCode", Log())
         Assert.Contains("Stock Item NOSUCH for BOM record BOM3 is not a valid Component Code", Log())
         Assert.Contains("Finished loading BOMs To Sage with 1 errors.", Log())

@@ -120,6 +120,9 @@ Partial Public Class Form1
                                 ' for the commit check below.
                                 ValidTrans = True
                                 While GetSInvDetailsReader.Read 'read the data from Excel file details- now should be only 1 row as 1 invoice to 1 excel SINV / multiple rows for 1 SINV is supported
+                                    ' The detail, tax and nominal queries match InvRef and AccountRef
+                                    ' only: rows of another Date belong to that date's own header.
+                                    If Not GetSInvDetailsReader.Item("Date").Equals(GetSInvHeaderReader.Item("Date")) Then Continue While
 
                                     ' trim the line ref to fit the details table for line ref, line ref can be numeric now.
                                     If Microsoft.VisualBasic.Strings.Left(Convert.ToString(GetSInvDetailsReader.Item("ExtRef")), 30) Is DBNull.Value Then
@@ -186,6 +189,7 @@ Partial Public Class Form1
 
                                         Dim l As Integer = 1
                                         While GetSInvTaxCodesReader.Read
+                                            If Not GetSInvTaxCodesReader.Item("Date").Equals(GetSInvHeaderReader.Item("Date")) Then Continue While
                                             ' A TaxCode that is not numeric after trimming makes
                                             ' CInt throw here, outside the per-row Try. It ends
                                             ' the whole run through the outer Catch, not just this
@@ -238,6 +242,7 @@ Partial Public Class Form1
 
                                         nLine = 1
                                         While GetSInvNomCodesReader.Read
+                                            If Not GetSInvNomCodesReader.Item("Date").Equals(GetSInvHeaderReader.Item("Date")) Then Continue While
                                             ' create the sales order nom codes
 
                                             If GetSInvNomCodesReader.Item("NomCode") Is DBNull.Value Then

@@ -161,6 +161,9 @@ Partial Public Class Form1
                                 ErrFlag = True
 
                                 While SCDetailReader.Read()
+                                    ' The detail, tax and nominal queries match InvRef and AccountRef
+                                    ' only: rows of another Date belong to that date's own header.
+                                    If Not SCDetailReader("Date").Equals(SCHeaderReader("Date")) Then Continue While
 
                                     If Microsoft.VisualBasic.Left(Convert.ToString(SCDetailReader("ExtRef")), 30) Is DBNull.Value Then
                                         SIH_ExternalRef = ""
@@ -236,6 +239,7 @@ Partial Public Class Form1
                                         TaxLineCount = 1
 
                                         While SCTaxCodeReader.Read()
+                                            If Not SCTaxCodeReader("Date").Equals(SCHeaderReader("Date")) Then Continue While
                                             ' The TaxCode cell is trimmed and converted with CInt
                                             ' outside the inner Try. A non-numeric code throws to
                                             ' the outer handler and ends the whole run.
@@ -303,6 +307,7 @@ Partial Public Class Form1
                                         LineRecordCount = 1
 
                                         While SCNominalReader.Read()
+                                            If Not SCNominalReader("Date").Equals(SCHeaderReader("Date")) Then Continue While
 
 
                                             If SCNominalReader("NomCode") Is DBNull.Value Then

@@ -125,7 +125,9 @@ Public Class LedgersTests
             .Row("C001", Day, Day.AddDays(30), "LSI-1", "PO-9", 100, 20, 1, "4000", Nothing, Nothing, "Widgets") _
             .Row("C001", Day, Day.AddDays(30), "LSI-1", "PO-9", 50, 0, 0, "4100", Nothing, Nothing, "Fitting") _
             .Row("C002", Day, Nothing, "LSI-2", "PO-10", 80, 16, 1, "4000", "NTH", "SAL", "Gadgets") _
-            .Row("C999", Day, Nothing, "LSI-3", "PO-11", 10, 2, 1, "4000", Nothing, Nothing, "Nobody"))
+            .Row("C999", Day, Nothing, "LSI-3", "PO-11", 10, 2, 1, "4000", Nothing, Nothing, "Nobody") _
+            .Row("C002", Day, Nothing, "LSI-4", "PO-12", 30, 6, 1, "4000", Nothing, Nothing, "Spares") _
+            .Row("C002", Day.AddDays(1), Nothing, "LSI-4", "PO-12", 20, 0, 0, "4100", Nothing, Nothing, "Labour"))
         Dim text As String = Run("salesinvoices")
 
         Dim invoice As SalesInvoiceInstrument = Posted(Of SalesInvoiceInstrument)("LSI-1").Single()
@@ -135,6 +137,8 @@ Public Class LedgersTests
         Assert.Equal({"0:50:0", "1:100:20"}, invoice.TaxAnalysisItems.Select(Function(t) t.TaxCode.Code & ":" & t.Goods & ":" & t.TaxAmount).OrderBy(Function(t) t))
         Assert.Equal("4000/NTH/SAL", Posted(Of SalesInvoiceInstrument)("LSI-2").Single().NominalAnalysisItems(0).NominalSpecification.ToString())
         Assert.Empty(Posted(Of SalesInvoiceInstrument)("LSI-3"))
+        ' One reference on two dates is two documents, each with its own lines only.
+        Assert.Equal({"2:30:6:1:1", "3:20:0:1:1"}, Posted(Of SalesInvoiceInstrument)("LSI-4").Select(Function(i) i.InstrumentDate.Day & ":" & i.NetValue & ":" & i.TaxValue & ":" & i.TaxAnalysisItems.Count & ":" & i.NominalAnalysisItems.Count).OrderBy(Function(t) t))
         Assert.Contains("Sales Invoice C001 LSI-1 committed", text)
         Assert.Contains("Sales Invoice C002 LSI-2 committed", text)
         Assert.Contains("Sales Invoice C999 LSI-3 commit failed", text)
@@ -147,7 +151,9 @@ Public Class LedgersTests
         UseWorkbook(DocumentSheet("SalesCredits") _
             .Row("C001", Day, Nothing, "LSC-1", "RMA1", 40, 8, 1, "4000", Nothing, Nothing, "Damaged") _
             .Row("C002", Day, Nothing, "LSC-2", "RMA2", 12, 0, 0, "4100", Nothing, Nothing, "Goodwill") _
-            .Row("C001", Day, Nothing, "LSC-3", "RMA3", 9, 1.8, 7, "4000", Nothing, Nothing, "Bad tax"))
+            .Row("C001", Day, Nothing, "LSC-3", "RMA3", 9, 1.8, 7, "4000", Nothing, Nothing, "Bad tax") _
+            .Row("C002", Day, Nothing, "LSC-4", "RMA4", 15, 3, 1, "4000", Nothing, Nothing, "Short") _
+            .Row("C002", Day.AddDays(1), Nothing, "LSC-4", "RMA4", 5, 0, 0, "4100", Nothing, Nothing, "Late"))
         Dim text As String = Run("salescredits")
 
         Dim credit As SalesCreditNoteInstrument = Posted(Of SalesCreditNoteInstrument)("LSC-1").Single()
@@ -155,6 +161,8 @@ Public Class LedgersTests
         Assert.Equal({40D, 8D, 1D, 40D}, {credit.NetValue, credit.TaxValue, credit.TaxAnalysisItems.First.TaxCode.Code, credit.NominalAnalysisItems(0).Amount})
         Assert.Equal("C002", Posted(Of SalesCreditNoteInstrument)("LSC-2").Single().Customer.Reference)
         Assert.Empty(Posted(Of SalesCreditNoteInstrument)("LSC-3"))
+        ' One reference on two dates is two documents, each with its own lines only.
+        Assert.Equal({"2:15:3:1:1", "3:5:0:1:1"}, Posted(Of SalesCreditNoteInstrument)("LSC-4").Select(Function(c) c.InstrumentDate.Day & ":" & c.NetValue & ":" & c.TaxValue & ":" & c.TaxAnalysisItems.Count & ":" & c.NominalAnalysisItems.Count).OrderBy(Function(t) t))
         Assert.Contains("Sales Credit C001 LSC-1 committed", text)
         Assert.Contains("Sales Credit C002 LSC-2 committed", text)
         Assert.Contains("Sales Credit C001 LSC-3 commit failed", text)

@@ -83,10 +83,15 @@ Partial Public Class Form1
                         datein = rdr.Item("Date")
                     End If
 
-                    ' Value is read before the row is checked. A blank Value cell cannot convert
-                    ' to Double, so it ends the whole run through the outer Catch, even on a row
-                    ' that would have been skipped.
-                    value = rdr.Item("Value")
+                    ' A blank or non-numeric Value cell fails this row only: it is logged and
+                    ' counted as an error, and the run goes on with the next row.
+                    If IsNumeric(rdr.Item("Value")) Then
+                        value = rdr.Item("Value")
+                    ElseIf blnData = True Then
+                        WriteLog("Sales Receipt " & rdr.Item("AccountRef") & " " & reference & " save failed - Value is not a number", "Yes", "SalesReceipts", "ERROR", reference, "")
+                        erroredRecords = erroredRecords + 1
+                        blnData = False
+                    End If
 
                     If blnData = True Then
                         customerAccount = rdr.Item("AccountRef")
@@ -318,9 +323,14 @@ Partial Public Class Form1
                         datein = rdr.Item("Date")
                     End If
 
-                    ' As with receipts, a blank Value cell ends the whole run through the outer
-                    ' Catch.
-                    value = rdr.Item("Value")
+                    ' As with receipts, a blank or non-numeric Value cell fails this row only.
+                    If IsNumeric(rdr.Item("Value")) Then
+                        value = rdr.Item("Value")
+                    ElseIf blnData = True Then
+                        WriteLog("Sales Payment " & rdr.Item("AccountRef") & " " & reference & " save failed - Value is not a number", "Yes", "SalesPayments", "ERROR", reference, "")
+                        erroredRecords = erroredRecords + 1
+                        blnData = False
+                    End If
 
                     If blnData = True Then
                         customerAccount = rdr.Item("AccountRef")

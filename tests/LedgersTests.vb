@@ -179,6 +179,7 @@ Public Class LedgersTests
         UseWorkbook(DocumentSheet("SalesInvoices").Row("C001", Day, Nothing, "LSRINV0001", "", 100, 20, 1, "4000", Nothing, Nothing, "Widgets"),
                     BankSheet("SalesReceipts") _
                         .Row("C001", Day, "LSR-1", "CHQ 1001", 120, "Current Account", "LSRINV0001") _
+                        .Row("C001", Day, "LSR-5", "CHQ 1004", Nothing, "Current Account", Nothing) _
                         .Row("C002", Nothing, "LSR-2", "BACS", 50, "Deposit Account", Nothing) _
                         .Row("C001", Day, "LSR-3", "CHQ 1002", 10, "Current Account", "LSRINV0001") _
                         .Row("C002", Day, "LSR-4", "CHQ 1003", 70, "No Such Bank", Nothing))
@@ -192,11 +193,13 @@ Public Class LedgersTests
         Assert.Equal({"Deposit Account", Date.Today.ToString("d")}, {unallocated.Bank.Name, unallocated.InstrumentDate.ToString("d")})
         Assert.Equal(0D, Posted(Of SalesBankReceiptInstrument)("LSR-3").Single().AllocatedValue)
         Assert.Empty(Posted(Of SalesBankReceiptInstrument)("LSR-4"))
+        Assert.Empty(Posted(Of SalesBankReceiptInstrument)("LSR-5"))
         Assert.Contains("Sales Receipt C001 LSR-1 Allocation committed for invoice LSRINV0001", text)
         Assert.Contains("Sales Receipt C002 LSR-2 no Invoice provided", text)
         Assert.Contains("Sales Receipt C001 LSR-3 Allocation failed for invoice LSRINV0001", text)
         Assert.Contains("Sales Receipt C002 LSR-4 save failed", text)
-        Assert.Contains("Finished loading Sales Receipts To Sage with 1 errors.", text)
+        Assert.Contains("Sales Receipt C001 LSR-5 save failed", text)
+        Assert.Contains("Finished loading Sales Receipts To Sage with 2 errors.", text)
     End Sub
 
     <Fact>
@@ -205,6 +208,7 @@ Public Class LedgersTests
         UseWorkbook(DocumentSheet("SalesCredits").Row("C001", Day, Nothing, "LSPCRN0001", "", 25, 5, 1, "4000", Nothing, Nothing, "Refunded"),
                     BankSheet("SalesPayments") _
             .Row("C001", Day, "LSP-1", "Refund", 30, "Current Account", "LSPCRN0001") _
+            .Row("C002", Day, "LSP-4", "Refund", Nothing, "Deposit Account", Nothing) _
             .Row("C002", Day, "LSP-2", "Refund", 45.5, "Deposit Account", Nothing) _
             .Row("C999", Day, "LSP-3", "Refund", 5, "Current Account", Nothing))
         Dim text As String = Run("salescredits", "salespayments")
@@ -219,7 +223,9 @@ Public Class LedgersTests
         Assert.Contains("Sales Payment C001 LSP-1 saved", text)
         Assert.Contains("Sales Payment C002 LSP-2 saved", text)
         Assert.Contains("Sales Payment C999 LSP-3 save failed", text)
-        Assert.Contains("Finished loading Sales Payments To Sage with 1 errors.", text)
+        Assert.Contains("Sales Payment C002 LSP-4 save failed", text)
+        Assert.Empty(Posted(Of SalesBankPaymentInstrument)("LSP-4"))
+        Assert.Contains("Finished loading Sales Payments To Sage with 2 errors.", text)
     End Sub
 
     <Fact>

@@ -304,7 +304,7 @@ Partial Public Class Form1
                                                     NextNomAnalysis = newOrder.NominalAnalysisItems.AddNew
                                                     NextNomAnalysis.NominalSpecification = NomAnalysisFilter.First.NominalSpecification
                                                     TaxCodeDetails = "SI / " & cust.Reference & " " & Trim(GetSInvNomCodesReader.Item("Details"))
-                                                    NextNomAnalysis.Narrative = TaxCodeDetails
+                                                    NextNomAnalysis.Narrative = Microsoft.VisualBasic.Strings.Left(TaxCodeDetails, 60)
                                                     NomValue = CDbl(GetSInvNomCodesReader.Item("Value"))
                                                     NextNomAnalysis.Amount = CDec(NomValue)
                                                     WriteLog("Batch added " & TaxCodeDetails, "No", "SalesInvoices", "INFO", SInvRef, "")

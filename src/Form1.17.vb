@@ -366,7 +366,7 @@ Partial Public Class Form1
 
                                                     nominalAnalysisItem.NominalSpecification = SCNominalCodeSearch.First.NominalSpecification
                                                     BatchRef = "SC / " & TheCustomer.Reference & " " & Trim(SCNominalReader("Details"))
-                                                    nominalAnalysisItem.Narrative = BatchRef
+                                                    nominalAnalysisItem.Narrative = Microsoft.VisualBasic.Left(BatchRef, 60)
 
                                                     Dim NominalValue As Double = SCNominalReader("Value")
                                                     nominalAnalysisItem.Amount = NominalValue

@@ -129,7 +129,9 @@ Public Class LedgersTests
             .Row("C001", Day, Day.AddDays(30), "LSI-1", "PO-9", 100, 20, 1, "4000", Nothing, Nothing, "Widgets") _
             .Row("C001", Day, Day.AddDays(30), "LSI-1", "PO-9", 50, 0, 0, "4100", Nothing, Nothing, "Fitting") _
             .Row("C002", Day, Nothing, "LSI-2", "PO-10", 80, 16, 1, "4000", "NTH", "SAL", "Gadgets") _
-            .Row("C999", Day, Nothing, "LSI-3", "PO-11", 10, 2, 1, "4000", Nothing, Nothing, "Nobody"))
+            .Row("C999", Day, Nothing, "LSI-3", "PO-11", 10, 2, 1, "4000", Nothing, Nothing, "Nobody") _
+            .Row("C002", Day, Nothing, "LSI-4", "PO-12", 30, 6, 1, "4000", Nothing, Nothing, "Spares") _
+            .Row("C002", Day.AddDays(1), Nothing, "LSI-4", "PO-12", 20, 0, 0, "4100", Nothing, Nothing, "Labour"))
         Dim text As String = Run("salesinvoices")
 
         Dim invoice As SalesInvoiceInstrument = Posted(Of SalesInvoiceInstrument)("LSI-1").Single()
@@ -139,6 +141,8 @@ Public Class LedgersTests
         Assert.Equal({"0:50:0", "1:100:20"}, invoice.TaxAnalysisItems.Select(Function(t) t.TaxCode.Code & ":" & t.Goods & ":" & t.TaxAmount).OrderBy(Function(t) t))
         Assert.Equal("4000/NTH/SAL", Posted(Of SalesInvoiceInstrument)("LSI-2").Single().NominalAnalysisItems(0).NominalSpecification.ToString())
         Assert.Empty(Posted(Of SalesInvoiceInstrument)("LSI-3"))
+        ' One reference on two dates is two documents, each with its own lines only.
+        Assert.Equal({"2:30:6:1:1", "3:20:0:1:1"}, Posted(Of SalesInvoiceInstrument)("LSI-4").Select(Function(i) i.InstrumentDate.Day & ":" & i.NetValue & ":" & i.TaxValue & ":" & i.TaxAnalysisItems.Count & ":" & i.NominalAnalysisItems.Count).OrderBy(Function(t) t))
         Assert.Contains("Sales Invoice C001 LSI-1 committed", text)
         Assert.Contains("Sales Invoice C002 LSI-2 committed", text)
         Assert.Contains("Sales Invoice C999 LSI-3 commit failed", text)
@@ -151,7 +155,9 @@ Public Class LedgersTests
         UseWorkbook(DocumentSheet("SalesCredits") _
             .Row("C001", Day, Nothing, "LSC-1", "RMA1", 40, 8, 1, "4000", Nothing, Nothing, "Damaged") _
             .Row("C002", Day, Nothing, "LSC-2", "RMA2", 12, 0, 0, "4100", Nothing, Nothing, "Goodwill") _
-            .Row("C001", Day, Nothing, "LSC-3", "RMA3", 9, 1.8, 7, "4000", Nothing, Nothing, "Bad tax"))
+            .Row("C001", Day, Nothing, "LSC-3", "RMA3", 9, 1.8, 7, "4000", Nothing, Nothing, "Bad tax") _
+            .Row("C002", Day, Nothing, "LSC-4", "RMA4", 15, 3, 1, "4000", Nothing, Nothing, "Short") _
+            .Row("C002", Day.AddDays(1), Nothing, "LSC-4", "RMA4", 5, 0, 0, "4100", Nothing, Nothing, "Late"))
         Dim text As String = Run("salescredits")
 
         Dim credit As SalesCreditNoteInstrument = Posted(Of SalesCreditNoteInstrument)("LSC-1").Single()
@@ -159,6 +165,8 @@ Public Class LedgersTests
         Assert.Equal({40D, 8D, 1D, 40D}, {credit.NetValue, credit.TaxValue, credit.TaxAnalysisItems.First.TaxCode.Code, credit.NominalAnalysisItems(0).Amount})
         Assert.Equal("C002", Posted(Of SalesCreditNoteInstrument)("LSC-2").Single().Customer.Reference)
         Assert.Empty(Posted(Of SalesCreditNoteInstrument)("LSC-3"))
+        ' One reference on two dates is two documents, each with its own lines only.
+        Assert.Equal({"2:15:3:1:1", "3:5:0:1:1"}, Posted(Of SalesCreditNoteInstrument)("LSC-4").Select(Function(c) c.InstrumentDate.Day & ":" & c.NetValue & ":" & c.TaxValue & ":" & c.TaxAnalysisItems.Count & ":" & c.NominalAnalysisItems.Count).OrderBy(Function(t) t))
         Assert.Contains("Sales Credit C001 LSC-1 committed", text)
         Assert.Contains("Sales Credit C002 LSC-2 committed", text)
         Assert.Contains("Sales Credit C001 LSC-3 commit failed", text)
@@ -175,6 +183,7 @@ Public Class LedgersTests
         UseWorkbook(DocumentSheet("SalesInvoices").Row("C001", Day, Nothing, "LSRINV0001", "", 100, 20, 1, "4000", Nothing, Nothing, "Widgets"),
                     BankSheet("SalesReceipts") _
                         .Row("C001", Day, "LSR-1", "CHQ 1001", 120, "Current Account", "LSRINV0001") _
+                        .Row("C001", Day, "LSR-5", "CHQ 1004", Nothing, "Current Account", Nothing) _
                         .Row("C002", Nothing, "LSR-2", "BACS", 50, "Deposit Account", Nothing) _
                         .Row("C001", Day, "LSR-3", "CHQ 1002", 10, "Current Account", "LSRINV0001") _
                         .Row("C002", Day, "LSR-4", "CHQ 1003", 70, "No Such Bank", Nothing))
@@ -188,11 +197,13 @@ Public Class LedgersTests
         Assert.Equal({"Deposit Account", Date.Today.ToString("d")}, {unallocated.Bank.Name, unallocated.InstrumentDate.ToString("d")})
         Assert.Equal(0D, Posted(Of SalesBankReceiptInstrument)("LSR-3").Single().AllocatedValue)
         Assert.Empty(Posted(Of SalesBankReceiptInstrument)("LSR-4"))
+        Assert.Empty(Posted(Of SalesBankReceiptInstrument)("LSR-5"))
         Assert.Contains("Sales Receipt C001 LSR-1 Allocation committed for invoice LSRINV0001", text)
         Assert.Contains("Sales Receipt C002 LSR-2 no Invoice provided", text)
         Assert.Contains("Sales Receipt C001 LSR-3 Allocation failed for invoice LSRINV0001", text)
         Assert.Contains("Sales Receipt C002 LSR-4 save failed", text)
-        Assert.Contains("Finished loading Sales Receipts To Sage with 1 errors.", text)
+        Assert.Contains("Sales Receipt C001 LSR-5 save failed", text)
+        Assert.Contains("Finished loading Sales Receipts To Sage with 2 errors.", text)
     End Sub
 
     <Fact>
@@ -201,6 +212,7 @@ Public Class LedgersTests
         UseWorkbook(DocumentSheet("SalesCredits").Row("C001", Day, Nothing, "LSPCRN0001", "", 25, 5, 1, "4000", Nothing, Nothing, "Refunded"),
                     BankSheet("SalesPayments") _
             .Row("C001", Day, "LSP-1", "Refund", 30, "Current Account", "LSPCRN0001") _
+            .Row("C002", Day, "LSP-4", "Refund", Nothing, "Deposit Account", Nothing) _
             .Row("C002", Day, "LSP-2", "Refund", 45.5, "Deposit Account", Nothing) _
             .Row("C999", Day, "LSP-3", "Refund", 5, "Current Account", Nothing))
         Dim text As String = Run("salescredits", "salespayments")
@@ -215,7 +227,9 @@ Public Class LedgersTests
         Assert.Contains("Sales Payment C001 LSP-1 saved", text)
         Assert.Contains("Sales Payment C002 LSP-2 saved", text)
         Assert.Contains("Sales Payment C999 LSP-3 save failed", text)
-        Assert.Contains("Finished loading Sales Payments To Sage with 1 errors.", text)
+        Assert.Contains("Sales Payment C002 LSP-4 save failed", text)
+        Assert.Empty(Posted(Of SalesBankPaymentInstrument)("LSP-4"))
+        Assert.Contains("Finished loading Sales Payments To Sage with 2 errors.", text)
     End Sub
 
     <Fact>

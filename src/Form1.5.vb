@@ -233,8 +233,8 @@ Partial Public Class Form1
                         End Try
                     End If
 
-                    ' Rows missing InvRef, AccountRef or Date are skipped without a log entry
-                    ' and without counting an error.
+                    ' Rows missing InvRef, AccountRef or Date are skipped, logged and counted
+                    ' as an error.
                     If blnHasData Then
                         If intLineCount < LoadLimit Then
                             '------- should only be done on new transaction ??
@@ -352,15 +352,17 @@ Partial Public Class Form1
 
 
                                 Try
-                                    ' If the detail rows cannot be read, the header stays
-                                    ' saved and gets no lines, no delivery address and no
-                                    ' Confirm or Post. intError is not increased for this.
+                                    ' If the detail rows cannot be read, the saved header is
+                                    ' cancelled and counted as an error, and gets no lines, no
+                                    ' delivery address and no Confirm or Post.
                                     OleReader = OleCmd1.ExecuteReader
                                     blnLinesOK = True
                                 Catch ex As Exception
                                     blnLinesOK = False
                                     WriteLog("Sales Order " & strInvRef & " Error getting data from Excel - numeric format ", "Yes", "SalesOrders", "Error", strInvRef, "")
                                     txtMessage.Text = "Sales Order " & strInvRef & " Error getting data from Excel - numeric format"
+                                    intError = intError + 1
+                                    objSOPHeader.Cancel()
                                 End Try
 
 
@@ -372,7 +374,7 @@ Partial Public Class Form1
                                         ' A missing TaxCode is tolerated only for a carriage
                                         ' row, matched case-insensitively after trimming. On
                                         ' any other row the order is marked incorrect, counted
-                                        ' as an error and cancelled, and the row is skipped.
+                                        ' as an error and cancelled, and its rows are no longer read.
                                         If OleReader("TaxCode") Is System.DBNull.Value Then 'not a good entry
                                             If Trim(OleReader("Product")).ToLower = "carriage" Then
                                                 WriteLog("Tax code missing Or does Not exist - ignored, System Default For Carriage used " & OleReader("TaxCode") & "", "No", "SalesOrders", "INFO", strInvRef, "")
@@ -382,7 +384,7 @@ Partial Public Class Form1
                                                 blnCorrectLines = False
                                                 intError = intError + 1
                                                 objSOPHeader.Cancel()
-                                                Continue While
+                                                Exit While
                                             End If
                                         End If
 
@@ -661,10 +663,11 @@ Partial Public Class Form1
                                                             ' runs for a DBNull or numeric cell, where the
                                                             ' comparison can throw. The Catch then repeats the
                                                             ' choice using only the DBNull test. If that also
-                                                            ' fails, UnitSellingPrice keeps whatever value the
-                                                            ' line already had. A price in the sheet always
-                                                            ' wins; the best customer price is used only when
-                                                            ' the cell is empty.
+                                                            ' fails on a price in the sheet, the error is logged
+                                                            ' and counted and the order cancelled (an empty cell
+                                                            ' has already taken the best price). A price in the
+                                                            ' sheet always wins; the best customer price is used
+                                                            ' only when the cell is empty.
                                                             If OleReader("UnitPrice") Is System.DBNull.Value Or OleReader("UnitPrice") = "" Then
                                                                 objSOPDetailNew.UnitSellingPrice = objPriceProfile.Price
                                                                 WriteLine("No UnitPrice provided so best customer price used : " & objPriceProfile.Price.ToString)
@@ -683,7 +686,14 @@ Partial Public Class Form1
                                                                     objSOPDetailNew.UnitSellingPrice = CDbl(OleReader("UnitPrice"))
                                                                 End If
                                                             Catch
-
+                                                                If Not OleReader("UnitPrice") Is System.DBNull.Value Then
+                                                                    WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & "  - UnitPrice is not a number " & OleReader("UnitPrice") & " ", "Yes", "SalesOrders", "ERROR", strInvRef, "")
+                                                                    blnCorrectLines = False
+                                                                    intError = intError + 1
+                                                                    objSOPHeader.Cancel()
+                                                                    WriteLog("Order cancelled", "Yes", "SalesOrders", "ERROR", strInvRef, "")
+                                                                    Exit While
+                                                                End If
                                                             End Try
                                                         End Try
                                                         t = GetType(Ex20320Exception)
@@ -691,7 +701,8 @@ Partial Public Class Form1
                                                         Try
                                                             ' Same two-step pattern as the price: the Catch
                                                             ' retries without the = "" test. A zero or empty
-                                                            ' DiscountAmount leaves UnitDiscountValue untouched.
+                                                            ' DiscountAmount leaves UnitDiscountValue untouched;
+                                                            ' one that is not a number cancels the order.
                                                             If Not (OleReader("DiscountAmount") Is System.DBNull.Value Or OleReader("DiscountAmount") = "") Then
                                                                 If OleReader("DiscountAmount") <> 0 Then
                                                                     objSOPDetailNew.UnitDiscountValue = OleReader("DiscountAmount")
@@ -705,17 +716,25 @@ Partial Public Class Form1
                                                                     End If
                                                                 End If
                                                             Catch
-
+                                                                WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & "  - DiscountAmount is not a number " & OleReader("DiscountAmount") & " ", "Yes", "SalesOrders", "ERROR", strInvRef, "")
+                                                                blnCorrectLines = False
+                                                                intError = intError + 1
+                                                                objSOPHeader.Cancel()
+                                                                WriteLog("Order cancelled", "Yes", "SalesOrders", "ERROR", strInvRef, "")
+                                                                Exit While
                                                             End Try
 
                                                         End Try
 
-                                                        ' TaxCode must be an integer code. An unknown code
-                                                        ' leaves the line's tax code as it was.
-                                                        tCode = TaxCodeFactory.Factory.FetchTaxCodeWithCode(CInt(Trim(OleReader("TaxCode"))))
+                                                        ' TaxCode must be an integer code. An unknown code,
+                                                        ' or none on a carriage row, leaves the line's tax
+                                                        ' code as it was.
+                                                        If Not OleReader("TaxCode") Is System.DBNull.Value Then
+                                                            tCode = TaxCodeFactory.Factory.FetchTaxCodeWithCode(CInt(Trim(OleReader("TaxCode"))))
 
-                                                        If Not tCode Is Nothing Then
-                                                            objSOPDetailNew.TaxCode = tCode
+                                                            If Not tCode Is Nothing Then
+                                                                objSOPDetailNew.TaxCode = tCode
+                                                            End If
                                                         End If
                                                     Else
                                                         WriteLog("User does not have permission to override prices/discounts", "Yes", "SalesOrders", "ERROR", strInvRef, "")
@@ -884,13 +903,12 @@ Partial Public Class Form1
                                             ' Bad line -----------------------------stop processing SO
                                             '=============================================================
                                             intError = intError + 1
-                                            ' The While keeps reading after Cancel. Later rows
-                                            ' of the same order are still processed against this
-                                            ' header, and Cancel runs again for each further bad
-                                            ' row.
+                                            ' The While stops after Cancel, so later rows of the
+                                            ' same order are not read against this header.
                                             objSOPHeader.Cancel()
 
                                             WriteLog("Order cancelled", "Yes", "SalesOrders", "FAIL", "", "")
+                                            Exit While
 
                                         ElseIf Trim(OleReader("Product")).ToLower = "carriage" Then 'escape proces as no stock item exists for carriage
                                             ' Carriage rows with no matching stock item are
@@ -901,8 +919,8 @@ Partial Public Class Form1
                                         Else
                                             ' An unknown product is handled like a bad
                                             ' warehouse. The order is marked incorrect, 2 is
-                                            ' added to intError, and the header is cancelled
-                                            ' while the remaining rows are still read.
+                                            ' added to intError, the header is cancelled and
+                                            ' the remaining rows are not read.
                                             blnCorrectLines = False
                                             intError = intError + 1
 
@@ -914,7 +932,7 @@ Partial Public Class Form1
                                             intError = intError + 1
                                             objSOPHeader.Cancel()
                                             WriteLog("Order cancelled", "Yes", "SalesOrders", "ERROR", strInvRef, "")
-
+                                            Exit While
 
                                         End If
 
@@ -995,6 +1013,9 @@ Partial Public Class Form1
 
                             intLineCount = intLineCount + 1
                         End If
+                    Else
+                        intError = intError + 1
+                        WriteLog("On InvRef " & SOHeaderReader.Item("InvRef") & " Customer " & SOHeaderReader.Item("AccountRef") & " InvRef, AccountRef or Date missing, order cannot be processed.", "Yes", "SalesOrders", "Error", "", "")
                     End If
 
 
@@ -1004,9 +1025,9 @@ Partial Public Class Form1
             End If
 
 
-            ' intError counts missing or rejected customers, failed commits, lines without a
-            ' TaxCode and 2 per bad line. Skipped header rows, unreadable detail rows and
-            ' lines without price permission are not counted.
+            ' intError counts skipped header rows, missing or rejected customers, unreadable
+            ' detail rows, failed commits, lines without a TaxCode or with an unreadable price
+            ' or discount, and 2 per bad line. Lines without price permission are not counted.
             If intError > 0 Then
                 WriteLog("Finished loading Sales Orders To Sage with " & intError.ToString & " errors.", "Yes", "SalesOrders", "ERROR", "", "")
                 txtMessage.Text = "Finished loading Sales Orders To Sage with " & intError.ToString & " errors. Check log file."

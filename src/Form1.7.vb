@@ -316,8 +316,8 @@ Partial Public Class Form1
 
                             If blnValidDetail = True Then
                                 ' The header is saved and locked before any detail row is
-                                ' read. A return whose lines later fail is cancelled; one whose
-                                ' detail read fails is still left as a saved, unconfirmed document.
+                                ' read. A return whose lines later fail, or whose detail read
+                                ' fails, is cancelled.
                                 objSOPReturn.Update()
                                 Sage.Accounting.Application.Lock(objSOPReturn)
                                 ' Load Detail Lines
@@ -334,6 +334,8 @@ Partial Public Class Form1
                                     blnValidDetailReader = False
                                     WriteLog("Sales Order Return " & strInvoiceRef & " Error getting data from Excel - numeric format ", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                     txtMessage.Text = "Sales Order Return " & strInvoiceRef & " Error getting data from Excel - numeric format"
+                                    intError = intError + 1
+                                    objSOPReturn.Cancel()
                                 End Try
 
                                 If blnValidDetailReader = True Then
@@ -870,6 +872,9 @@ Partial Public Class Form1
                             End If
                             intLoadCount = intLoadCount + 1
                         End If
+                    Else
+                        intError = intError + 1
+                        WriteLog("On InvRef " & dtrHeader("InvRef") & " Customer " & dtrHeader("AccountRef") & " InvRef, AccountRef or Date missing, return cannot be processed.", "Yes", "SalesOrderReturns", "ERROR", "", "")
                     End If
                     ' Lets the form repaint between headers so txtMessage updates show while
                     ' the load runs.

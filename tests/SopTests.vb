@@ -84,6 +84,68 @@ Public Class SopTests
         Assert.Contains("Finished loading Sales Orders To Sage with 2 errors.", log)
     End Sub
 
+    ''' <summary>An order stops at its first bad line; a price or discount that is not a number and a header row
+    ''' without a date are logged and counted, and their orders are not loaded.</summary>
+    <Fact>
+    Public Sub SalesOrdersStopAtTheFirstBadLineAndLogPricesDiscountsAndHeadersThatCannotBeRead()
+        Dim sheet As Sheet = DocumentSheet("SalesOrders")
+        Line(sheet, "SO-4", "C001", "Product", "NOPE", "WH", "HOME", "Qty", 1, "TaxCode", 1)
+        Line(sheet, "SO-4", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "TaxCode", 1)
+        Line(sheet, "SO-4", "C001", "Product", "GONE", "WH", "HOME", "Qty", 1, "TaxCode", 1)
+        Line(sheet, "SO-5", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", "twelve", "TaxCode", 1)
+        Line(sheet, "SO-6", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", "one", "TaxCode", 1)
+        Line(sheet, "SO-7", "C002", "Date", Nothing, "Product", "P001", "WH", "HOME", "Qty", 1, "TaxCode", 1)
+        Line(sheet, "SO-8", "C002", "Product", "P001", "WH", "HOME", "Qty", 2, "UnitPrice", 12, "DiscountAmount", 1, "TaxCode", 1)
+        Dim log As String = Run("salesorders", sheet)
+
+        Assert.Empty({"SO-4", "SO-5", "SO-6", "SO-7"}.Where(Function(number) Documents(Of SOPOrder)(number).Any()))
+        Dim item As SOPStandardItemLine = Documents(Of SOPOrder)("SO-8").Single().Lines.OfType(Of SOPStandardItemLine)().Single()
+        Assert.Equal({2D, 12D, 1D}, {item.LineQuantity, item.UnitSellingPrice, item.UnitDiscountValue})
+        Assert.Contains("Sales Order C001 / SO-4  - Product not found NOPE", log)
+        Assert.DoesNotContain("Product not found GONE", log)
+        Assert.Contains("Sales Order C001 / SO-5  - UnitPrice is not a number twelve", log)
+        Assert.Contains("Sales Order C001 / SO-6  - DiscountAmount is not a number one", log)
+        Assert.Contains("On InvRef SO-7 Customer C002 InvRef, AccountRef or Date missing, order cannot be processed.", log)
+        Assert.Contains("Sales Order C002 / SO-8 posted to Sage", log)
+        Assert.Contains("Finished loading Sales Orders To Sage with 5 errors.", log)
+    End Sub
+
+    ''' <summary>A carriage row without TaxCode is taken at the system default, also where Carriage is a stock item.</summary>
+    <Fact>
+    Public Sub SalesOrdersTakeACarriageStockItemWithoutTaxCode()
+        NewLog()
+        Dim orders As Sheet = DocumentSheet("SalesOrders")
+        Line(orders, "SO-9", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
+        Line(orders, "SO-9", "C001", "Product", "Carriage", "WH", "HOME", "Qty", 1, "UnitPrice", 5)
+        Line(orders, "SO-10", "C002", "Product", "P002", "WH", "HOME", "Qty", 1, "UnitPrice", 30, "TaxCode", 1)
+        UseWorkbook(New Sheet("Products", "ProductCode", "Name", "Description", "Manufacturer", "PartNo", "ProductGroup", "WH", "Bin") _
+            .Row("CARRIAGE", "Carriage", Nothing, Nothing, Nothing, "GEN", "HOME", Nothing), orders)
+        Dim form As Form1 = Connect()
+        RunOption(form, "products")
+        Dim carriage As Sage.Accounting.Stock.StockItem = Sage.Accounting.Stock.StockItemFactory.Factory.Fetch("CARRIAGE")
+        Try
+            RunOption(form, "salesorders")
+            form.Dispose()
+            Dim text As String = Harness.Log()
+
+            Dim items = Documents(Of SOPOrder)("SO-9").Single().Lines.OfType(Of SOPStandardItemLine)().ToList()
+            Assert.Equal({"P001", "CARRIAGE"}, items.Select(Function(l) l.Item.Code))
+            Assert.Equal(5D, items(1).UnitSellingPrice)
+            Assert.Contains("Sales Order C001 / SO-9 posted to Sage", text)
+            Assert.Contains("Sales Order C002 / SO-10 posted to Sage", text)
+            Assert.DoesNotContain("Sales Orders To Sage with", text)
+        Finally
+            ' The company is kept for the whole test run: the other tests' carriage stays an additional charge.
+            For Each holding In New PersistentObjectCollection(Of Sage.Accounting.Stock.WarehouseItem)().Items().Where(Function(h) h.Item Is carriage).ToList()
+                For Each bin In New PersistentObjectCollection(Of Sage.Accounting.Stock.BinItem)().Items().Where(Function(b) b.WarehouseItem Is holding).ToList()
+                    bin.Delete()
+                Next
+                holding.Delete()
+            Next
+            carriage.Delete()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SalesOrderReturnsPostOneReturnPerInvRefAndCancelThoseWithABadWarehouseOrProduct()
         Dim sheet As Sheet = DocumentSheet("SalesOrderReturns")
@@ -110,6 +172,21 @@ Public Class SopTests
         Assert.Contains("Sales Order Returns C001 / RET-3  - Bad WH/Product combination STORE2/C100", log)
         Assert.Contains("Sales Order Returns C002 / RET-4  - Product not found GONE", log)
         Assert.Contains("Finished loading Sales Order Returns To Sage with 2 errors.", log)
+    End Sub
+
+    ''' <summary>A header row without an account is logged and counted; the other returns still load.</summary>
+    <Fact>
+    Public Sub SalesOrderReturnsLogAHeaderWithoutAccountAndLoadTheRest()
+        Dim sheet As Sheet = DocumentSheet("SalesOrderReturns")
+        Line(sheet, "RET-5", Nothing, "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", 0, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
+        Line(sheet, "RET-6", "C002", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", 0, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
+        Dim log As String = Run("salesorderreturns", sheet)
+
+        Assert.Empty(Documents(Of SOPReturn)("RET-5"))
+        Assert.Single(Documents(Of SOPReturn)("RET-6"))
+        Assert.Contains("On InvRef RET-5 Customer  InvRef, AccountRef or Date missing, return cannot be processed.", log)
+        Assert.Contains("Sales Order Returns C002 / RET-6 posted to Sage", log)
+        Assert.Contains("Finished loading Sales Order Returns To Sage with 1 errors.", log)
     End Sub
 
     <Fact>

@@ -856,13 +856,19 @@ Partial Public Class Form1
                                                     ' Continue While jumps to the next sheet row, so a
                                                     ' line that was built and posted never reaches the
                                                     ' bad-line handling after End Try. The Finally still
-                                                    ' runs first. There is no Catch here: an exception
-                                                    ' from setting the item, quantity, price or Post
-                                                    ' runs the Finally and then leaves the whole While
-                                                    ' loop, ending in the handlers at the bottom of the
-                                                    ' method.
+                                                    ' runs first. An exception from setting the item,
+                                                    ' quantity, price or Post is logged and counted in
+                                                    ' the Catch, which cancels the order and stops
+                                                    ' reading its rows.
                                                     Continue While
 
+                                                Catch ex As Exception
+                                                    WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & "  - line cannot be loaded " & Trim(OleReader("Product")) & " " & ex.Message, "Yes", "SalesOrders", "ERROR", strInvRef, "")
+                                                    blnCorrectLines = False
+                                                    intError = intError + 1
+                                                    objSOPHeader.Cancel()
+                                                    WriteLog("Order cancelled", "Yes", "SalesOrders", "ERROR", strInvRef, "")
+                                                    Exit While
                                                 Finally
                                                     ' Ensure that any allowed warning is removed again, regardless of errors.
                                                     Dim t As Type = GetType(Ex21123Exception)
@@ -1026,8 +1032,9 @@ Partial Public Class Form1
 
 
             ' intError counts skipped header rows, missing or rejected customers, unreadable
-            ' detail rows, failed commits, lines without a TaxCode or with an unreadable price
-            ' or discount, and 2 per bad line. Lines without price permission are not counted.
+            ' detail rows, failed commits, lines without a TaxCode, lines that cannot be loaded
+            ' or whose price or discount is not a number, and 2 per bad warehouse or product.
+            ' Lines without price permission are not counted.
             If intError > 0 Then
                 WriteLog("Finished loading Sales Orders To Sage with " & intError.ToString & " errors.", "Yes", "SalesOrders", "ERROR", "", "")
                 txtMessage.Text = "Finished loading Sales Orders To Sage with " & intError.ToString & " errors. Check log file."

@@ -601,10 +601,9 @@ Partial Public Class Form1
                                                     typWarning = GetType(Sage.Accounting.Exceptions.StockItemHoldingInsufficientException)
                                                     Sage.Accounting.Application.AllowableWarnings.Add(objSOPStandardItemLine, typWarning)
 
-                                                    ' CDbl throws on a blank or non-numeric Qty. This
-                                                    ' Try has only a Finally, so the exception leaves
-                                                    ' the line, skips the rest of this return, and ends
-                                                    ' the whole load in the outer handlers.
+                                                    ' CDbl throws on a blank or non-numeric Qty. The
+                                                    ' Catch below then logs and counts the line, and the
+                                                    ' return is cancelled.
                                                     objSOPStandardItemLine.LineQuantity = CDbl(dtrExcelDetail("Qty"))
 
                                                     ' Price, discount and line tax code are taken from
@@ -624,7 +623,8 @@ Partial Public Class Form1
                                                         ' same reason.
                                                         typWarning = GetType(Sage.Accounting.Exceptions.Ex20320Exception)
                                                         Sage.Accounting.Application.AllowableWarnings.Add(objSOPStandardItemLine, typWarning)
-                                                        objSOPStandardItemLine.UnitDiscountValue = dtrExcelDetail("DiscountAmount")
+                                                        ' An empty DiscountAmount gives no discount.
+                                                        If Not dtrExcelDetail("DiscountAmount") Is DBNull.Value Then objSOPStandardItemLine.UnitDiscountValue = dtrExcelDetail("DiscountAmount")
 
                                                         ' The TaxCode cell is trimmed and converted to an
                                                         ' integer. An unknown code leaves the line's tax
@@ -768,6 +768,10 @@ Partial Public Class Form1
 
                                                     objSOPStandardItemLine.Post(SOPLedger.Setting.RecordCancelledOrdLines)
 
+                                                Catch ex As Exception
+                                                    blnValidSOPOrderReturnLine = False
+                                                    intError = intError + 1
+                                                    WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & "  - line cannot be loaded " & Trim(dtrExcelDetail("Product")) & " " & ex.Message, "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                                 Finally
                                                     ' This runs whether or not the line was added, so
                                                     ' line warnings never outlive their line. IsAllowed

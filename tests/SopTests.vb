@@ -84,10 +84,11 @@ Public Class SopTests
         Assert.Contains("Finished loading Sales Orders To Sage with 2 errors.", log)
     End Sub
 
-    ''' <summary>An order stops at its first bad line; a price or discount that is not a number and a header row
-    ''' without a date are logged and counted, and their orders are not loaded.</summary>
+    ''' <summary>An order stops at its first bad line; a price or discount that is not a number, a line without
+    ''' quantity and a header row without a date are logged and counted, their orders are not loaded and the run
+    ''' goes on.</summary>
     <Fact>
-    Public Sub SalesOrdersStopAtTheFirstBadLineAndLogPricesDiscountsAndHeadersThatCannotBeRead()
+    Public Sub SalesOrdersStopAtTheFirstBadLineAndLogLinesAndHeadersThatCannotBeRead()
         Dim sheet As Sheet = DocumentSheet("SalesOrders")
         Line(sheet, "SO-4", "C001", "Product", "NOPE", "WH", "HOME", "Qty", 1, "TaxCode", 1)
         Line(sheet, "SO-4", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "TaxCode", 1)
@@ -95,10 +96,11 @@ Public Class SopTests
         Line(sheet, "SO-5", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", "twelve", "TaxCode", 1)
         Line(sheet, "SO-6", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", "one", "TaxCode", 1)
         Line(sheet, "SO-7", "C002", "Date", Nothing, "Product", "P001", "WH", "HOME", "Qty", 1, "TaxCode", 1)
+        Line(sheet, "SO-11", "C002", "Product", "P002", "WH", "HOME", "UnitPrice", 30, "TaxCode", 1)
         Line(sheet, "SO-8", "C002", "Product", "P001", "WH", "HOME", "Qty", 2, "UnitPrice", 12, "DiscountAmount", 1, "TaxCode", 1)
         Dim log As String = Run("salesorders", sheet)
 
-        Assert.Empty({"SO-4", "SO-5", "SO-6", "SO-7"}.Where(Function(number) Documents(Of SOPOrder)(number).Any()))
+        Assert.Empty({"SO-4", "SO-5", "SO-6", "SO-7", "SO-11"}.Where(Function(number) Documents(Of SOPOrder)(number).Any()))
         Dim item As SOPStandardItemLine = Documents(Of SOPOrder)("SO-8").Single().Lines.OfType(Of SOPStandardItemLine)().Single()
         Assert.Equal({2D, 12D, 1D}, {item.LineQuantity, item.UnitSellingPrice, item.UnitDiscountValue})
         Assert.Contains("Sales Order C001 / SO-4  - Product not found NOPE", log)
@@ -106,8 +108,9 @@ Public Class SopTests
         Assert.Contains("Sales Order C001 / SO-5  - UnitPrice is not a number twelve", log)
         Assert.Contains("Sales Order C001 / SO-6  - DiscountAmount is not a number one", log)
         Assert.Contains("On InvRef SO-7 Customer C002 InvRef, AccountRef or Date missing, order cannot be processed.", log)
+        Assert.Contains("Sales Order C002 / SO-11  - line cannot be loaded P002", log)
         Assert.Contains("Sales Order C002 / SO-8 posted to Sage", log)
-        Assert.Contains("Finished loading Sales Orders To Sage with 5 errors.", log)
+        Assert.Contains("Finished loading Sales Orders To Sage with 6 errors.", log)
     End Sub
 
     ''' <summary>A carriage row without TaxCode is taken at the system default, also where Carriage is a stock item.</summary>
@@ -174,19 +177,24 @@ Public Class SopTests
         Assert.Contains("Finished loading Sales Order Returns To Sage with 2 errors.", log)
     End Sub
 
-    ''' <summary>A header row without an account is logged and counted; the other returns still load.</summary>
+    ''' <summary>A header row without an account and a line without quantity are logged and counted; a line
+    ''' without discount has none, and the other returns still load.</summary>
     <Fact>
-    Public Sub SalesOrderReturnsLogAHeaderWithoutAccountAndLoadTheRest()
+    Public Sub SalesOrderReturnsLogAHeaderWithoutAccountOrALineWithoutQuantityAndLoadTheRest()
         Dim sheet As Sheet = DocumentSheet("SalesOrderReturns")
         Line(sheet, "RET-5", Nothing, "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", 0, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
-        Line(sheet, "RET-6", "C002", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", 0, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
+        Line(sheet, "RET-7", "C001", "Product", "P001", "WH", "HOME", "UnitPrice", 12, "DiscountAmount", 0, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
+        Line(sheet, "RET-6", "C002", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
         Dim log As String = Run("salesorderreturns", sheet)
 
         Assert.Empty(Documents(Of SOPReturn)("RET-5"))
-        Assert.Single(Documents(Of SOPReturn)("RET-6"))
+        Assert.Empty(Documents(Of SOPReturn)("RET-7"))
+        Dim item As SOPStandardItemLine = Documents(Of SOPReturn)("RET-6").Single().Lines.OfType(Of SOPStandardItemLine)().Single()
+        Assert.Equal({1D, 12D, 0D}, {item.LineQuantity, item.UnitSellingPrice, item.UnitDiscountValue})
         Assert.Contains("On InvRef RET-5 Customer  InvRef, AccountRef or Date missing, return cannot be processed.", log)
+        Assert.Contains("Sales Order Returns C001 / RET-7  - line cannot be loaded P001", log)
         Assert.Contains("Sales Order Returns C002 / RET-6 posted to Sage", log)
-        Assert.Contains("Finished loading Sales Order Returns To Sage with 1 errors.", log)
+        Assert.Contains("Finished loading Sales Order Returns To Sage with 2 errors.", log)
     End Sub
 
     <Fact>

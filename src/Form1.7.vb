@@ -316,8 +316,8 @@ Partial Public Class Form1
 
                             If blnValidDetail = True Then
                                 ' The header is saved and locked before any detail row is
-                                ' read. A return whose lines later fail is cancelled; one whose
-                                ' detail read fails is still left as a saved, unconfirmed document.
+                                ' read. A return whose lines later fail, or whose detail read
+                                ' fails, is cancelled.
                                 objSOPReturn.Update()
                                 Sage.Accounting.Application.Lock(objSOPReturn)
                                 ' Load Detail Lines
@@ -334,6 +334,8 @@ Partial Public Class Form1
                                     blnValidDetailReader = False
                                     WriteLog("Sales Order Return " & strInvoiceRef & " Error getting data from Excel - numeric format ", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                     txtMessage.Text = "Sales Order Return " & strInvoiceRef & " Error getting data from Excel - numeric format"
+                                    intError = intError + 1
+                                    objSOPReturn.Cancel()
                                 End Try
 
                                 If blnValidDetailReader = True Then
@@ -599,10 +601,9 @@ Partial Public Class Form1
                                                     typWarning = GetType(Sage.Accounting.Exceptions.StockItemHoldingInsufficientException)
                                                     Sage.Accounting.Application.AllowableWarnings.Add(objSOPStandardItemLine, typWarning)
 
-                                                    ' CDbl throws on a blank or non-numeric Qty. This
-                                                    ' Try has only a Finally, so the exception leaves
-                                                    ' the line, skips the rest of this return, and ends
-                                                    ' the whole load in the outer handlers.
+                                                    ' CDbl throws on a blank or non-numeric Qty. The
+                                                    ' Catch below then logs and counts the line, and the
+                                                    ' return is cancelled.
                                                     objSOPStandardItemLine.LineQuantity = CDbl(dtrExcelDetail("Qty"))
 
                                                     ' Price, discount and line tax code are taken from
@@ -622,7 +623,8 @@ Partial Public Class Form1
                                                         ' same reason.
                                                         typWarning = GetType(Sage.Accounting.Exceptions.Ex20320Exception)
                                                         Sage.Accounting.Application.AllowableWarnings.Add(objSOPStandardItemLine, typWarning)
-                                                        objSOPStandardItemLine.UnitDiscountValue = dtrExcelDetail("DiscountAmount")
+                                                        ' An empty DiscountAmount gives no discount.
+                                                        If Not dtrExcelDetail("DiscountAmount") Is DBNull.Value Then objSOPStandardItemLine.UnitDiscountValue = dtrExcelDetail("DiscountAmount")
 
                                                         ' The TaxCode cell is trimmed and converted to an
                                                         ' integer. An unknown code leaves the line's tax
@@ -766,6 +768,10 @@ Partial Public Class Form1
 
                                                     objSOPStandardItemLine.Post(SOPLedger.Setting.RecordCancelledOrdLines)
 
+                                                Catch ex As Exception
+                                                    blnValidSOPOrderReturnLine = False
+                                                    intError = intError + 1
+                                                    WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & "  - line cannot be loaded " & Trim(dtrExcelDetail("Product")) & " " & ex.Message, "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                                 Finally
                                                     ' This runs whether or not the line was added, so
                                                     ' line warnings never outlive their line. IsAllowed
@@ -870,6 +876,9 @@ Partial Public Class Form1
                             End If
                             intLoadCount = intLoadCount + 1
                         End If
+                    Else
+                        intError = intError + 1
+                        WriteLog("On InvRef " & dtrHeader("InvRef") & " Customer " & dtrHeader("AccountRef") & " InvRef, AccountRef or Date missing, return cannot be processed.", "Yes", "SalesOrderReturns", "ERROR", "", "")
                     End If
                     ' Lets the form repaint between headers so txtMessage updates show while
                     ' the load runs.

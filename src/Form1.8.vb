@@ -96,7 +96,7 @@ Partial Public Class Form1
                     ProductInvoiceFound = True
 
                     ' A row is processed only when InvRef, AccountRef and Date are all present.
-                    ' Otherwise it is skipped without logging.
+                    ' Otherwise it is skipped, logged and counted as an error.
                     If sqlDataReader("InvRef") Is System.DBNull.Value Then
                         ProductInvoiceFound = False
                     Else
@@ -281,9 +281,11 @@ Partial Public Class Form1
                                 sqlDataReaderInvoice = sqlCommand2.ExecuteReader()
                                 GetExcelDataSucceeded = True
                             Catch ex As Exception
-                                ' When the line query fails, no line is read and nothing is
-                                ' confirmed or posted for this invoice.
+                                ' When the line query fails, no line is read, and the saved
+                                ' invoice is cancelled and counted as an error.
                                 GetExcelDataSucceeded = False
+                                ErrorCount = ErrorCount + 1
+                                SOPInvoice.Cancel()
                                 WriteLog("Product Invoice " & strTransref & " Error getting data from Excel - numeric format ", "Yes", "ProductInvoices", "ERROR", strTransref, "")
                                 txtMessage.Text = "Product Invoice " & strTransref & " Error getting data from Excel - numeric format"
                             End Try
@@ -422,7 +424,7 @@ Partial Public Class Form1
                                     Catch ex As Exception
                                         StockItem = Nothing
                                     End Try
-                                    strSiteRef = Trim(sqlDataReaderInvoice("WH"))
+                                    strSiteRef = Trim(Convert.ToString(sqlDataReaderInvoice("WH")))
 
                                     If StockItem IsNot Nothing Then
                                         Dim views As WarehouseStockItemViews = New WarehouseStockItemViews()
@@ -519,8 +521,7 @@ Partial Public Class Form1
                                                         ' This retry drops the test against "", because
                                                         ' comparing a numeric cell with "" can throw before
                                                         ' any price is set. A failure in the retry is
-                                                        ' swallowed, and the line keeps the price Sage gave
-                                                        ' it.
+                                                        ' passed on and fails the line.
                                                         Try
                                                             If sqlDataReaderInvoice("UnitPrice") Is System.DBNull.Value Then
                                                                 orderLine.UnitSellingPrice = bestInvoicePriceAndDiscount.Price
@@ -530,6 +531,7 @@ Partial Public Class Form1
                                                             End If
 
                                                         Catch
+                                                            Throw
                                                         End Try
                                                     End Try
 
@@ -550,8 +552,7 @@ Partial Public Class Form1
                                                     Catch exrr As Exception
                                                         ' Same retry pattern as the price: the second
                                                         ' attempt skips the "" test, and any further failure
-                                                        ' is swallowed, leaving the line's discount
-                                                        ' unchanged.
+                                                        ' is passed on and fails the line.
                                                         Try
                                                             If sqlDataReaderInvoice("DiscountAmount") Is System.DBNull.Value Then
                                                             Else
@@ -560,6 +561,7 @@ Partial Public Class Form1
                                                                 End If
                                                             End If
                                                         Catch ex2 As Exception
+                                                            Throw
                                                         End Try
                                                     End Try
 
@@ -600,6 +602,17 @@ Partial Public Class Form1
                                                 ' added.
                                                 Continue While
 
+                                            Catch ex As Exception
+                                                ' A cell that cannot be read (Qty, UnitPrice,
+                                                ' DiscountAmount or TaxCode) fails the line: the
+                                                ' invoice is cancelled and counted, and the next line
+                                                ' is read.
+                                                ProductInvoiceLinesloaded = False
+                                                ErrorCount = ErrorCount + 1
+                                                WriteLog("Product Invoice " & strAccount & " / " & strTransref & "  - line for " & Trim(Convert.ToString(sqlDataReaderInvoice("Product"))) & " cannot be loaded: " & ex.Message, "Yes", "ProductInvoices", "ERROR", strTransref, "")
+                                                SOPInvoice.Cancel()
+                                                Continue While
+
                                             Finally
                                                 ' Runs whether the line was added or left the Try by
                                                 ' an exception. This stops the stock and price
@@ -628,15 +641,13 @@ Partial Public Class Form1
                                         ProductInvoiceLinesloaded = False
                                         ErrorCount = ErrorCount + 1
                                         WriteLog("Product Invoice " & strAccount & " / " & strTransref & "  - Bad WH/Product combination " & strSiteRef & "/" & Trim(sqlDataReaderInvoice("Product")) & " ", "Yes", "ProductInvoices", "ERROR", strTransref, "")
-                                        ErrorCount = ErrorCount + 1
                                         SOPInvoice.Cancel()
                                         WriteLog("Invoice cancelled", "Yes", "ProductInvoices", "INFO", "", "")
 
                                     Else
                                         ProductInvoiceLinesloaded = False
                                         ErrorCount = ErrorCount + 1
-                                        WriteLog("Product Invoice " & strAccount & " / " & strTransref & "  - Product not found " & Trim(sqlDataReaderInvoice("Product")) & " ", "Yes", "ProductInvoices", "ERROR", strTransref, "")
-                                        ErrorCount = ErrorCount + 1
+                                        WriteLog("Product Invoice " & strAccount & " / " & strTransref & "  - Product not found " & Trim(Convert.ToString(sqlDataReaderInvoice("Product"))) & " ", "Yes", "ProductInvoices", "ERROR", strTransref, "")
                                         SOPInvoice.Cancel()
                                         WriteLog("Invoice cancelled", "Yes", "ProductInvoices", "ERROR", strTransref, "")
                                     End If
@@ -714,16 +725,22 @@ Partial Public Class Form1
                             End If
                         End If
                         Counter = Counter + 1
+                    ElseIf ProductInvoiceFound = False Then
+                        ErrorCount = ErrorCount + 1
+                        WriteLog("Product Invoice " & Convert.ToString(sqlDataReader("AccountRef")) & " / " & Convert.ToString(sqlDataReader("InvRef")) & "  - missing InvRef, AccountRef or Date, invoice cannot be processed.", "Yes", "ProductInvoices", "ERROR", "", "")
                     End If
                 End While
 
                 'we have finished reading the header info - close the dataset
                 sqlDataReader.Close()
                 sqlCommand.Dispose()
+            Else
+                sqlDataReader.Close()
+                sqlCommand.Dispose()
             End If
 
-            ' ErrorCount covers customer, line, warehouse/product and commit failures across the
-            ' whole run.
+            ' ErrorCount covers incomplete header rows, customer, line, warehouse/product and commit
+            ' failures across the whole run.
             If ErrorCount > 0 Then
                 WriteLog("Finished loading Product Invoices To Sage with " & ErrorCount.ToString() & " errors.", "Yes", "ProductInvoices", "ERROR", "", "")
                 txtMessage.Text = "Finished loading Product Invoices To Sage with " & ErrorCount.ToString() & " errors. Check log file."

@@ -97,7 +97,7 @@ Partial Public Class Form1
                 While Readerobj.Read()
 
                     ' This flag is reset for every header row. A row that fails any mandatory
-                    ' check is skipped without creating a note.
+                    ' check is skipped without creating a note, logged and counted in NIL.
                     GoodValidationDetail = True
 
                     ' Retrieve the Header information into variables to enable validation
@@ -295,11 +295,14 @@ Partial Public Class Form1
 
                                 Try
                                     ' Any failure to open the detail reader is logged as a
-                                    ' numeric-format problem. No lines are added in that case.
+                                    ' numeric-format problem. No lines are added in that case,
+                                    ' and the saved note is cancelled and counted in NIL.
                                     objReader = myDetailCommand.ExecuteReader()
                                     LoadCreditNoteLine = True
                                 Catch
                                     LoadCreditNoteLine = False
+                                    NIL = NIL + 1
+                                    CreditNoteReturn.Cancel()
                                     WriteLog("Product Credit Note " & InvRef & " Error getting data from Excel - numeric format ", "Yes", "ProductCredits", "ERROR", InvRef, "")
                                     txtMessage.Text = "Product Credit Note " & InvRef & " Error getting data from Excel - numeric format"
                                 End Try
@@ -432,7 +435,7 @@ Partial Public Class Form1
                                         ' ProductCode holds the WH column, not the product. It is
                                         ' matched against the warehouse name below and printed as
                                         ' the warehouse in error messages.
-                                        ProductCode = Trim(CStr(objReader("WH")))
+                                        ProductCode = Trim(Convert.ToString(objReader("WH")))
 
                                         If Not SinglestockItem Is Nothing Then
                                             ' Do something with the stockitem and populate the SOP items
@@ -540,10 +543,8 @@ Partial Public Class Form1
                                                                 StandardItemLine.UnitSellingPrice = CDec(CDbl(objReader("UnitPrice")))
                                                             End If
                                                         Catch
-                                                            ' Any failure here is swallowed, and
-                                                            ' UnitSellingPrice keeps whatever value the line
-                                                            ' already held. An unreadable price never stops the
-                                                            ' line from being added.
+                                                            ' A failure here is passed on, so an unreadable
+                                                            ' price fails the line.
                                                             Try
                                                                 If objReader("UnitPrice") Is System.DBNull.Value Then
                                                                     StandardItemLine.UnitSellingPrice = priceProfile.Price
@@ -552,7 +553,7 @@ Partial Public Class Form1
                                                                     StandardItemLine.UnitSellingPrice = CDec(CDbl(objReader("UnitPrice")))
                                                                 End If
                                                             Catch
-
+                                                                Throw
                                                             End Try
 
                                                         End Try
@@ -572,8 +573,8 @@ Partial Public Class Form1
                                                                 End If
                                                             End If
                                                         Catch
-                                                            ' An unconvertible discount is swallowed silently,
-                                                            ' and the line keeps its current UnitDiscountValue.
+                                                            ' An unconvertible discount is passed on and fails
+                                                            ' the line.
                                                             Try
                                                                 If objReader("DiscountAmount") Is System.DBNull.Value = False Then
                                                                     If objReader("DiscountAmount") <> 0 Then
@@ -581,6 +582,7 @@ Partial Public Class Form1
                                                                     End If
                                                                 End If
                                                             Catch
+                                                                Throw
                                                             End Try
                                                         End Try
 
@@ -608,6 +610,14 @@ Partial Public Class Form1
                                                     StandardItemLine.AnalysisCode6 = Analysis6
 
                                                     CreditNoteReturn.Lines.Add(StandardItemLine)
+                                                Catch ex As Exception
+                                                    ' A cell that cannot be read (Qty, UnitPrice,
+                                                    ' DiscountAmount or TaxCode) fails the line: the note
+                                                    ' is cancelled and counted, and the next line is read.
+                                                    GoodToPost = False
+                                                    NIL = NIL + 1
+                                                    WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - line for " & Trim(Convert.ToString(objReader("Product"))) & " cannot be loaded: " & ex.Message, "Yes", "ProductCredits", "ERROR", InvRef, "")
+                                                    CreditNoteReturn.Cancel()
                                                 Finally
                                                     ' This Finally runs whether or not the line was
                                                     ' added, so these line warnings are permitted only
@@ -652,7 +662,7 @@ Partial Public Class Form1
                                         Else
                                             GoodToPost = False
                                             NIL = NIL + 1
-                                            WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - Product not found " & Trim(CStr(objReader("Product"))) & " ", "Yes", "ProductCredits", "ERROR", InvRef, "")
+                                            WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - Product not found " & Trim(Convert.ToString(objReader("Product"))) & " ", "Yes", "ProductCredits", "ERROR", InvRef, "")
                                             NIL = NIL + 1
 
                                             CreditNoteReturn.Cancel()
@@ -736,10 +746,16 @@ Partial Public Class Form1
                             End If
                             i = i + 1
                         End If
+                    Else
+                        NIL = NIL + 1
+                        WriteLog("Product Credit Note " & Convert.ToString(Readerobj("AccountRef")) & " / " & Convert.ToString(Readerobj("InvRef")) & "  - missing InvRef, AccountRef or Date, credit note cannot be processed.", "Yes", "ProductCredits", "ERROR", "", "")
                     End If
 
                 End While
 
+                Readerobj.Close()
+                myHeaderCommand.Dispose()
+            Else
                 Readerobj.Close()
                 myHeaderCommand.Dispose()
             End If

@@ -135,6 +135,28 @@ Public Class SopTests
         Assert.Contains("Finished loading Product Invoices To Sage with 1 errors.", log)
     End Sub
 
+    ''' <summary>A blank product or warehouse, an unreadable price, discount or quantity each cancel only their own
+    ''' invoice, and a row without a date is logged and counted; the run goes on to the good invoice.</summary>
+    <Fact>
+    Public Sub ProductInvoicesCancelOnlyTheInvoiceWithAnUnreadableCellAndCountTheRowWithoutDate()
+        Dim sheet As Sheet = DocumentSheet("ProductInvoices")
+        Line(sheet, "PINV-10", "C001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
+        Line(sheet, "PINV-11", "C001", "Product", "P001", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
+        Line(sheet, "PINV-12", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", "twelve", "TaxCode", 1)
+        Line(sheet, "PINV-13", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", "none", "TaxCode", 1)
+        Line(sheet, "PINV-14", "C001", "Product", "P001", "WH", "HOME", "UnitPrice", 12, "TaxCode", 1)
+        Line(sheet, "PINV-15", "C001", "Date", Nothing, "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
+        Line(sheet, "PINV-16", "C001", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
+        Dim log As String = Run("productinvoices", sheet)
+
+        Assert.Equal({"PINV-16"}, Enumerable.Range(10, 7).Select(Function(n) "PINV-" & n).Where(Function(number) Documents(Of SOPInvoiceOrder)(number).Any()))
+        Assert.Contains("Product Invoice C001 / PINV-10  - Product not found", log)
+        Assert.Contains("Product Invoice C001 / PINV-11  - Bad WH/Product combination /P001", log)
+        Assert.Contains("Product Invoice C001 / PINV-15  - missing InvRef, AccountRef or Date", log)
+        Assert.Contains("Product Invoice C001 / PINV-16 uploaded to Sage", log)
+        Assert.Contains("Finished loading Product Invoices To Sage with 6 errors.", log)
+    End Sub
+
     <Fact>
     Public Sub ProductCreditsPostOneCreditPerInvRefAndCancelTheOneWithAnUnknownProduct()
         Dim sheet As Sheet = DocumentSheet("ProductCredits")
@@ -153,6 +175,26 @@ Public Class SopTests
         Assert.Contains("Product Credit Note C002 / PCRN-2 posted to Sage", log)
         Assert.Contains("Product Credit Note C002 / PCRN-3  - Product not found ZZZ", log)
         Assert.Contains("Finished loading Product Credit Notes To Sage with 2 errors.", log)
+    End Sub
+
+    ''' <summary>A blank product, an unreadable price, discount or tax code each cancel only their own credit, and a row
+    ''' without a date is logged and counted; the run goes on to the good credit.</summary>
+    <Fact>
+    Public Sub ProductCreditsCancelOnlyTheCreditWithAnUnreadableCellAndCountTheRowWithoutDate()
+        Dim sheet As Sheet = DocumentSheet("ProductCredits")
+        Line(sheet, "PCRN-10", "C002", "WH", "HOME", "Qty", 1, "UnitPrice", 30, "TaxCode", 1)
+        Line(sheet, "PCRN-11", "C002", "Product", "P002", "WH", "HOME", "Qty", 1, "UnitPrice", "thirty", "TaxCode", 1)
+        Line(sheet, "PCRN-12", "C002", "Product", "P002", "WH", "HOME", "Qty", 1, "UnitPrice", 30, "DiscountAmount", "none", "TaxCode", 1)
+        Line(sheet, "PCRN-13", "C002", "Product", "P002", "WH", "HOME", "Qty", 1, "UnitPrice", 30, "TaxCode", "T1")
+        Line(sheet, "PCRN-14", "C002", "Date", Nothing, "Product", "P002", "WH", "HOME", "Qty", 1, "UnitPrice", 30, "TaxCode", 1)
+        Line(sheet, "PCRN-15", "C002", "Product", "P002", "WH", "HOME", "Qty", 1, "UnitPrice", 30, "TaxCode", 1)
+        Dim log As String = Run("productcredits", sheet)
+
+        Assert.Equal({"PCRN-15"}, Enumerable.Range(10, 6).Select(Function(n) "PCRN-" & n).Where(Function(number) Documents(Of SOPCreditNoteReturn)(number).Any()))
+        Assert.Contains("Product Credit Note C002 / PCRN-10  - Product not found", log)
+        Assert.Contains("Product Credit Note C002 / PCRN-14  - missing InvRef, AccountRef or Date", log)
+        Assert.Contains("Product Credit Note C002 / PCRN-15 posted to Sage", log)
+        Assert.Contains("Finished loading Product Credit Notes To Sage with 6 errors.", log)
     End Sub
 
     ''' <summary>Three documents of one account: A has a line without TaxCode, B and C are good; the load limit is 2.</summary>

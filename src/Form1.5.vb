@@ -899,8 +899,8 @@ Partial Public Class Form1
                                             ' warehouse row matched, because a matched line
                                             ' always leaves through Continue While. From here
                                             ' blnCorrectLines is False, so this order is never
-                                            ' confirmed or posted. With the second increment
-                                            ' before Cancel, each such line adds 2 to intError.
+                                            ' confirmed or posted. Each such line adds 1 to
+                                            ' intError.
                                             intError = intError + 1
 
                                             WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & "  - Bad WH/Product combination " & strWH & "/" & Trim(OleReader("Product")) & " ", "Yes", "SalesOrders", "ERROR", strInvRef, "")
@@ -908,7 +908,6 @@ Partial Public Class Form1
                                             '=============================================================
                                             ' Bad line -----------------------------stop processing SO
                                             '=============================================================
-                                            intError = intError + 1
                                             ' The While stops after Cancel, so later rows of the
                                             ' same order are not read against this header.
                                             objSOPHeader.Cancel()
@@ -924,7 +923,7 @@ Partial Public Class Form1
                                             AddAdditionalChargeLine(objSOPHeader, objSOPledger, OleReader("UnitPrice"))
                                         Else
                                             ' An unknown product is handled like a bad
-                                            ' warehouse. The order is marked incorrect, 2 is
+                                            ' warehouse. The order is marked incorrect, 1 is
                                             ' added to intError, the header is cancelled and
                                             ' the remaining rows are not read.
                                             blnCorrectLines = False
@@ -935,7 +934,6 @@ Partial Public Class Form1
                                             '=============================================================
                                             ' Bad line -----------------------------stop processing SO
                                             '=============================================================
-                                            intError = intError + 1
                                             objSOPHeader.Cancel()
                                             WriteLog("Order cancelled", "Yes", "SalesOrders", "ERROR", strInvRef, "")
                                             Exit While

@@ -650,12 +650,8 @@ Partial Public Class Form1
 
                                             Else
                                                 GoodToPost = False
-                                                ' A bad warehouse or product line adds two to NIL,
-                                                ' so the final error count can exceed the number of
-                                                ' failing lines.
                                                 NIL = NIL + 1
                                                 WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - Bad WH/Product combination " & ProductCode & "/" & Trim(CStr(objReader("Product"))) & " ", "Yes", "ProductCredits", "ERROR", InvRef, "")
-                                                NIL = NIL + 1
                                                 CreditNoteReturn.Cancel()
                                                 WriteLog("Product Credit Note cancelled", "No", "ProductCredits", "INFO", "", "")
                                             End If
@@ -663,7 +659,6 @@ Partial Public Class Form1
                                             GoodToPost = False
                                             NIL = NIL + 1
                                             WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - Product not found " & Trim(Convert.ToString(objReader("Product"))) & " ", "Yes", "ProductCredits", "ERROR", InvRef, "")
-                                            NIL = NIL + 1
 
                                             CreditNoteReturn.Cancel()
                                             WriteLog("Product Credit Note cancelled", "No", "ProductCredits", "INFO", InvRef, "")

@@ -81,7 +81,7 @@ Public Class SopTests
         Assert.Contains("Sales Order C001 / SO-3  - Product not found NOPE", log)
         Assert.Contains("Order cancelled", log)
         Assert.DoesNotContain("SO-3 posted", log)
-        Assert.Contains("Finished loading Sales Orders To Sage with 2 errors.", log)
+        Assert.Contains("Finished loading Sales Orders To Sage with 1 errors.", log)
     End Sub
 
     ''' <summary>An order stops at its first bad line; a price or discount that is not a number, a line without
@@ -110,7 +110,7 @@ Public Class SopTests
         Assert.Contains("On InvRef SO-7 Customer C002 InvRef, AccountRef or Date missing, order cannot be processed.", log)
         Assert.Contains("Sales Order C002 / SO-11  - line cannot be loaded P002", log)
         Assert.Contains("Sales Order C002 / SO-8 posted to Sage", log)
-        Assert.Contains("Finished loading Sales Orders To Sage with 6 errors.", log)
+        Assert.Contains("Finished loading Sales Orders To Sage with 5 errors.", log)
     End Sub
 
     ''' <summary>A carriage row without TaxCode is taken at the system default, also where Carriage is a stock item.</summary>
@@ -259,7 +259,7 @@ Public Class SopTests
         Assert.Contains("Product Credit Note C001 / PCRN-1 posted to Sage", log)
         Assert.Contains("Product Credit Note C002 / PCRN-2 posted to Sage", log)
         Assert.Contains("Product Credit Note C002 / PCRN-3  - Product not found ZZZ", log)
-        Assert.Contains("Finished loading Product Credit Notes To Sage with 2 errors.", log)
+        Assert.Contains("Finished loading Product Credit Notes To Sage with 1 errors.", log)
     End Sub
 
     ''' <summary>A blank product, an unreadable price, discount or tax code each cancel only their own credit, and a row
@@ -279,7 +279,7 @@ Public Class SopTests
         Assert.Contains("Product Credit Note C002 / PCRN-10  - Product not found", log)
         Assert.Contains("Product Credit Note C002 / PCRN-14  - missing InvRef, AccountRef or Date", log)
         Assert.Contains("Product Credit Note C002 / PCRN-15 posted to Sage", log)
-        Assert.Contains("Finished loading Product Credit Notes To Sage with 6 errors.", log)
+        Assert.Contains("Finished loading Product Credit Notes To Sage with 5 errors.", log)
     End Sub
 
     ''' <summary>Three documents of one account: A has a line without TaxCode, B and C are good; the load limit is 2.</summary>

@@ -136,6 +136,9 @@ Partial Public Class Form1
                                 ' commit below.
                                 ErrorPurchaseInvoice = True
                                 While reader2.Read 'this will loop thrugh the lines
+                                    ' The detail and nominal queries match InvRef and AccountRef
+                                    ' only: rows of another Date belong to that date's own header.
+                                    If Not reader2("Date").Equals(reader("Date")) Then Continue While
                                     If Strings.Left(Convert.ToString(reader2("ExtRef")), 30) Is DBNull.Value Then
                                         GoodsValueTotalnet = ""
                                     Else
@@ -201,6 +204,7 @@ Partial Public Class Form1
                                         'read from column 3 in excel which has the analysis line
                                         linecount = 1
                                         While reader1.Read
+                                            If Not reader1("Date").Equals(reader("Date")) Then Continue While
                                             If reader1("NomCode") Is DBNull.Value Then
                                                 NominalCode = ""
                                             Else

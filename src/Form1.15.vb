@@ -111,6 +111,9 @@ Partial Public Class Form1
                                 ' rows stay in the batch.
                                 ValidDetail = True
                                 Do While PCDetailReader.Read()
+                                    ' The detail and nominal queries match InvRef and AccountRef
+                                    ' only: rows of another Date belong to that date's own header.
+                                    If Not PCDetailReader("Date").Equals(PCHeaderReader("Date")) Then Continue Do
                                     '         'Begin detail validation 
                                     'Column C
                                     If Strings.Left(System.Convert.ToString(PCDetailReader("ExtRef")), 30) Is DBNull.Value Then
@@ -177,6 +180,7 @@ Partial Public Class Form1
                                         ' 0, and later rows add new items.
                                         NomLines = 1
                                         Do While PCNominalReader.Read()
+                                            If Not PCNominalReader("Date").Equals(PCHeaderReader("Date")) Then Continue Do
                                             'Column A 
                                             If PCNominalReader("NomCode") Is DBNull.Value Then
                                                 NominalCode = ""

@@ -42,7 +42,9 @@ Public Class LedgersTests
             .Row("S001", Day, Nothing, "LPI-1", "EXT1", 60, 12, 1, "5000", Nothing, Nothing, "Materials") _
             .Row("S001", Day, Nothing, "LPI-1", "EXT1", 40, 8, 1, "7500", "ADM", "LON", "Office") _
             .Row("S002", Day, Nothing, "LPI-2", "EXT2", 50, 10, 1, "5000", Nothing, Nothing, "Bolts") _
-            .Row("S001", Day, Nothing, "LPI-3", "EXT3", 30, 6, 1, "9999", Nothing, Nothing, "Unknown"))
+            .Row("S001", Day, Nothing, "LPI-3", "EXT3", 30, 6, 1, "9999", Nothing, Nothing, "Unknown") _
+            .Row("S002", Day, Nothing, "LPI-4", "EXT4", 30, 6, 1, "5000", Nothing, Nothing, "Nuts") _
+            .Row("S002", Day.AddDays(1), Nothing, "LPI-4", "EXT4", 20, 0, 0, "7500", Nothing, Nothing, "Fitting"))
         Dim text As String = Run("purchaseinvoices")
 
         Dim invoice As PurchaseInvoiceInstrument = Posted(Of PurchaseInvoiceInstrument)("LPI-1").Single()
@@ -54,6 +56,8 @@ Public Class LedgersTests
         Assert.Equal(Day, invoice.InstrumentDate)
         Assert.Equal("S002", Posted(Of PurchaseInvoiceInstrument)("LPI-2").Single().Supplier.Reference)
         Assert.Empty(Posted(Of PurchaseInvoiceInstrument)("LPI-3"))
+        ' One reference on two dates is two documents, each with its own lines only.
+        Assert.Equal({"2:30:6:1", "3:20:0:1"}, Posted(Of PurchaseInvoiceInstrument)("LPI-4").Select(Function(i) i.InstrumentDate.Day & ":" & i.NetValue & ":" & i.TaxValue & ":" & i.NominalAnalysisItems.Count).OrderBy(Function(t) t))
         Assert.Contains("Purchase Invoice S001 LPI-1 committed", text)
         Assert.Contains("Purchase Invoice S002 LPI-2 committed", text)
         Assert.Contains("Nominal information Is Not valid", text)
@@ -69,7 +73,9 @@ Public Class LedgersTests
             .Row("S002", Day, Nothing, "LPC-2", "RET2", 10, 0, 0, "5000", Nothing, Nothing, "Short delivery") _
             .Row("S002", Day, Nothing, "LPC-2", "RET2", 5, 0, 0, "7500", Nothing, Nothing, "Carriage") _
             .Row("S999", Day, Nothing, "LPC-3", "RET3", 8, 1.6, 1, "5000", Nothing, Nothing, "Nobody") _
-            .Row("S001", Day, Nothing, "LPC-4", "RET4", 7, 1.4, 1, "9999", Nothing, Nothing, "Unknown"))
+            .Row("S001", Day, Nothing, "LPC-4", "RET4", 7, 1.4, 1, "9999", Nothing, Nothing, "Unknown") _
+            .Row("S001", Day, Nothing, "LPC-5", "RET5", 9, 1.8, 1, "5000", Nothing, Nothing, "Dented") _
+            .Row("S001", Day.AddDays(1), Nothing, "LPC-5", "RET5", 6, 0, 0, "7500", Nothing, Nothing, "Carriage"))
         Dim text As String = Run("purchasecredits")
 
         Dim credit As PurchaseCreditNoteInstrument = Posted(Of PurchaseCreditNoteInstrument)("LPC-2").Single()
@@ -78,6 +84,7 @@ Public Class LedgersTests
         Assert.Equal(25D, Posted(Of PurchaseCreditNoteInstrument)("LPC-1").Single().NetValue)
         Assert.Empty(Posted(Of PurchaseCreditNoteInstrument)("LPC-3"))
         Assert.Empty(Posted(Of PurchaseCreditNoteInstrument)("LPC-4"))
+        Assert.Equal({"2:9:1.8:1", "3:6:0:1"}, Posted(Of PurchaseCreditNoteInstrument)("LPC-5").Select(Function(c) c.InstrumentDate.Day & ":" & c.NetValue & ":" & c.TaxValue.ToString(Globalization.CultureInfo.InvariantCulture) & ":" & c.NominalAnalysisItems.Count).OrderBy(Function(t) t))
         Assert.Contains("Purchase Credit S001 LPC-1 committed", text)
         Assert.Contains("Purchase Credit S002 LPC-2 committed", text)
         Assert.Contains("Purchase Credit S999 LPC-3 commit failed", text)

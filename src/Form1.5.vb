@@ -574,7 +574,7 @@ Partial Public Class Form1
                                             ' The warehouse is matched by name together with the
                                             ' stock item, so the product must be registered in
                                             ' that exact warehouse.
-                                            strWH = Trim(OleReader("WH"))
+                                            strWH = Trim(Convert.ToString(OleReader("WH")))
                                             ' find the named warehouse which has the product registered in it
 
                                             Dim stocks As WarehouseStockItemViews = New WarehouseStockItemViews
@@ -903,7 +903,7 @@ Partial Public Class Form1
                                             ' intError.
                                             intError = intError + 1
 
-                                            WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & "  - Bad WH/Product combination " & strWH & "/" & Trim(OleReader("Product")) & " ", "Yes", "SalesOrders", "ERROR", strInvRef, "")
+                                            WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & "  - Bad WH/Product combination " & strWH & "/" & Trim(Convert.ToString(OleReader("Product"))) & " ", "Yes", "SalesOrders", "ERROR", strInvRef, "")
 
                                             '=============================================================
                                             ' Bad line -----------------------------stop processing SO
@@ -915,7 +915,7 @@ Partial Public Class Form1
                                             WriteLog("Order cancelled", "Yes", "SalesOrders", "FAIL", "", "")
                                             Exit While
 
-                                        ElseIf Trim(OleReader("Product")).ToLower = "carriage" Then 'escape proces as no stock item exists for carriage
+                                        ElseIf Trim(Convert.ToString(OleReader("Product"))).ToLower = "carriage" Then 'escape proces as no stock item exists for carriage
                                             ' Carriage rows with no matching stock item are
                                             ' handed to AddAdditionalChargeLine with the raw
                                             ' UnitPrice cell. They do not change
@@ -929,7 +929,7 @@ Partial Public Class Form1
                                             blnCorrectLines = False
                                             intError = intError + 1
 
-                                            WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & "  - Product not found " & Trim(OleReader("Product")) & " ", "Yes", "SalesOrders", "ERROR", strInvRef, "")
+                                            WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & "  - Product not found " & Trim(Convert.ToString(OleReader("Product"))) & " ", "Yes", "SalesOrders", "ERROR", strInvRef, "")
 
                                             '=============================================================
                                             ' Bad line -----------------------------stop processing SO

@@ -556,8 +556,8 @@ Partial Public Class Form1
                                             objStockItem = Nothing
                                         End Try
 
-                                        objStockItem = objStockItems(Trim(dtrExcelDetail("Product")))
-                                        strWH = Trim(dtrExcelDetail("WH"))
+                                        objStockItem = objStockItems(Trim(Convert.ToString(dtrExcelDetail("Product"))))
+                                        strWH = Trim(Convert.ToString(dtrExcelDetail("WH")))
 
                                         ' Check if item exists
                                         If objStockItem IsNot Nothing Then
@@ -798,12 +798,12 @@ Partial Public Class Form1
                                                 ' the return.
                                                 blnValidSOPOrderReturnLine = False
                                                 intError = intError + 1
-                                                WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & "  - Bad WH/Product combination " & strWH & "/" & Trim(dtrExcelDetail("Product")) & " ", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
+                                                WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & "  - Bad WH/Product combination " & strWH & "/" & Trim(Convert.ToString(dtrExcelDetail("Product"))) & " ", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                             End If
                                         Else
                                             blnValidSOPOrderReturnLine = False
                                             intError = intError + 1
-                                            WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & "  - Product not found " & Trim(dtrExcelDetail("Product")) & " ", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
+                                            WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & "  - Product not found " & Trim(Convert.ToString(dtrExcelDetail("Product"))) & " ", "Yes", "SalesOrderReturns", "ERROR", strInvoiceRef, "")
                                         End If
                                     Loop
 

@@ -98,6 +98,8 @@ Public Class SopTests
         Line(sheet, "SO-7", "C002", "Date", Nothing, "Product", "P001", "WH", "HOME", "Qty", 1, "TaxCode", 1)
         Line(sheet, "SO-11", "C002", "Product", "P002", "WH", "HOME", "UnitPrice", 30, "TaxCode", 1)
         Line(sheet, "SO-8", "C002", "Product", "P001", "WH", "HOME", "Qty", 2, "UnitPrice", 12, "DiscountAmount", 1, "TaxCode", 1)
+        Line(sheet, "SO-12", "C002", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
+        Line(sheet, "SO-13", "C002", "Product", "P001", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
         Dim log As String = Run("salesorders", sheet)
 
         Assert.Empty({"SO-4", "SO-5", "SO-6", "SO-7", "SO-11"}.Where(Function(number) Documents(Of SOPOrder)(number).Any()))
@@ -110,7 +112,9 @@ Public Class SopTests
         Assert.Contains("On InvRef SO-7 Customer C002 InvRef, AccountRef or Date missing, order cannot be processed.", log)
         Assert.Contains("Sales Order C002 / SO-11  - line cannot be loaded P002", log)
         Assert.Contains("Sales Order C002 / SO-8 posted to Sage", log)
-        Assert.Contains("Finished loading Sales Orders To Sage with 5 errors.", log)
+        Assert.Contains("Sales Order C002 / SO-12  - Product not found", log)
+        Assert.Contains("Sales Order C002 / SO-13  - Bad WH/Product combination /P001", log)
+        Assert.Contains("Finished loading Sales Orders To Sage with 7 errors.", log)
     End Sub
 
     ''' <summary>A carriage row without TaxCode is taken at the system default, also where Carriage is a stock item.</summary>
@@ -185,6 +189,8 @@ Public Class SopTests
         Line(sheet, "RET-5", Nothing, "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", 0, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
         Line(sheet, "RET-7", "C001", "Product", "P001", "WH", "HOME", "UnitPrice", 12, "DiscountAmount", 0, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
         Line(sheet, "RET-6", "C002", "Product", "P001", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
+        Line(sheet, "RET-8", "C002", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "DiscountAmount", 0, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
+        Line(sheet, "RET-9", "C002", "Product", "P001", "Qty", 1, "UnitPrice", 12, "DiscountAmount", 0, "Value", 12, "VATAmount", 2.4, "TaxCode", 1)
         Dim log As String = Run("salesorderreturns", sheet)
 
         Assert.Empty(Documents(Of SOPReturn)("RET-5"))
@@ -194,7 +200,9 @@ Public Class SopTests
         Assert.Contains("On InvRef RET-5 Customer  InvRef, AccountRef or Date missing, return cannot be processed.", log)
         Assert.Contains("Sales Order Returns C001 / RET-7  - line cannot be loaded P001", log)
         Assert.Contains("Sales Order Returns C002 / RET-6 posted to Sage", log)
-        Assert.Contains("Finished loading Sales Order Returns To Sage with 2 errors.", log)
+        Assert.Contains("Sales Order Returns C002 / RET-8  - Product not found", log)
+        Assert.Contains("Sales Order Returns C002 / RET-9  - Bad WH/Product combination /P001", log)
+        Assert.Contains("Finished loading Sales Order Returns To Sage with 4 errors.", log)
     End Sub
 
     <Fact>

@@ -597,6 +597,8 @@ Partial Public Class Form1
         Dim dtCompUpdate As New DataTable
         Dim dtCompFile As DataTable
         dtCompFile = DataGridView1.DataSource
+        'Nothing to write when the grid could not read the company file
+        If dtCompFile Is Nothing Then Exit Sub
         dtCompFile.WriteXml(ConfigurationManager.AppSettings.Item("Company_File_Path"))
         'Reset the data grid view
         Call CompGridGetData()

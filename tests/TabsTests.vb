@@ -77,6 +77,20 @@ Public Class TabsTests
     End Sub
 
     <Fact>
+    Public Sub UpdateWhenTheGridCouldNotReadTheCompanyFileWritesNothing()
+        Dim missing As String = Path.Combine(Folder, "NoCompanies.xml")
+        Using ChangeSettings("Company_File_Path", missing)
+            File.Delete(missing)
+            Dim form As Form1 = StartForm()
+            form.TabControl1.SelectedTab = form.TabPage3
+
+            Invoke(form, "btnCompUpdate_Click", form, EventArgs.Empty)
+            Assert.False(File.Exists(missing))
+            form.Dispose()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheSettingsTabShowsEverySettingAndSaveWritesThemToTheConfigFromWhichTheyAreReadBack()
         Using settings = ChangeSettings()
             Dim form As Form1 = StartForm()

@@ -43,14 +43,16 @@ Partial Public Class Form1
         'now start new log file, move any current one first.
         LogFile = Path.Combine(ConfigurationManager.AppSettings("Connector_Installation_Folder_Path"), "LogFile.txt")
         ' The archive name carries a 14-digit stamp to the second, so two restarts within the same
-        ' second produce the same target name.
+        ' second produce the same target name; the second move then takes a stamp to the millisecond.
         OldLogFile = Path.Combine(ConfigurationManager.AppSettings("Connector_Installation_Folder_Path"), "Old Logs", "LogFile_" & Format(Date.Now, "yyyyMMddHHmmss") & ".txt")
 
-        Try
-            My.Computer.FileSystem.MoveFile(LogFile, OldLogFile)
-        Catch ex As Exception
-            My.Computer.FileSystem.MoveFile(LogFile, OldLogFile)
-        End Try
+        If File.Exists(LogFile) Then
+            Try
+                My.Computer.FileSystem.MoveFile(LogFile, OldLogFile)
+            Catch ex As Exception
+                My.Computer.FileSystem.MoveFile(LogFile, Path.Combine(OldLogPath, "LogFile_" & Format(Date.Now, "yyyyMMddHHmmssfff") & ".txt"))
+            End Try
+        End If
 
         WriteLog("New log file created", "No", "System", "INFO", "", "")
         WriteLog("E2S Starting up. Version no :  " & VersionNumber, "No", "System", "INFO", "", "")

@@ -175,6 +175,28 @@ Public Class TabsTests
         form.Dispose()
     End Sub
 
+    ''' <summary>With no log yet, and when the archive's name is taken (a new log started within the same second).</summary>
+    <Fact>
+    Public Sub ANewLogStartsWithNoLogAndWhenTheArchiveNameIsTaken()
+        NewLog()
+        Dim form As Form1 = StartForm()
+        Dim oldLogs As String = Path.Combine(Folder, "Old Logs")
+        If Directory.Exists(oldLogs) Then Directory.Delete(oldLogs, True)
+        File.Delete(LogPath)
+
+        Invoke(form, "btnStartNewLogFile_Click", form, EventArgs.Empty)
+        Assert.Contains("New log file created", Log())
+        form.WriteLog("Customer C001 created", "No", "Customers", "SUCCESS")
+        For Each second As Date In {Now, Now.AddSeconds(1), Now.AddSeconds(2)}
+            File.WriteAllText(Path.Combine(oldLogs, "LogFile_" & Format(second, "yyyyMMddHHmmss") & ".txt"), "earlier")
+        Next
+        Invoke(form, "btnStartNewLogFile_Click", form, EventArgs.Empty)
+        Assert.Single(Directory.GetFiles(oldLogs, "LogFile_*.txt").Where(Function(f) File.ReadAllText(f).Contains("Customer C001 created")))
+        Assert.Equal(3, Directory.GetFiles(oldLogs, "LogFile_*.txt").Count(Function(f) File.ReadAllText(f) = "earlier"))
+        Assert.DoesNotContain("Customer C001 created", Log())
+        form.Dispose()
+    End Sub
+
     <Fact>
     Public Sub ErrorsOnlyShowsTheLinesWithErrorFailOrLoadLimitEachAfterABlankLine()
         NewLog()

@@ -686,9 +686,9 @@ Partial Public Class Form1
                 My.Computer.FileSystem.MoveFile(logFile, newLogFileName)
             Next
         End If
-        'Move the current log file into the Old Logs folder
+        'Move the current log file into the Old Logs folder, stamped to the millisecond as a run may start within the same second
         logFile = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "LogFile.txt")
-        newLogFileName = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "Old Logs", "LogFile_" & Format(DateTime.Now, "yyyyMMddHHmmss") & ".txt")
+        newLogFileName = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "Old Logs", "LogFile_" & Format(DateTime.Now, "yyyyMMddHHmmssfff") & ".txt")
         If IO.File.Exists(logFile) Then My.Computer.FileSystem.MoveFile(logFile, newLogFileName)
 
         WriteLog("New log file created automatically for Command Line Execution", "No", "System", "INFO")

@@ -67,6 +67,29 @@ Public Class UnattendedTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FiveParametersStartANewLogWhenARunInTheSameSecondTookTheArchiveName()
+        NewLog()
+        File.WriteAllText(LogPath, "earlier run" & Environment.NewLine)
+        If Directory.Exists(OldLogs) Then Directory.Delete(OldLogs, True)
+        Directory.CreateDirectory(OldLogs)
+        For Each second As Date In {Now, Now.AddSeconds(1), Now.AddSeconds(2)}
+            File.WriteAllText(Path.Combine(OldLogs, "LogFile_" & Format(second, "yyyyMMddHHmmss") & ".txt"), "same second")
+        Next
+        SetCommandLine(WorkbookPath, "customers", "no", "no", "0")
+        Dim form As New Form1()
+        Dim shown As New List(Of String)
+        Using AnswerMessageBoxes(Windows.Forms.DialogResult.OK, shown)
+            form.Show()
+        End Using
+
+        Assert.Empty(shown)
+        Assert.Contains("License Failed", Log())
+        Assert.Single(Directory.GetFiles(OldLogs, "LogFile_*.txt").Where(Function(f) File.ReadAllText(f).Contains("earlier run")))
+        Assert.Equal(3, Directory.GetFiles(OldLogs, "LogFile_*.txt").Count(Function(f) File.ReadAllText(f) = "same second"))
+        Assert.True(form.IsDisposed)
+    End Sub
+
     ''' <summary>Form1_Load's five-parameter branch stops at the refused licence, so this calls the steps it takes behind
     ''' it, in its order: parameter 1 as Excel_File_Path, the company, each option, the setting back, the backup, the mail.</summary>
     <Fact>

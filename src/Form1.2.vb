@@ -209,7 +209,7 @@ Partial Public Class Form1
 
                 If IsCommandParams = True Then
 
-                    ' Starts True and is cleared by any parameter 1 error. Only then are Sage
+                    ' Starts True and is cleared by any parameter 1 or 5 error. Only then are Sage
                     ' connection and uploads skipped.
                     ProcessCmdLineProcess = True        ' gets set to false if there is an error later
 
@@ -315,16 +315,25 @@ Partial Public Class Form1
 
                         WriteLog("Automated processing - Parameter 5 (Company to connect to) = " & CompToUse & "", "No", "Company", "INFO", "", "")
                         ' Int on a numeric string truncates toward negative infinity before CInt,
-                        ' e.g. "2.9" gives 2 and "-2.5" gives -3. A non-numeric value throws here.
-                        CompNo = CInt(Int(CompToUse))
+                        ' e.g. "2.9" gives 2 and "-2.5" gives -3. A value that is not a company
+                        ' number is an error: the Excel location of parameter 1 is set back and
+                        ' nothing is uploaded.
+                        Try
+                            CompNo = CInt(Int(CompToUse))
+                        Catch ex As Exception
+                            WriteLog("Error in command line parameter 5. " & CompToUse & " is not a valid company number", "Yes", "Company", "INFO", "", "")
+                            If ProcessCmdLineProcess = True And sCmdLineExcelFile <> DefaultLocation Then UpdateExcelLocation(DefaultLocation)
+                            ProcessCmdLineProcess = False
+                        End Try
 
                     End If
 
 
                     If ProcessCmdLineProcess = True Then
 
-                        ' Connect to Sage
-                        ConnectToSage(CompNo)
+                        ' Connect to Sage. When that fails (logged there) no option runs, and
+                        ' there is nothing to disconnect or back up.
+                        Dim Connected As Boolean = ConnectToSage(CompNo)
 
 
                         WriteLog("------------------", "No", "System", "INFO", "", "")
@@ -334,18 +343,20 @@ Partial Public Class Form1
                         ' Options run in the order given and each is trimmed. An unrecognised or
                         ' empty entry (e.g. a trailing comma) is logged as FAIL and the loop
                         ' carries on.
-                        For Each Call_item As String In OptionsReturned
+                        If Connected Then
+                            For Each Call_item As String In OptionsReturned
 
-                            sFoundOption = Call_item
+                                sFoundOption = Call_item
 
-                            WriteLog("Option found... " & sFoundOption, "No", "System", "INFO", "", "")
+                                WriteLog("Option found... " & sFoundOption, "No", "System", "INFO", "", "")
 
-                            ' Find which process to run
-                            RunSageProcess(Trim(sFoundOption))
+                                ' Find which process to run
+                                RunSageProcess(Trim(sFoundOption))
 
-                            WriteLog("------------------", "No", "System", "INFO", "", "")
+                                WriteLog("------------------", "No", "System", "INFO", "", "")
 
-                        Next Call_item
+                            Next Call_item
+                        End If
 
 
                         ' UpdateExcelLocation wrote the override into the exe's config file, which
@@ -358,16 +369,18 @@ Partial Public Class Form1
 
                         End If
 
-                        ' Disconnects before the backup so the workbook is no longer in use when
-                        ' it is copied.
-                        DisconnectSage()
+                        If Connected Then
+                            ' Disconnects before the backup so the workbook is no longer in use when
+                            ' it is copied.
+                            DisconnectSage()
 
-                        ' provide a pause to allow processing to finish before backing up file
-                        Threading.Thread.Sleep(5000)
+                            ' provide a pause to allow processing to finish before backing up file
+                            Threading.Thread.Sleep(5000)
 
-                        ' Backs up the file actually used, which may be the parameter 1 override
-                        ' rather than the configured path.
-                        BackupExcelFile(sCmdLineExcelFile)
+                            ' Backs up the file actually used, which may be the parameter 1 override
+                            ' rather than the configured path.
+                            BackupExcelFile(sCmdLineExcelFile)
+                        End If
 
                     End If
 
@@ -478,7 +491,7 @@ Partial Public Class Form1
 #Region "General functions"
 
 
-    Public Sub ConnectToSage(ByVal CompNo As Integer)
+    Public Function ConnectToSage(ByVal CompNo As Integer) As Boolean
         Try
 
             txtMessage.Text = "Start connecting to Sage"
@@ -500,18 +513,20 @@ Partial Public Class Form1
                 txtMessage.Refresh()
                 SetButtonState()
             End If
+            Return True
 
         Catch ex As SageAccountingException
-            ' Errors are logged and swallowed, so the caller is not told whether the connection
-            ' succeeded. SetButtonState is skipped on failure, so IsAll is not promoted.
+            ' Errors are logged and False is returned, so the caller can tell that the connection
+            ' failed. SetButtonState is skipped on failure, so IsAll is not promoted.
             txtMessage.Text = "Error connecting to Sage"
             WriteLog("Error in Function : ConnectToSage : " & ex.Message, "Yes", "System", "FAIL", "", "")
         Catch ex As Exception
             txtMessage.Text = "Error connecting to Sage"
             WriteLog("Error in Function : ConnectToSage : " & ex.Message, "Yes", "System", "FAIL", "", "")
         End Try
+        Return False
 
-    End Sub
+    End Function
 
     Private Sub btnDisconnectAndStayIn_Click(sender As Object, e As EventArgs) Handles btnDisconnectAndStayIn.Click
 

@@ -33,6 +33,7 @@ Partial Public Class Form1
                     'The key was retrieved, determine whether a value is stored
                     sInstallPath = TryCast(regKeyValue, String)
                 End If
+                subKey.Close()
             End If
 
             'Load the assembly

@@ -28,7 +28,7 @@ Partial Public Class Form1
 
         'Trim the file path and extract the file name to a string
         Dim strFilePath = Trim(ExcelFileToBackup)
-        Dim strFileName = Path.GetFileName(strFilePath)
+        Dim strFileName = Path.GetFileNameWithoutExtension(strFilePath)
         Dim strExt = Path.GetExtension(strFilePath)
 
         'Define default destination folder for safe copies
@@ -579,6 +579,7 @@ Partial Public Class Form1
             txtMessage.Text = "Sage company data updated"
 
         Catch ex As Exception
+            Call DisconnectSage()
             WriteLog("Error getting Sage company data. Ensure correct username/password specified in Configuration", "Yes", "System", "FAIL")
 
             txtMessage.Text = "Error getting Sage company data. Ensure correct username/password specified in Configuration"

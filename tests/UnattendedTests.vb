@@ -123,7 +123,7 @@ Public Class UnattendedTests
             Assert.Equal(configured, Setting("Excel_File_Path"))
             Assert.Contains("| Customers | INFO | C131 |", text)
             Assert.DoesNotContain("C132", text)
-            Assert.Single(Directory.GetFiles(SafeCopies, "Night.xlsx_*.xlsx"))
+            Assert.Single(Directory.GetFiles(SafeCopies, "Night_*.xlsx"))
             Assert.Contains("Excel File Backed up to safe copies", Body(mail.ReceivedEmail.Single()))
         End Using
     End Sub
@@ -139,7 +139,7 @@ Public Class UnattendedTests
             Invoke(form, "btnExit_Click", form, EventArgs.Empty)
 
             Assert.Contains("Disconnected from Sage", Log())
-            Assert.Single(Directory.GetFiles(SafeCopies, "Upload.xlsx_*.xlsx"))
+            Assert.Single(Directory.GetFiles(SafeCopies, "Upload_*.xlsx"))
             Assert.True(File.Exists(WorkbookPath))
             Assert.Contains("Excel File Backed up to safe copies", Body(mail.ReceivedEmail.Single()))
             Assert.True(form.IsDisposed)
@@ -161,7 +161,7 @@ Public Class UnattendedTests
             Invoke(form, "BackupExcelFile", WorkbookPath)
 
             Dim copy As String = Directory.GetFiles(SafeCopies).Single()
-            Assert.Matches("Upload\.xlsx_" & Format(Now, "yyyyMMdd") & "\d{6}\.xlsx$", copy)
+            Assert.Matches("Upload_" & Format(Now, "yyyyMMdd") & "\d{6}\.xlsx$", copy)
             Assert.Equal(Not deleted, File.Exists(WorkbookPath))
             form.Dispose()
         End Using

@@ -51,8 +51,8 @@ Partial Public Class Form1
             xlsxConnection.Open()
 
             ' Single quotes in the keys are doubled, so O'Neil becomes 'O''Neil' in the literal.
-            ' This method uses Replace, which touches quotes only, while the other detail queries
-            ' go through DoubleChar, which also doubles * and ?.
+            ' This method uses Replace, while the other detail queries go through DoubleChar; both
+            ' touch quotes only.
             Dim sel As String = "SELECT AccountRef, Date, InvRef, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [SalesCredits$]" &
             " WHERE InvRef = '" & Replace(Convert.ToString(InvRef), "'", "''") & "' " &
             " and AccountRef = '" & Replace(Convert.ToString(AccountRef), "'", "''") & "'" &
@@ -504,8 +504,9 @@ Partial Public Class Form1
     End Function
 
     ''' <summary>
-    ''' This returns the input with every ', * and ? doubled, for embedding inside the quoted
-    ''' literals of the queries above. Example: O'Neil*1 becomes O''Neil**1. An empty or Nothing
+    ''' This returns the input with every ' doubled, for embedding inside the quoted literals of
+    ''' the queries above; * and ? are plain characters in an = comparison and stay as they are.
+    ''' Example: O'Neil*1 becomes O''Neil*1. An empty or Nothing
     ''' input skips the loop and returns Nothing, which &amp; concatenation treats as an empty
     ''' string, so the WHERE compares against ''.
     ''' </summary>
@@ -516,7 +517,7 @@ Partial Public Class Form1
 
         For i = 1 To Len(sqlStr)
             str = Mid(sqlStr, i, 1)
-            If str = "'" Or str = "*" Or str = "?" Then
+            If str = "'" Then
                 varDouChar = varDouChar + str + str
             Else
                 varDouChar = varDouChar & str
@@ -539,9 +540,9 @@ Partial Public Class Form1
     ''' log, and nothing is rethrown.
     ''' </summary>
     Private Sub SendEmailOld(ByVal BodyText As String)
+        Dim SmtpServer As New SmtpClient()
+        Dim Message As New MailMessage()
         Try
-            Dim SmtpServer As New SmtpClient()
-            Dim Message As New MailMessage()
 
             'Reading information from the App.Config file
             SmtpServer.Port = ConfigurationManager.AppSettings("SMTP_Port")
@@ -567,6 +568,9 @@ Partial Public Class Form1
         Catch ex As Exception
             txtMessage.Text = "Error sending email - check log for details"
             WriteLog("Error sending email " & ex.ToString, "Yes", "System", "ERROR", "", "")
+        Finally
+            Message.Dispose()
+            SmtpServer.Dispose()
         End Try
     End Sub
 

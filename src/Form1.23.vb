@@ -10,9 +10,9 @@ Partial Public Class Form1
     'Required by the Windows Form Designer
 
     Private Sub SendEmail(BodyText As String)
+        Dim SmtpServer As New Net.Mail.SmtpClient
+        Dim Mail As New Net.Mail.MailMessage
         Try
-            Dim SmtpServer As New Net.Mail.SmtpClient
-            Dim Mail As New Net.Mail.MailMessage
             ' Credentials and SSL are only set when the setting is exactly "Yes". Any other value
             ' sends with no login and no SSL. The from address is also used as the login name.
             If ConfigurationManager.AppSettings("SMTP_Use_SSL") = "Yes" Then
@@ -40,6 +40,9 @@ Partial Public Class Form1
         Catch ex As Exception
             txtMessage.Text = "Error sending email - check log for details"
             WriteLog(ex.ToString, "Yes", "System", "ERROR", "", "")
+        Finally
+            Mail.Dispose()
+            SmtpServer.Dispose()
         End Try
     End Sub
 

@@ -28,7 +28,7 @@ Partial Public Class Form1
 
         'Trim the file path and extract the file name to a string
         Dim strFilePath = Trim(ExcelFileToBackup)
-        Dim strFileName = Path.GetFileName(strFilePath)
+        Dim strFileName = Path.GetFileNameWithoutExtension(strFilePath)
         Dim strExt = Path.GetExtension(strFilePath)
 
         'Define default destination folder for safe copies
@@ -579,6 +579,7 @@ Partial Public Class Form1
             txtMessage.Text = "Sage company data updated"
 
         Catch ex As Exception
+            Call DisconnectSage()
             WriteLog("Error getting Sage company data. Ensure correct username/password specified in Configuration", "Yes", "System", "FAIL")
 
             txtMessage.Text = "Error getting Sage company data. Ensure correct username/password specified in Configuration"
@@ -597,6 +598,8 @@ Partial Public Class Form1
         Dim dtCompUpdate As New DataTable
         Dim dtCompFile As DataTable
         dtCompFile = DataGridView1.DataSource
+        'Nothing to write when the grid could not read the company file
+        If dtCompFile Is Nothing Then Exit Sub
         dtCompFile.WriteXml(ConfigurationManager.AppSettings.Item("Company_File_Path"))
         'Reset the data grid view
         Call CompGridGetData()
@@ -684,9 +687,9 @@ Partial Public Class Form1
                 My.Computer.FileSystem.MoveFile(logFile, newLogFileName)
             Next
         End If
-        'Move the current log file into the Old Logs folder
+        'Move the current log file into the Old Logs folder, stamped to the millisecond as a run may start within the same second
         logFile = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "LogFile.txt")
-        newLogFileName = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "Old Logs", "LogFile_" & Format(DateTime.Now, "yyyyMMddHHmmss") & ".txt")
+        newLogFileName = IO.Path.Combine(ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path"), "Old Logs", "LogFile_" & Format(DateTime.Now, "yyyyMMddHHmmssfff") & ".txt")
         If IO.File.Exists(logFile) Then My.Computer.FileSystem.MoveFile(logFile, newLogFileName)
 
         WriteLog("New log file created automatically for Command Line Execution", "No", "System", "INFO")

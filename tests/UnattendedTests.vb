@@ -67,6 +67,29 @@ Public Class UnattendedTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FiveParametersStartANewLogWhenARunInTheSameSecondTookTheArchiveName()
+        NewLog()
+        File.WriteAllText(LogPath, "earlier run" & Environment.NewLine)
+        If Directory.Exists(OldLogs) Then Directory.Delete(OldLogs, True)
+        Directory.CreateDirectory(OldLogs)
+        For Each second As Date In {Now, Now.AddSeconds(1), Now.AddSeconds(2)}
+            File.WriteAllText(Path.Combine(OldLogs, "LogFile_" & Format(second, "yyyyMMddHHmmss") & ".txt"), "same second")
+        Next
+        SetCommandLine(WorkbookPath, "customers", "no", "no", "0")
+        Dim form As New Form1()
+        Dim shown As New List(Of String)
+        Using AnswerMessageBoxes(Windows.Forms.DialogResult.OK, shown)
+            form.Show()
+        End Using
+
+        Assert.Empty(shown)
+        Assert.Contains("License Failed", Log())
+        Assert.Single(Directory.GetFiles(OldLogs, "LogFile_*.txt").Where(Function(f) File.ReadAllText(f).Contains("earlier run")))
+        Assert.Equal(3, Directory.GetFiles(OldLogs, "LogFile_*.txt").Count(Function(f) File.ReadAllText(f) = "same second"))
+        Assert.True(form.IsDisposed)
+    End Sub
+
     ''' <summary>Form1_Load's five-parameter branch stops at the refused licence, so this calls the steps it takes behind
     ''' it, in its order: parameter 1 as Excel_File_Path, the company, each option, the setting back, the backup, the mail.</summary>
     <Fact>
@@ -100,7 +123,7 @@ Public Class UnattendedTests
             Assert.Equal(configured, Setting("Excel_File_Path"))
             Assert.Contains("| Customers | INFO | C131 |", text)
             Assert.DoesNotContain("C132", text)
-            Assert.Single(Directory.GetFiles(SafeCopies, "Night.xlsx_*.xlsx"))
+            Assert.Single(Directory.GetFiles(SafeCopies, "Night_*.xlsx"))
             Assert.Contains("Excel File Backed up to safe copies", Body(mail.ReceivedEmail.Single()))
         End Using
     End Sub
@@ -116,7 +139,7 @@ Public Class UnattendedTests
             Invoke(form, "btnExit_Click", form, EventArgs.Empty)
 
             Assert.Contains("Disconnected from Sage", Log())
-            Assert.Single(Directory.GetFiles(SafeCopies, "Upload.xlsx_*.xlsx"))
+            Assert.Single(Directory.GetFiles(SafeCopies, "Upload_*.xlsx"))
             Assert.True(File.Exists(WorkbookPath))
             Assert.Contains("Excel File Backed up to safe copies", Body(mail.ReceivedEmail.Single()))
             Assert.True(form.IsDisposed)
@@ -138,7 +161,7 @@ Public Class UnattendedTests
             Invoke(form, "BackupExcelFile", WorkbookPath)
 
             Dim copy As String = Directory.GetFiles(SafeCopies).Single()
-            Assert.Matches("Upload\.xlsx_" & Format(Now, "yyyyMMdd") & "\d{6}\.xlsx$", copy)
+            Assert.Matches("Upload_" & Format(Now, "yyyyMMdd") & "\d{6}\.xlsx$", copy)
             Assert.Equal(Not deleted, File.Exists(WorkbookPath))
             form.Dispose()
         End Using

@@ -19,7 +19,8 @@ Partial Public Class Form1
 
 
     ''' <summary>
-    ''' Reads every customer row from the spreadsheet and creates it as a sales ledger account,
+    ''' Reads every customer row from the spreadsheet and creates it as a sales ledger account, or
+    ''' updates the account that already has its reference,
     ''' counting failures so the final message can report them. Any exception outside the per-row
     ''' handlers ends the whole run and goes to the outer Catch.
     ''' </summary>
@@ -57,7 +58,6 @@ Partial Public Class Form1
                         WriteLog("AccountRef not null", "No", "Customers", "INFO", Reference, "")
 
                         Dim myCust As Sage.Accounting.SalesLedger.Customer = Sage.Accounting.SalesLedger.CustomerFactory.Factory.Fetch(Reference)
-                        myCust = Nothing
                         If myCust Is Nothing Then
 
 

@@ -38,7 +38,8 @@ Public Class MasterDataTests
         UseWorkbook(TraderSheet("Customers") _
             .Row("C101", "Gamma Traders Ltd", "GAMMATRADERS", "1 High Street", "Leeds", "West Yorkshire", Nothing, "0113 555 0101", "0113 555 0102", "4000", "IEL", 30, 2500) _
             .Row("C102", "Delta Shops Ltd", Nothing, "2 Low Road", Nothing, Nothing, Nothing, Nothing, Nothing, "4000", "GB", Nothing, Nothing) _
-            .Row("C103", "Epsilon Ltd", "EPS", "3 Side Lane", Nothing, Nothing, Nothing, Nothing, Nothing, "8888", "GB", 30, 1000))
+            .Row("C103", "Epsilon Ltd", "EPS", "3 Side Lane", Nothing, Nothing, Nothing, Nothing, Nothing, "8888", "GB", 30, 1000) _
+            .Row("C002", "Beta Stores Group plc", "BETAGRP", "5 New Street", Nothing, Nothing, Nothing, "0161 555 0202", Nothing, "4000", "GB", 45, 15000))
         Dim form = Connect()
         RunOption(form, "customers")
 
@@ -50,9 +51,13 @@ Public Class MasterDataTests
         Assert.Equal(2500D, c101.CustomerAccount.CreditLimit)
         Assert.Equal("Delta Shops Ltd", Sage.Accounting.SalesLedger.CustomerFactory.Factory.Fetch("C102").Name)
         Assert.Null(Sage.Accounting.SalesLedger.CustomerFactory.Factory.Fetch("C103"))
+        Dim c002 = Sage.Accounting.SalesLedger.CustomerFactory.Factory.Fetch("C002")
+        Assert.Equal({"Beta Stores Group plc", "BETAGRP", "5 New Street", "0161 555 0202", "45", "15000"},
+                     {c002.Name, c002.ShortName, c002.MainAddress.AddressLine1, c002.MainTelephoneSubscriberNumber, c002.PaymentTermsDays.ToString(), c002.CustomerAccount.CreditLimit.ToString()})
         Assert.Contains("Customer C101 Posted successfully", Log())
         Assert.Contains("Customer C102 Posted successfully", Log())
         Assert.Contains("Customer C103 Post Failed Nominal code 8888 does not exist", Log())
+        Assert.Contains("Customer C002 Edited successfully", Log())
         Assert.Contains("Finished loading Customers To Sage With 1 errors.", Log())
         form.Dispose()
     End Sub

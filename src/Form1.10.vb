@@ -173,7 +173,7 @@ Partial Public Class Form1
                                     WriteLog("Customer " & Reference & " Posted successfully", "No", "Customers", "SUCCESS", Reference, "")
                                     txtMessage.Text = "Customer " & Reference & " Posted successfully"
                                 Catch ex As Sage.Accounting.Exceptions.SageAccountingException
-                                    WriteLog("Customer " & Reference & " Post Failed " & ex.Message.ToString(), "Yes", "Customers", "INFO", Reference, "")
+                                    WriteLog("Customer " & Reference & " Post Failed " & ex.Message.ToString(), "Yes", "Customers", "FAIL", Reference, "")
                                     txtMessage.Text = "Customer " & Reference & " Posted failed"
                                     Errors += 1
                                 Catch ex As Exception

@@ -16,7 +16,8 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Reads every row of the supplier sheet and creates each supplier in its own transaction.
+    ''' Reads every row of the supplier sheet and creates each supplier, or updates it when its
+    ''' reference already exists, in its own transaction.
     ''' Failures are logged and counted per row, and loading continues.
     ''' </summary>
     Sub UploadSuppliersToSage()
@@ -63,7 +64,6 @@ Partial Public Class Form1
                         WriteLog("AccountRef not null", "No", "Suppliers", "INFO", Acref, "")
 
                         Dim RecordExists As Supplier = SupplierFactory.Factory.Fetch(Acref)
-                        RecordExists = Nothing
 
                         If RecordExists Is Nothing Then   '// It means the record does not exist
 

@@ -63,7 +63,7 @@ Public Class MasterDataTests
     End Sub
 
     <Fact>
-    Public Sub SuppliersAreCreatedAndAnExistingReferenceIsRefused()
+    Public Sub SuppliersAreCreatedAndAnExistingReferenceIsEdited()
         NewLog()
         UseWorkbook(TraderSheet("Suppliers") _
             .Row("S101", "Zeta Metals Ltd", "ZETA", "9 Forge Way", "Sheffield", Nothing, Nothing, "0114 555 0199", Nothing, "5000", "GB", 45, 12000) _
@@ -80,10 +80,12 @@ Public Class MasterDataTests
         Assert.Equal(45, s101.PaymentTermsDays)
         Assert.Equal(12000D, s101.SupplierAccount.CreditLimit)
         Assert.Equal("Eta Plastics Ltd", Sage.Accounting.PurchaseLedger.SupplierFactory.Factory.Fetch("S102").Name)
-        Assert.Equal("Acme Components Ltd", Sage.Accounting.PurchaseLedger.SupplierFactory.Factory.Fetch("S001").Name)
+        Dim s001 = Sage.Accounting.PurchaseLedger.SupplierFactory.Factory.Fetch("S001")
+        Assert.Equal({"Acme Again Ltd", "ACME2", "100"}, {s001.Name, s001.ShortName, s001.SupplierAccount.CreditLimit.ToString()})
         Assert.Contains("Supplier S101 Posted successfully", Log())
-        Assert.Contains("Supplier S001 Post Failed Supplier account S001 already exists", Log())
-        Assert.Contains("Finished loading Suppliers To Sage with 1 errors.", Log())
+        Assert.Contains("Supplier S001 Edited successfully", Log())
+        Assert.Contains("Finished loading Suppliers To Sage", Log())
+        Assert.DoesNotContain("errors", Log())
         form.Dispose()
     End Sub
 

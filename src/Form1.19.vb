@@ -187,8 +187,8 @@ Partial Public Class Form1
                                             ' With a warehouse, an Update error skips Commit and
                                             ' goes to the FAIL handler below, which adds it to
                                             ' FailedProductsCounter. Without one, the error is
-                                            ' logged here as ERROR and execution carries on to
-                                            ' Commit.
+                                            ' logged here as ERROR first, then goes on to the same
+                                            ' FAIL handler.
                                             If HasWarehouse Then
                                                 Product.Update(CType(4, Sage.ObjectStore.UpdateFlags))
                                             Else
@@ -196,6 +196,7 @@ Partial Public Class Form1
                                                     Product.Update(CType(4, Sage.ObjectStore.UpdateFlags))
                                                 Catch ex As Exception
                                                     WriteLog("Product " & CStr(ProdCode) & " Error " & ex.Message.ToString, "Yes", "Products", "ERROR", ProdCode, "")
+                                                    Throw
                                                 End Try
                                             End If
 

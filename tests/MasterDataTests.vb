@@ -95,7 +95,8 @@ Public Class MasterDataTests
         UseWorkbook(New Sheet("Products", "ProductCode", "Name", "Description", "Manufacturer", "PartNo", "ProductGroup", "WH", "Bin") _
             .Row("P101", "Sprocket", "Steel sprocket", "Sprockets Inc", "SP-1", "GEN", "HOME", "B7") _
             .Row("P102", "Cog", Nothing, Nothing, Nothing, "COMP", "STORE2", "Unspecified") _
-            .Row("P103", "Gear", "Brass gear", Nothing, Nothing, "NOGROUP", "HOME", Nothing))
+            .Row("P103", "Gear", "Brass gear", Nothing, Nothing, "NOGROUP", "HOME", Nothing) _
+            .Row("P104", "Washer", Nothing, Nothing, Nothing, "NOGROUP", Nothing, Nothing))
         Dim form = Connect()
         RunOption(form, "products")
 
@@ -106,9 +107,12 @@ Public Class MasterDataTests
         Assert.Equal("COMP", StockItemFactory.Factory.Fetch("P102").ProductGroup.Code)
         Assert.Equal(0D, Level("P102", "STORE2", "Unspecified"))
         Assert.Null(StockItemFactory.Factory.Fetch("P103"))
+        Assert.Null(StockItemFactory.Factory.Fetch("P104"))
         Assert.Contains("Product P101 Posted successfully", Log())
         Assert.Contains("Product P103 Post Failed Stock item P103 has no product group", Log())
-        Assert.Contains("Finished loading Products To Sage with 1 errors.", Log())
+        Assert.Contains("Product P104 Post Failed Stock item P104 has no product group", Log())
+        Assert.DoesNotContain("Product P104 Posted successfully", Log())
+        Assert.Contains("Finished loading Products To Sage with 2 errors.", Log())
         form.Dispose()
     End Sub
 

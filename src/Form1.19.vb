@@ -408,13 +408,16 @@ Partial Public Class Form1
                         trans2 = New Sage.Accounting.Stock.Views.BinItemWarehouseViews()
                         trans2.Find(ueitems)
                         tran2 = trans2.First
-                        ' These three cases log an error but are not added to FailedTransferCount.
+                        ' These three cases log an error and are added to FailedTransferCount.
                         If tran1 Is Nothing And tran2 Is Nothing Then
                             WriteLog("Stock Trans error - Failed to setup both in & out transactions/locations", "Yes", "StockTrans", "ERROR", stdRef, "")
+                            FailedTransferCount += 1
                         ElseIf tran1 Is Nothing Then
                             WriteLog("Stock Trans error - Failed to setup out transaction/location", "Yes", "StockTrans", "ERROR", stdRef, "")
+                            FailedTransferCount += 1
                         ElseIf tran2 Is Nothing Then
                             WriteLog("Stock Trans error - Failed to setup in transaction/location", "Yes", "StockTrans", "ERROR", stdRef, "")
+                            FailedTransferCount += 1
                         Else
                             ' set allowable warnings
                             Dim QQuantityExceedsFreeStockAvailableException_type As Type = GetType(Sage.Accounting.Exceptions.QuantityExceedsFreeStockAvailableException)

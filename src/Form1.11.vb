@@ -408,8 +408,8 @@ NextRec:
                                 NominalSpecification = NominalSpecificationFactory.Factory.CreateNew(NomCode, CostCentre, Dept)
                                 NominalJournalInstrumentItem.NominalSpecification = NominalSpecification
 
-                                NominalJournalInstrumentItem.Narrative = Ref & " / " & Trim(Strings.Left(oDrDetail.Item("Details"), 20))
-                                WriteLog("Journal item narrative : " & Ref & " / " & Trim(Strings.Left(oDrDetail.Item("Details"), 20)), "No", "Journals", "INFO", "", "")
+                                NominalJournalInstrumentItem.Narrative = Ref & " / " & Trim(Strings.Left(Convert.ToString(oDrDetail.Item("Details")), 20))
+                                WriteLog("Journal item narrative : " & Ref & " / " & Trim(Strings.Left(Convert.ToString(oDrDetail.Item("Details")), 20)), "No", "Journals", "INFO", "", "")
 
                                 ' now attempt to read the tax code 
                                 TaxCode = TaxModule.TaxCodeFactory.Factory.FetchTaxCodeWithCode(CInt(Trim(oDrDetail.Item("TaxCode"))))

@@ -178,9 +178,9 @@ Partial Public Class Form1
 
                                     ' Only the first 20 characters of Details follow the reference
                                     ' in the narrative.
-                                    oOrderLine.Narrative = sRef & " / " & Trim(Strings.Left(dataReaderD("Details"), 20))
+                                    oOrderLine.Narrative = sRef & " / " & Trim(Strings.Left(Convert.ToString(dataReaderD("Details")), 20))
 
-                                    WriteLog("Journal item narrative : " & sRef & " / " & Trim(Strings.Left(dataReaderD("Details"), 20)), "No", "InterJournals", "INFO", sRef, sNextJournalNo)
+                                    WriteLog("Journal item narrative : " & sRef & " / " & Trim(Strings.Left(Convert.ToString(dataReaderD("Details")), 20)), "No", "InterJournals", "INFO", sRef, sNextJournalNo)
 
                                     Dim oTaxCode As Sage.Accounting.TaxModule.TaxCode
                                     ' A tax code that CInt cannot convert raises an exception, and

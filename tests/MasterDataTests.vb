@@ -125,7 +125,9 @@ Public Class MasterDataTests
             .Row("JNL1", Today, "1200", Nothing, Nothing, "Paid from bank", 9, -100) _
             .Row("JNL2", Today, "9998", Nothing, Nothing, "Suspense", 9, 50) _
             .Row("JNL3", Today, "8888", Nothing, Nothing, "Unknown code", 9, 10) _
-            .Row("JNL3", Today, "1200", Nothing, Nothing, "Bank", 9, -10))
+            .Row("JNL3", Today, "1200", Nothing, Nothing, "Bank", 9, -10) _
+            .Row("JNL4", Today, "7500", Nothing, Nothing, Nothing, 9, 20) _
+            .Row("JNL4", Today, "1200", Nothing, Nothing, "Bank", 9, -20))
         Dim form = Connect()
         RunOption(form, "journals")
 
@@ -134,6 +136,7 @@ Public Class MasterDataTests
         Assert.Equal(Today, jnl1.InstrumentDate)
         Assert.Equal({"7500/ADM/LON 100.00/0.00 JNL1 / Stationery", "1200// 0.00/100.00 JNL1 / Paid from bank"}, Lines(jnl1))
         Assert.Equal({"4000/NTH/SAL 0.00/50.00 JNL2 / Sales correction", "9998// 50.00/0.00 JNL2 / Suspense"}, Lines(PostedJournal("JNL2")))
+        Assert.Equal({"7500// 20.00/0.00 JNL4 / ", "1200// 0.00/20.00 JNL4 / Bank"}, Lines(PostedJournal("JNL4")))
         Assert.Matches("Journal J\d+ / JNL3 Post Failed Nominal code 8888// does not exist", Log())
         Assert.Contains("Finished loading Journals To Sage with 1 errors.", Log())
         form.Dispose()
@@ -149,7 +152,8 @@ Public Class MasterDataTests
             .Row("ZenneTec Demo Ltd", "IC1", Today, "7500", "ADM", "LON", "Recharge", 9, 100) _
             .Row("ZenneTec Demo Ltd", "IC1", Today, "4000", Nothing, Nothing, "Recharge income", 9, -30) _
             .Row("ZenneTec Trading Ltd", "IC2", Today, "7500", Nothing, Nothing, "Recharge", 9, 40) _
-            .Row("ZenneTec Trading Ltd", "IC3", Today, "8888", Nothing, Nothing, "Unknown code", 9, 15))
+            .Row("ZenneTec Trading Ltd", "IC3", Today, "8888", Nothing, Nothing, "Unknown code", 9, 15) _
+            .Row("ZenneTec Demo Ltd", "IC4", Today, "7500", Nothing, Nothing, Nothing, 9, 25))
         Dim form = Connect()
         RunOption(form, "interjournals")
         Dim host As New Sage.Accounting.Application
@@ -157,6 +161,7 @@ Public Class MasterDataTests
 
         host.ActiveCompany = host.Companies(0)
         Assert.Equal({"7500/ADM/LON 100.00/0.00 IC1 / Recharge", "4000// 0.00/30.00 IC1 / Recharge income", "9998// 0.00/70.00 Balancing Nominal Journal Line - IC1"}, Lines(PostedJournal("IC1")))
+        Assert.Equal({"7500// 25.00/0.00 IC4 / ", "9998// 0.00/25.00 Balancing Nominal Journal Line - IC4"}, Lines(PostedJournal("IC4")))
         host.ActiveCompany = host.Companies(1)
         Assert.Equal({"7500// 40.00/0.00 IC2 / Recharge", "9998// 0.00/40.00 Balancing Nominal Journal Line - IC2"}, Lines(PostedJournal("IC2")))
         Assert.Matches("Journal J\d+ / IC3 Post Failed Nominal code 8888// does not exist", Log())

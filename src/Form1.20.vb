@@ -114,7 +114,7 @@ Partial Public Class Form1
                             myBinItemWarehouseView = myBinItemWarehouseViews.First
 
                             If myBinItemWarehouseView Is Nothing Then
-                                WriteLog("Stock Adjustment error - Failed to setup out transaction/location", "Yes", "StockAdjs", "ERROR", myStockCode, "")
+                                Throw New Exception("Failed to setup out transaction/location")
                             End If
 
                             'allow sales item to have no free stock
@@ -221,7 +221,7 @@ Partial Public Class Form1
                             myBinItemWarehouseViewIn = myBinItemWarehouseViewsIn.First
 
                             If myBinItemWarehouseViewIn Is Nothing Then
-                                WriteLog("Stock Adjustment error - Failed to setup in transaction/location", "Yes", "StockAdjs", "ERROR", myStockCode, "")
+                                Throw New Exception("Failed to setup in transaction/location")
                             End If
 
                             'overstock is stock goes to the maxinum level

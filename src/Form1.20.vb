@@ -21,6 +21,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub UploadStockAdjsToSage()
         Dim myStockCode As String
+        Dim mySageCmd As New OleDbCommand
 
         Try
             WriteLog("Starting Stock Adjustment process", "No", "StockAdjs", "INFO", "", "")
@@ -37,7 +38,6 @@ Partial Public Class Form1
             Dim myCostPrice As Double
             Dim myQty As Double
 
-            Dim mySageCmd As New OleDbCommand
             mySageCmd = ExcelStkAdjsConnection()
 
             Dim mySageData As OleDbDataReader
@@ -331,9 +331,11 @@ Partial Public Class Form1
                 End Try
             End While
 
-            ' Closes the reader and disposes the command once all rows are read. This is skipped
-            ' when the outer Catch is taken.
+            ' Closes the reader and the workbook connection and disposes the command once all rows
+            ' are read. This is skipped when the outer Catch is taken; Finally then closes the
+            ' connection.
             mySageData.Close()
+            mySageCmd.Connection.Close()
             mySageCmd.Dispose()
 
             ' A nonzero count writes an ERROR summary and points the user to the log file. A zero
@@ -350,6 +352,8 @@ Partial Public Class Form1
         Catch ex As Exception
             WriteLog("Finished loading Stock Adjustment To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "StockAdjs", "ERROR", "", "")
             txtMessage.Text = "Finished loading Stock Adjustment To Sage with errors "
+        Finally
+            If mySageCmd IsNot Nothing AndAlso mySageCmd.Connection IsNot Nothing Then mySageCmd.Connection.Close()
         End Try
 
 

@@ -20,6 +20,13 @@ Namespace Global.System.Data.OleDb
             myConnection = connection
         End Sub
 
+        ''' <summary>The connection the command runs on.</summary>
+        Public ReadOnly Property Connection As OleDbConnection
+            Get
+                Return myConnection
+            End Get
+        End Property
+
         ''' <summary>The values for the ? markers, bound by position; their names are ignored.</summary>
         Public ReadOnly Property Parameters As OleDbParameterCollection
             Get

@@ -42,6 +42,11 @@ Namespace Global.System.Data.OleDb
             mySheets = ReadWorkbook(path)
         End Sub
 
+        ''' <summary>Releases the workbook read at Open; a later query on this connection fails as on a closed one.</summary>
+        Public Sub Close()
+            mySheets = Nothing
+        End Sub
+
         ''' <summary>
         ''' The sheet a query names, e.g. "Customers$" or "Customers". The name is matched without
         ''' regard to case; an unknown sheet throws the provider's message.

@@ -16,7 +16,8 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Reads every row of the supplier sheet and creates each supplier in its own transaction.
+    ''' Reads every row of the supplier sheet and creates each supplier, or updates it when its
+    ''' reference already exists, in its own transaction.
     ''' Failures are logged and counted per row, and loading continues.
     ''' </summary>
     Sub UploadSuppliersToSage()
@@ -63,7 +64,6 @@ Partial Public Class Form1
                         WriteLog("AccountRef not null", "No", "Suppliers", "INFO", Acref, "")
 
                         Dim RecordExists As Supplier = SupplierFactory.Factory.Fetch(Acref)
-                        RecordExists = Nothing
 
                         If RecordExists Is Nothing Then   '// It means the record does not exist
 
@@ -408,8 +408,8 @@ NextRec:
                                 NominalSpecification = NominalSpecificationFactory.Factory.CreateNew(NomCode, CostCentre, Dept)
                                 NominalJournalInstrumentItem.NominalSpecification = NominalSpecification
 
-                                NominalJournalInstrumentItem.Narrative = Ref & " / " & Trim(Strings.Left(oDrDetail.Item("Details"), 20))
-                                WriteLog("Journal item narrative : " & Ref & " / " & Trim(Strings.Left(oDrDetail.Item("Details"), 20)), "No", "Journals", "INFO", "", "")
+                                NominalJournalInstrumentItem.Narrative = Ref & " / " & Trim(Strings.Left(Convert.ToString(oDrDetail.Item("Details")), 20))
+                                WriteLog("Journal item narrative : " & Ref & " / " & Trim(Strings.Left(Convert.ToString(oDrDetail.Item("Details")), 20)), "No", "Journals", "INFO", "", "")
 
                                 ' now attempt to read the tax code 
                                 TaxCode = TaxModule.TaxCodeFactory.Factory.FetchTaxCodeWithCode(CInt(Trim(oDrDetail.Item("TaxCode"))))

@@ -38,7 +38,8 @@ Public Class MasterDataTests
         UseWorkbook(TraderSheet("Customers") _
             .Row("C101", "Gamma Traders Ltd", "GAMMATRADERS", "1 High Street", "Leeds", "West Yorkshire", Nothing, "0113 555 0101", "0113 555 0102", "4000", "IEL", 30, 2500) _
             .Row("C102", "Delta Shops Ltd", Nothing, "2 Low Road", Nothing, Nothing, Nothing, Nothing, Nothing, "4000", "GB", Nothing, Nothing) _
-            .Row("C103", "Epsilon Ltd", "EPS", "3 Side Lane", Nothing, Nothing, Nothing, Nothing, Nothing, "8888", "GB", 30, 1000))
+            .Row("C103", "Epsilon Ltd", "EPS", "3 Side Lane", Nothing, Nothing, Nothing, Nothing, Nothing, "8888", "GB", 30, 1000) _
+            .Row("C002", "Beta Stores Group plc", "BETAGRP", "5 New Street", Nothing, Nothing, Nothing, "0161 555 0202", Nothing, "4000", "GB", 45, 15000))
         Dim form = Connect()
         RunOption(form, "customers")
 
@@ -50,15 +51,19 @@ Public Class MasterDataTests
         Assert.Equal(2500D, c101.CustomerAccount.CreditLimit)
         Assert.Equal("Delta Shops Ltd", Sage.Accounting.SalesLedger.CustomerFactory.Factory.Fetch("C102").Name)
         Assert.Null(Sage.Accounting.SalesLedger.CustomerFactory.Factory.Fetch("C103"))
+        Dim c002 = Sage.Accounting.SalesLedger.CustomerFactory.Factory.Fetch("C002")
+        Assert.Equal({"Beta Stores Group plc", "BETAGRP", "5 New Street", "0161 555 0202", "45", "15000"},
+                     {c002.Name, c002.ShortName, c002.MainAddress.AddressLine1, c002.MainTelephoneSubscriberNumber, c002.PaymentTermsDays.ToString(), c002.CustomerAccount.CreditLimit.ToString()})
         Assert.Contains("Customer C101 Posted successfully", Log())
         Assert.Contains("Customer C102 Posted successfully", Log())
         Assert.Contains("Customer C103 Post Failed Nominal code 8888 does not exist", Log())
+        Assert.Contains("Customer C002 Edited successfully", Log())
         Assert.Contains("Finished loading Customers To Sage With 1 errors.", Log())
         form.Dispose()
     End Sub
 
     <Fact>
-    Public Sub SuppliersAreCreatedAndAnExistingReferenceIsRefused()
+    Public Sub SuppliersAreCreatedAndAnExistingReferenceIsEdited()
         NewLog()
         UseWorkbook(TraderSheet("Suppliers") _
             .Row("S101", "Zeta Metals Ltd", "ZETA", "9 Forge Way", "Sheffield", Nothing, Nothing, "0114 555 0199", Nothing, "5000", "GB", 45, 12000) _
@@ -75,10 +80,12 @@ Public Class MasterDataTests
         Assert.Equal(45, s101.PaymentTermsDays)
         Assert.Equal(12000D, s101.SupplierAccount.CreditLimit)
         Assert.Equal("Eta Plastics Ltd", Sage.Accounting.PurchaseLedger.SupplierFactory.Factory.Fetch("S102").Name)
-        Assert.Equal("Acme Components Ltd", Sage.Accounting.PurchaseLedger.SupplierFactory.Factory.Fetch("S001").Name)
+        Dim s001 = Sage.Accounting.PurchaseLedger.SupplierFactory.Factory.Fetch("S001")
+        Assert.Equal({"Acme Again Ltd", "ACME2", "100"}, {s001.Name, s001.ShortName, s001.SupplierAccount.CreditLimit.ToString()})
         Assert.Contains("Supplier S101 Posted successfully", Log())
-        Assert.Contains("Supplier S001 Post Failed Supplier account S001 already exists", Log())
-        Assert.Contains("Finished loading Suppliers To Sage with 1 errors.", Log())
+        Assert.Contains("Supplier S001 Edited successfully", Log())
+        Assert.Contains("Finished loading Suppliers To Sage", Log())
+        Assert.DoesNotContain("errors", Log())
         form.Dispose()
     End Sub
 
@@ -88,7 +95,8 @@ Public Class MasterDataTests
         UseWorkbook(New Sheet("Products", "ProductCode", "Name", "Description", "Manufacturer", "PartNo", "ProductGroup", "WH", "Bin") _
             .Row("P101", "Sprocket", "Steel sprocket", "Sprockets Inc", "SP-1", "GEN", "HOME", "B7") _
             .Row("P102", "Cog", Nothing, Nothing, Nothing, "COMP", "STORE2", "Unspecified") _
-            .Row("P103", "Gear", "Brass gear", Nothing, Nothing, "NOGROUP", "HOME", Nothing))
+            .Row("P103", "Gear", "Brass gear", Nothing, Nothing, "NOGROUP", "HOME", Nothing) _
+            .Row("P104", "Washer", Nothing, Nothing, Nothing, "NOGROUP", Nothing, Nothing))
         Dim form = Connect()
         RunOption(form, "products")
 
@@ -99,9 +107,12 @@ Public Class MasterDataTests
         Assert.Equal("COMP", StockItemFactory.Factory.Fetch("P102").ProductGroup.Code)
         Assert.Equal(0D, Level("P102", "STORE2", "Unspecified"))
         Assert.Null(StockItemFactory.Factory.Fetch("P103"))
+        Assert.Null(StockItemFactory.Factory.Fetch("P104"))
         Assert.Contains("Product P101 Posted successfully", Log())
         Assert.Contains("Product P103 Post Failed Stock item P103 has no product group", Log())
-        Assert.Contains("Finished loading Products To Sage with 1 errors.", Log())
+        Assert.Contains("Product P104 Post Failed Stock item P104 has no product group", Log())
+        Assert.DoesNotContain("Product P104 Posted successfully", Log())
+        Assert.Contains("Finished loading Products To Sage with 2 errors.", Log())
         form.Dispose()
     End Sub
 
@@ -114,7 +125,9 @@ Public Class MasterDataTests
             .Row("JNL1", Today, "1200", Nothing, Nothing, "Paid from bank", 9, -100) _
             .Row("JNL2", Today, "9998", Nothing, Nothing, "Suspense", 9, 50) _
             .Row("JNL3", Today, "8888", Nothing, Nothing, "Unknown code", 9, 10) _
-            .Row("JNL3", Today, "1200", Nothing, Nothing, "Bank", 9, -10))
+            .Row("JNL3", Today, "1200", Nothing, Nothing, "Bank", 9, -10) _
+            .Row("JNL4", Today, "7500", Nothing, Nothing, Nothing, 9, 20) _
+            .Row("JNL4", Today, "1200", Nothing, Nothing, "Bank", 9, -20))
         Dim form = Connect()
         RunOption(form, "journals")
 
@@ -123,6 +136,7 @@ Public Class MasterDataTests
         Assert.Equal(Today, jnl1.InstrumentDate)
         Assert.Equal({"7500/ADM/LON 100.00/0.00 JNL1 / Stationery", "1200// 0.00/100.00 JNL1 / Paid from bank"}, Lines(jnl1))
         Assert.Equal({"4000/NTH/SAL 0.00/50.00 JNL2 / Sales correction", "9998// 50.00/0.00 JNL2 / Suspense"}, Lines(PostedJournal("JNL2")))
+        Assert.Equal({"7500// 20.00/0.00 JNL4 / ", "1200// 0.00/20.00 JNL4 / Bank"}, Lines(PostedJournal("JNL4")))
         Assert.Matches("Journal J\d+ / JNL3 Post Failed Nominal code 8888// does not exist", Log())
         Assert.Contains("Finished loading Journals To Sage with 1 errors.", Log())
         form.Dispose()
@@ -138,7 +152,8 @@ Public Class MasterDataTests
             .Row("ZenneTec Demo Ltd", "IC1", Today, "7500", "ADM", "LON", "Recharge", 9, 100) _
             .Row("ZenneTec Demo Ltd", "IC1", Today, "4000", Nothing, Nothing, "Recharge income", 9, -30) _
             .Row("ZenneTec Trading Ltd", "IC2", Today, "7500", Nothing, Nothing, "Recharge", 9, 40) _
-            .Row("ZenneTec Trading Ltd", "IC3", Today, "8888", Nothing, Nothing, "Unknown code", 9, 15))
+            .Row("ZenneTec Trading Ltd", "IC3", Today, "8888", Nothing, Nothing, "Unknown code", 9, 15) _
+            .Row("ZenneTec Demo Ltd", "IC4", Today, "7500", Nothing, Nothing, Nothing, 9, 25))
         Dim form = Connect()
         RunOption(form, "interjournals")
         Dim host As New Sage.Accounting.Application
@@ -146,6 +161,7 @@ Public Class MasterDataTests
 
         host.ActiveCompany = host.Companies(0)
         Assert.Equal({"7500/ADM/LON 100.00/0.00 IC1 / Recharge", "4000// 0.00/30.00 IC1 / Recharge income", "9998// 0.00/70.00 Balancing Nominal Journal Line - IC1"}, Lines(PostedJournal("IC1")))
+        Assert.Equal({"7500// 25.00/0.00 IC4 / ", "9998// 0.00/25.00 Balancing Nominal Journal Line - IC4"}, Lines(PostedJournal("IC4")))
         host.ActiveCompany = host.Companies(1)
         Assert.Equal({"7500// 40.00/0.00 IC2 / Recharge", "9998// 0.00/40.00 Balancing Nominal Journal Line - IC2"}, Lines(PostedJournal("IC2")))
         Assert.Matches("Journal J\d+ / IC3 Post Failed Nominal code 8888// does not exist", Log())

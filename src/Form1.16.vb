@@ -388,9 +388,9 @@ Partial Public Class Form1
                     ' stays responsive during long files.
                     Windows.Forms.Application.DoEvents()
                 End While
-                GetSInvHeaderReader.Close()
-                GetSInvHeader.Dispose()
             End If
+            GetSInvHeaderReader.Close()
+            GetSInvHeader.Dispose()
             If ErrorCount > 0 Then
                 WriteLog("Finished loading Sales Invoices To Sage with " & ErrorCount.ToString & " errors.", "Yes", "", "", "", "")
                 txtMessage.Text = "Finished loading Sales Invoices To Sage with " & ErrorCount.ToString & " errors. Check log file."

@@ -454,10 +454,10 @@ Partial Public Class Form1
                     System.Windows.Forms.Application.DoEvents()
 
                 End While
-                'End SCHeaderReader connection
-                SCHeaderReader.Close()
-                excelSCHeadercon.Dispose()
             End If
+            'End SCHeaderReader connection
+            SCHeaderReader.Close()
+            excelSCHeadercon.Dispose()
 
             ' Only commit failures are counted. Skipped rows and analysis line errors do not
             ' change this total.

@@ -223,11 +223,10 @@ Partial Public Class Form1
 
                 Loop
 
-
-                rdr.Close()
-                olecmdSHtoSI.Dispose()
-
             End If
+
+            rdr.Close()
+            olecmdSHtoSI.Dispose()
 
             If erroredRecords > 0 Then
                 WriteLog("Finished loading Sales Receipts To Sage with " & erroredRecords.ToString & " errors.", "Yes", "SalesReceipts", "ERROR", "", "")
@@ -439,11 +438,10 @@ Partial Public Class Form1
 
                 Loop
 
-
-                rdr.Close()
-                olecmdPHtoSI.Dispose()
-
             End If
+
+            rdr.Close()
+            olecmdPHtoSI.Dispose()
 
             If erroredRecords > 0 Then
                 WriteLog("Finished loading Sales Payments To Sage with " & erroredRecords.ToString & " errors.", "Yes", "SalesPayments", "ERROR", "", "")

@@ -315,9 +315,9 @@ Partial Public Class Form1
                     ' message from being logged more than once.
                     RecCount += 1
                 End While
-                dr.Close()
-                MyCommand.Dispose()
             End If
+            dr.Close()
+            MyCommand.Dispose()
 
             ' Errors covers both the Update/Commit failures and the failures caught while filling
             ' in fields.

@@ -292,9 +292,9 @@ NextRec:
                     rec = rec + 1
 
                 Loop
-                oDr.Close()
-                oOleDbCommand.Dispose()
             End If
+            oDr.Close()
+            oOleDbCommand.Dispose()
 
             If ErrCount > 0 Then
                 WriteLog("Finished loading Suppliers To Sage with " & ErrCount.ToString & " errors.", "Yes", "Suppliers", "ERROR", "", "")
@@ -467,9 +467,9 @@ NextRec:
                     End If
                     rec += 1
                 Loop
-                oDr.Close()
-                oOleDbCommand.Dispose()
             End If
+            oDr.Close()
+            oOleDbCommand.Dispose()
             If ErrCount > 0 Then
                 WriteLog("Finished loading Journals To Sage with " & ErrCount.ToString & " errors.", "Yes", "Journals", "ERROR", "", "")
                 txtMessage.Text = "Finished loading Journals To Sage with " & ErrCount.ToString & " errors. Check log file."

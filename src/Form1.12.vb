@@ -281,11 +281,11 @@ Partial Public Class Form1
                     iSageCompany = 99
 
                 End While
-                dataReaderH.Close()
-                oComheader.Dispose()
 
 
             End If
+            dataReaderH.Close()
+            oComheader.Dispose()
 
             Call DisconnectAndResetButtons()
 

@@ -1024,14 +1024,14 @@ Partial Public Class Form1
 
 
                 End While
-                SOHeaderReader.Close()
-                STDSOPHeaderSQLCommand.Dispose()
             End If
+            SOHeaderReader.Close()
+            STDSOPHeaderSQLCommand.Dispose()
 
 
             ' intError counts skipped header rows, missing or rejected customers, unreadable
             ' detail rows, failed commits, lines without a TaxCode, lines that cannot be loaded
-            ' or whose price or discount is not a number, and 2 per bad warehouse or product.
+            ' or whose price or discount is not a number, and 1 per bad warehouse or product.
             ' Lines without price permission are not counted.
             If intError > 0 Then
                 WriteLog("Finished loading Sales Orders To Sage with " & intError.ToString & " errors.", "Yes", "SalesOrders", "ERROR", "", "")

@@ -731,13 +731,10 @@ Partial Public Class Form1
                     End If
                 End While
 
-                'we have finished reading the header info - close the dataset
-                sqlDataReader.Close()
-                sqlCommand.Dispose()
-            Else
-                sqlDataReader.Close()
-                sqlCommand.Dispose()
             End If
+            'we have finished reading the header info - close the dataset
+            sqlDataReader.Close()
+            sqlCommand.Dispose()
 
             ' ErrorCount covers incomplete header rows, customer, line, warehouse/product and commit
             ' failures across the whole run.

@@ -748,12 +748,9 @@ Partial Public Class Form1
 
                 End While
 
-                Readerobj.Close()
-                myHeaderCommand.Dispose()
-            Else
-                Readerobj.Close()
-                myHeaderCommand.Dispose()
             End If
+            Readerobj.Close()
+            myHeaderCommand.Dispose()
 
             ' NIL counts failures across all header rows. A run with no header rows finishes with
             ' the plain completion message.

@@ -376,7 +376,7 @@ Partial Public Class Form1
                                         ' any other row the order is marked incorrect, counted
                                         ' as an error and cancelled, and its rows are no longer read.
                                         If OleReader("TaxCode") Is System.DBNull.Value Then 'not a good entry
-                                            If Trim(OleReader("Product")).ToLower = "carriage" Then
+                                            If Trim(Convert.ToString(OleReader("Product"))).ToLower = "carriage" Then
                                                 WriteLog("Tax code missing Or does Not exist - ignored, System Default For Carriage used " & OleReader("TaxCode") & "", "No", "SalesOrders", "INFO", strInvRef, "")
                                             Else
                                                 WriteLog("Error loading Sales Order Return To Sage - missing TaxCode", "Yes", "SalesOrders", "Error", strInvRef, "")

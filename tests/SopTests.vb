@@ -100,9 +100,10 @@ Public Class SopTests
         Line(sheet, "SO-8", "C002", "Product", "P001", "WH", "HOME", "Qty", 2, "UnitPrice", 12, "DiscountAmount", 1, "TaxCode", 1)
         Line(sheet, "SO-12", "C002", "WH", "HOME", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
         Line(sheet, "SO-13", "C002", "Product", "P001", "Qty", 1, "UnitPrice", 12, "TaxCode", 1)
+        Line(sheet, "SO-14", "C002", "WH", "HOME", "Qty", 1, "UnitPrice", 12)
         Dim log As String = Run("salesorders", sheet)
 
-        Assert.Empty({"SO-4", "SO-5", "SO-6", "SO-7", "SO-11"}.Where(Function(number) Documents(Of SOPOrder)(number).Any()))
+        Assert.Empty({"SO-4", "SO-5", "SO-6", "SO-7", "SO-11", "SO-12", "SO-13", "SO-14"}.Where(Function(number) Documents(Of SOPOrder)(number).Any()))
         Dim item As SOPStandardItemLine = Documents(Of SOPOrder)("SO-8").Single().Lines.OfType(Of SOPStandardItemLine)().Single()
         Assert.Equal({2D, 12D, 1D}, {item.LineQuantity, item.UnitSellingPrice, item.UnitDiscountValue})
         Assert.Contains("Sales Order C001 / SO-4  - Product not found NOPE", log)
@@ -114,7 +115,7 @@ Public Class SopTests
         Assert.Contains("Sales Order C002 / SO-8 posted to Sage", log)
         Assert.Contains("Sales Order C002 / SO-12  - Product not found", log)
         Assert.Contains("Sales Order C002 / SO-13  - Bad WH/Product combination /P001", log)
-        Assert.Contains("Finished loading Sales Orders To Sage with 7 errors.", log)
+        Assert.Contains("Finished loading Sales Orders To Sage with 8 errors.", log)
     End Sub
 
     ''' <summary>A carriage row without TaxCode is taken at the system default, also where Carriage is a stock item.</summary>

@@ -248,6 +248,7 @@ Partial Public Class Form1
 
                                                     WriteLog("Nominal information Is Not valid", "Yes", "PurchaseInvoices", "Error", PInumber, "")
                                                     If nominalfilter.First Is Nothing Then ErrorPurchaseInvoice = False
+                                                    desc = ""
 
                                                 End Try
                                                 ' A null Value cell cannot convert to Double. The
@@ -272,6 +273,7 @@ Partial Public Class Form1
                                                 Catch ex As System.Exception
                                                     WriteLog("Nominal information Is Not valid", "Yes", "PurchaseInvoices", "Error", PInumber, "")
                                                     If nominalfilter.First Is Nothing Then ErrorPurchaseInvoice = False
+                                                    desc = ""
 
                                                 End Try
                                                 NominalValue = reader1("Value")

@@ -101,6 +101,7 @@ Partial Public Class Form1
                                 DetailData = True
                             Catch ex As Exception
                                 DetailData = False
+                                PCDetail.Dispose()
                                 WriteLog("Purchase Batch Credit " & POReference & " Error getting data from Excel - numeric format ", "Yes", "PurchaseCredits", "ERROR", POReference, "")
                                 txtMessage.Text = "Purchase Batch Credit " & POReference & " Error getting data from Excel - numeric format"
                             End Try
@@ -213,15 +214,15 @@ Partial Public Class Form1
                                                 Dim NominalItemAnalysis As Sage.Accounting.TradeLedger.NominalAnalysisItem = PCCredit.NominalAnalysisItems(0)
                                                 Try
                                                     ' If no nominal matches, First throws. The error is
-                                                    ' logged and the credit is not committed, and
-                                                    ' Narrative keeps whatever it held from the previous
-                                                    ' line.
+                                                    ' logged, the credit is not committed, and the line
+                                                    ' is logged with an empty Narrative.
                                                     NominalItemAnalysis.NominalSpecification = NewNominalQuery.First.NominalSpecification
                                                     Narrative = "PC / " & CreditSupplier.Reference & " " & Trim(PCNominalReader("Details"))
                                                     NominalItemAnalysis.Narrative = Narrative
                                                 Catch ex As Exception
                                                     WriteLog("Nominal information is not valid", "Yes", "PurchaseCredits", "ERROR", POReference, "")
                                                     If NewNominalQuery.First Is Nothing Then ValidDetail = False
+                                                    Narrative = ""
                                                 End Try
                                                 ' The amount is set outside the Try, so it is
                                                 ' applied even when the nominal lookup failed. A
@@ -241,6 +242,7 @@ Partial Public Class Form1
                                                 Catch ex As Exception
                                                     WriteLog("Nominal information is not valid", "Yes", "PurchaseCredits", "ERROR", POReference, "")
                                                     If NewNominalQuery.First Is Nothing Then ValidDetail = False
+                                                    Narrative = ""
                                                 End Try
                                                 PODetailValue = CDbl(PCNominalReader("Value"))
                                                 NominalItemAnalysis.Amount = PODetailValue

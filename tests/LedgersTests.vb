@@ -61,6 +61,7 @@ Public Class LedgersTests
         Assert.Contains("Purchase Invoice S001 LPI-1 committed", text)
         Assert.Contains("Purchase Invoice S002 LPI-2 committed", text)
         Assert.Contains("Nominal information Is Not valid", text)
+        Assert.Equal(1, Lines(text, "Batch added PI / S002 Bolts"))
         Assert.DoesNotContain("LPI-3 commit", text)
         Assert.DoesNotContain("Finished loading Purchase Invoices To Sage With", text)
     End Sub
@@ -89,6 +90,7 @@ Public Class LedgersTests
         Assert.Contains("Purchase Credit S002 LPC-2 committed", text)
         Assert.Contains("Purchase Credit S999 LPC-3 commit failed", text)
         Assert.Contains("Nominal information is not valid", text)
+        Assert.Equal(1, Lines(text, "Batch added PC / S002 Carriage"))
         Assert.DoesNotContain("LPC-4 commit", text)
         Assert.Contains("Finished loading Purchase Credits To Sage with 1 errors.", text)
     End Sub

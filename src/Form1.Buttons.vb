@@ -27,7 +27,6 @@ Partial Public Class Form1
                 SmtpServer.Port = CInt(ConfigurationManager.AppSettings("SMTP_Port"))
                 SmtpServer.Host = ConfigurationManager.AppSettings("SMTP_Host")
             End If
-            Mail = New System.Net.Mail.MailMessage
             Mail.From = New Net.Mail.MailAddress(ConfigurationManager.AppSettings("SMTP_From_Address"))
             ' MailAddressCollection.Add accepts a comma-separated list, so several recipients can
             ' be set in the one setting. An address given as command-line parameter 4 replaces it.
@@ -71,11 +70,10 @@ Partial Public Class Form1
     Private Sub OpenFileDialog1_FileOk(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles OpenFileDialog1.FileOk
         ' This only fills the text box. Unlike a drop, it does not write the path to the config
         ' file.
-        txtConfigExcelFilePath.Text = OpenFileDialog1.FileName.ToString
+        txtConfigExcelFilePath.Text = OpenFileDialog1.FileName
     End Sub
 
     Private Sub Form1_DragDrop(sender As Object, e As DragEventArgs) Handles MyBase.DragDrop
-        Dim files() As String = e.Data.GetData(DataFormats.FileDrop)
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             Dim FilePaths As String() =
           e.Data.GetData(DataFormats.FileDrop)

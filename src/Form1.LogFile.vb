@@ -57,7 +57,7 @@ Partial Public Class Form1
         WriteLog("New log file created", "No", "System", "INFO", "", "")
         WriteLog("E2S Starting up. Version no :  " & VersionNumber, "No", "System", "INFO", "", "")
         WriteLog("License - " & DaysLeft.ToString() & " days left till expiry", "No", "System", "INFO", "", "")
-        WriteLog("Machine Name : " & System.Environment.MachineName.ToString(), "No", "System", "INFO", "", "")
+        WriteLog("Machine Name : " & System.Environment.MachineName, "No", "System", "INFO", "", "")
         RefreshLogFile()
         txtMessage.Text = "New log file created"
     End Sub
@@ -107,7 +107,7 @@ Partial Public Class Form1
                 ' whether or not it also says "failed".
                 If strText.ToLower.Contains("error") = True Or strText.ToLower.Contains("failed") = True Or strText.ToLower.Contains("fail") = True Or strText.ToLower.Contains("load limit") = True Then
                     ' Each matching line is preceded by a blank line.
-                    txtDisplayLog.Text = txtDisplayLog.Text & vbNewLine & vbNewLine & strText.ToString
+                    txtDisplayLog.Text = txtDisplayLog.Text & vbNewLine & vbNewLine & strText
                 End If
                 strText = LogReader.ReadLine()
             End While

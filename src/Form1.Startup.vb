@@ -168,7 +168,7 @@ Partial Public Class Form1
                 ' check Param4
                 '--------------
 
-                EmailCommandLine = Trim((My.Application.CommandLineArgs(3).ToString).ToLower)
+                EmailCommandLine = Trim(My.Application.CommandLineArgs(3).ToLower)
                 Select Case EmailCommandLine
 
                     ' EmailSettings is assigned in every branch, so it is always set before it is
@@ -226,7 +226,7 @@ Partial Public Class Form1
                     ' Check Param1
                     '--------------
                     DefaultLocation = Trim(System.Configuration.ConfigurationManager.AppSettings("Excel_File_Path"))
-                    sCmdLineExcelFile = Trim(My.Application.CommandLineArgs(0).ToString)
+                    sCmdLineExcelFile = Trim(My.Application.CommandLineArgs(0))
 
                     If sCmdLineExcelFile = "" Then        ' If param 1 is blank, use system default (can be a folder or a xls filename)
                         WriteLog("Automated processing - Parameter 1 (xls to use) is blank, system default used", "No", "Datasource", "INFO", "", "")
@@ -236,7 +236,7 @@ Partial Public Class Form1
                     End If
 
                     ' Check that a xls file has been provided (either default or process to check for this)
-                    If Strings.Right((sCmdLineExcelFile), 4).ToLower = ".xls" Or Strings.Right((sCmdLineExcelFile), 5).ToLower = ".xlsx" Then
+                    If Strings.Right(sCmdLineExcelFile, 4).ToLower = ".xls" Or Strings.Right(sCmdLineExcelFile, 5).ToLower = ".xlsx" Then
 
                         ' Check that the xls file exists
                         If Not System.IO.File.Exists(sCmdLineExcelFile) Then        ' error - can't find it
@@ -266,7 +266,7 @@ Partial Public Class Form1
                     '--------------
                     ' Check Param2
                     '--------------
-                    CmdLineOptions = My.Application.CommandLineArgs(1).ToString
+                    CmdLineOptions = My.Application.CommandLineArgs(1)
 
                     WriteLog("Automated processing - Parameter 2 (options to run) = " & CmdLineOptions & "", "No", "Options", "INFO", "", "")
 
@@ -274,10 +274,10 @@ Partial Public Class Form1
                     '--------------
                     ' Check Param3
                     '--------------
-                    If My.Application.CommandLineArgs(2).ToString.ToLower = "yes" Then        ' param 3 specified as yes
+                    If My.Application.CommandLineArgs(2).ToLower = "yes" Then        ' param 3 specified as yes
                         ExcelDeleteOnExit = True
                         WriteLog("Automated processing - Parameter 3 (delete xls on exit) = Yes", "No", "DeleteFile", "INFO", "", "")
-                    ElseIf My.Application.CommandLineArgs(2).ToString.ToLower = "no" Then
+                    ElseIf My.Application.CommandLineArgs(2).ToLower = "no" Then
                         ExcelDeleteOnExit = False
                         WriteLog("Automated processing - Parameter 3 (delete xls on exit) = No", "No", "DeleteFile", "INFO", "", "")
                     Else        ' param 3 is blank - use app.config's setting 
@@ -306,7 +306,7 @@ Partial Public Class Form1
                     '--------------
                     ' Check Param5
                     '--------------
-                    CompToUse = Trim(My.Application.CommandLineArgs(4).ToString.ToLower)
+                    CompToUse = Trim(My.Application.CommandLineArgs(4).ToLower)
                     ' Blank maps to the 999 sentinel that ConnectToSage reads as "use the Company
                     ' app setting".
                     If CompToUse = "" Then
@@ -475,7 +475,7 @@ Partial Public Class Form1
         ex = e.ExceptionObject
         ' Joins message, source, stack trace and target method with " *****" separators into one
         ' log entry.
-        errMsg = ex.Message.ToString & " *****" & ex.Source.ToString & " *****" & ex.StackTrace.ToString & " *****" & ex.TargetSite.ToString
+        errMsg = ex.Message & " *****" & ex.Source & " *****" & ex.StackTrace & " *****" & ex.TargetSite.ToString
         MsgBox(errMsg)
         WriteLog(errMsg, "Yes", "System", "FAIL", "", "")
     End Sub
@@ -508,7 +508,7 @@ Partial Public Class Form1
             oApplication.Connect()
             If CompNo <> 998 Then        ' for manual disconnection we don't set this type of feedback
                 oApplication.ActiveCompany = oApplication.Companies(Comp)
-                CompName = oApplication.ActiveCompany.Name.ToString
+                CompName = oApplication.ActiveCompany.Name
                 WriteLog("Connected to company: " & CompName & "", "No", "System", "INFO", "", "")
                 txtMessage.Text = "You are connected to " & CompName & " and are ready to use the system"
                 txtMessage.Refresh()

@@ -299,24 +299,24 @@ Partial Public Class Form1
         Dim xmlCoRead As New XmlTextReader(ConfigurationManager.AppSettings.Item("Company_File_Path"))
         xmlCoRead.XmlResolver = Nothing
         Do While (xmlCoRead.Read())
-            If xmlCoRead.Name.ToString = "name" Then
+            If xmlCoRead.Name = "name" Then
                 sTempName = Trim(xmlCoRead.ReadString())
             End If
-            If xmlCoRead.Name.ToString = "path" Then
+            If xmlCoRead.Name = "path" Then
                 sTempPath = Trim(xmlCoRead.ReadString())
             End If
-            If xmlCoRead.Name.ToString = "nominal" Then
+            If xmlCoRead.Name = "nominal" Then
                 sTempNom = Trim(xmlCoRead.ReadString())
             End If
-            If xmlCoRead.Name.ToString = "cc" Then
+            If xmlCoRead.Name = "cc" Then
                 sTempCC = Trim(xmlCoRead.ReadString())
             End If
-            If xmlCoRead.Name.ToString = "dept" Then
+            If xmlCoRead.Name = "dept" Then
                 sTempDept = Trim(xmlCoRead.ReadString())
             End If
 
             'When we get to the end of a child (note flipped logic)
-            If xmlCoRead.Name.ToString = "company" And xmlCoRead.NodeType.ToString = "EndElement" Then
+            If xmlCoRead.Name = "company" And xmlCoRead.NodeType.ToString = "EndElement" Then
                 If Trim(sTempName) = Trim(Name) Then
                     GetCompanyDetailsByName.sPath = sTempPath
                     GetCompanyDetailsByName.sNominal = sTempNom
@@ -595,7 +595,6 @@ Partial Public Class Form1
     'Peform an update of the Company info from the companies console.
     Private Sub btnCompUpdate_Click(sender As Object, e As EventArgs) Handles btnCompUpdate.Click
         'Declare a dataset
-        Dim dtCompUpdate As New DataTable
         Dim dtCompFile As DataTable
         dtCompFile = DataGridView1.DataSource
         'Nothing to write when the grid could not read the company file
@@ -670,7 +669,7 @@ Partial Public Class Form1
     Private Sub StartNewLogFileCmdLine()
 
         'Declarations
-        Dim logFile, newLogFileName, oldLogFileDirPath, logFileDirPath As String
+        Dim logFile, newLogFileName, logFileDirPath As String
         logFileDirPath = ConfigurationManager.AppSettings.Item("Connector_Installation_Folder_Path")
 
         If Not IO.Directory.Exists(IO.Path.Combine(logFileDirPath, "Old Logs")) Then
@@ -695,7 +694,7 @@ Partial Public Class Form1
         WriteLog("New log file created automatically for Command Line Execution", "No", "System", "INFO")
         WriteLog("LORNETRA Starting up. Version no :  " & VersionNumber, "No", "System", "INFO")
         WriteLog("License - " & DaysLeft.ToString & " days left till expiry", "No", "System", "INFO")
-        WriteLog("Machine Name : " & System.Environment.MachineName.ToString, "No", "System", "INFO")
+        WriteLog("Machine Name : " & System.Environment.MachineName, "No", "System", "INFO")
         RefreshLogFile()
 
     End Sub

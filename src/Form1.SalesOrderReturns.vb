@@ -122,8 +122,7 @@ Partial Public Class Form1
             Dim intLoadCount As Integer = 0
             Dim typWarning As Type
 
-            Dim cmdHeader As New OleDbCommand
-            cmdHeader = ExcelSORetHeaderConnection()
+            Dim cmdHeader As OleDbCommand = ExcelSORetHeaderConnection()
             Dim dtrHeader As OleDbDataReader = cmdHeader.ExecuteReader()
 
 
@@ -262,7 +261,7 @@ Partial Public Class Form1
 
 
                             objSOPReturn = New SOPReturn
-                            objSOPReturn.EntryType = 0                          ' Set Return type (not charge)
+                            objSOPReturn.EntryType = SOPOrderEntryTypeEnum.SOPEntryTypeStandard                          ' Set Return type (not charge)
 
                             ' Looks up the customer by the spreadsheet account reference.
                             ' Nothing here is handled just below as an unknown customer.
@@ -296,7 +295,7 @@ Partial Public Class Form1
                                     objSOPReturn.DocumentDate = dtDocumentdate
                                     objSOPReturn.RequestedDeliveryDate = dtRequestedDeliveryDate
                                     objSOPReturn.PromisedDeliveryDate = dtPromisedDeliveryDate
-                                    objSOPReturn.DiscountOrSurchargeType = 0            ' Document Value Discount
+                                    objSOPReturn.DiscountOrSurchargeType = DiscountOrSurchargeTypeEnum.DiscountValue            ' Document Value Discount
                                     objSOPReturn.DocumentDiscountPercentValue = dblDocumentDiscountPercentValue
                                     objSOPReturn.CustomerDocumentNo = strCustomerDocumentNo
 
@@ -323,10 +322,9 @@ Partial Public Class Form1
                                 ' Load Detail Lines
 
                                 ' Open detail lines
-                                Dim cmdDetail As New OleDbCommand
                                 ' Detail rows are selected with the shortened invoice
                                 ' reference and the account reference of this header.
-                                cmdDetail = ExcelSORetDetailConnection(strInvoiceRef, strAccountRef)
+                                Dim cmdDetail As OleDbCommand = ExcelSORetDetailConnection(strInvoiceRef, strAccountRef)
                                 Try
                                     dtrExcelDetail = cmdDetail.ExecuteReader()
                                     blnValidDetailReader = True
@@ -594,7 +592,7 @@ Partial Public Class Form1
                                                     ' The fulfilment method is only forced to 0 when the
                                                     ' user may override it. Otherwise Sage keeps its own
                                                     ' choice.
-                                                    If objSOPReturn.SOPUserPermission.OverrideFulfilmentMethod = True Then objSOPStandardItemLine.FulfilmentMethod = 0
+                                                    If objSOPReturn.SOPUserPermission.OverrideFulfilmentMethod = True Then objSOPStandardItemLine.FulfilmentMethod = SOPOrderFulfilmentMethodEnum.SOPFulFilDefault
 
                                                     ' Registered on the line so that low stock does not
                                                     ' stop a return line being added.
@@ -866,7 +864,7 @@ Partial Public Class Form1
                                             ' A failed confirm or post is logged with the Sage
                                             ' message, counted and the return cancelled. The loop
                                             ' then moves to the next header.
-                                            WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & " commit failed " & ex.Message.ToString, "Yes", "SalesOrderReturns", "FAIL", strInvoiceRef, "")
+                                            WriteLog("Sales Order Returns " & strAccountRef & " / " & strInvoiceRef & " commit failed " & ex.Message, "Yes", "SalesOrderReturns", "FAIL", strInvoiceRef, "")
                                             txtMessage.Text = "Sales Order Returns " & strAccountRef & " " & strInvoiceRef & " commit failed"
                                             intError += 1
                                             objSOPReturn.Cancel()
@@ -897,10 +895,10 @@ Partial Public Class Form1
                 txtMessage.Text = "Finished loading Sales Order Returns To Sage"
             End If
         Catch ex As Sage.Accounting.Exceptions.SageAccountingException
-            WriteLog("Finished loading Sales Order Returns To Sage with errors" & ex.Message.ToString, "Yes", "SalesOrderReturns", "ERROR", "", "")
+            WriteLog("Finished loading Sales Order Returns To Sage with errors" & ex.Message, "Yes", "SalesOrderReturns", "ERROR", "", "")
             txtMessage.Text = "Finished loading Sales Order Returns To Sage with errors "
         Catch ex As Exception
-            WriteLog("Finished loading Sales Order Returns To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "SalesOrderReturns", "ERRO", "", "")
+            WriteLog("Finished loading Sales Order Returns To Sage with errors, .Net Error: " & ex.Message, "Yes", "SalesOrderReturns", "ERRO", "", "")
             txtMessage.Text = "Finished loading Sales Order Returns To Sage with errors "
         End Try
 

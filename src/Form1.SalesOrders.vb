@@ -46,15 +46,15 @@ Partial Public Class Form1
     ''' </summary>
     Public Sub UploadSalesOrdersToSage()
         Dim strInvRef, strAccountRef, strNomCode, strCostCentre, strDept As String
-        Dim strProductID, strWH, strDelName, strDelAdd1, strDelAdd2, strDelAdd3, strDelAdd4, strDelPostCode, strDelCountryCode, strDelPhoneNo, strDefaultSupplyWH As String
-        Dim strCustOderNo, strJobRef, strDescription, strPickingListComment, strDespatchNoteComment, strPriceCode As String
+        Dim strWH, strDelName, strDelAdd1, strDelAdd2, strDelAdd3, strDelAdd4, strDelPostCode, strDelCountryCode, strDelPhoneNo, strDefaultSupplyWH As String
+        Dim strCustOrderNo, strPickingListComment, strDespatchNoteComment As String
         Dim strAnalysis1, strAnalysis2, strAnalysis3, strAnalysis4, strAnalysis5, strAnalysis6, strAnalysis7, strAnalysis8, strAnalysis9, strAnalysis10 As String
         Dim strAnalysis11, strAnalysis12, strAnalysis13, strAnalysis14, strAnalysis15 As String
         Dim strAnalysis16, strAnalysis17, strAnalysis18, strAnalysis19, strAnalysis20 As String
         Dim intDelTaxCode, intTaxRateCode, intError, intLineCount As Integer
 
-        Dim dblOrderDiscount, dblUnitPrice, dblDiscountAmt, dblQuantity As Double
-        Dim blnHasData, blnValidID, blnError, blnOK, blnNewRecord, blnLinesOK, blnNomOK, blnCreditLimitWarning, blnCorrectLines As Boolean
+        Dim dblOrderDiscount As Double
+        Dim blnHasData, blnOK, blnLinesOK, blnNomOK, blnCorrectLines As Boolean
         Dim dtmDocDate, dtmRequestedDate, dtmPromisedDate As Date
 
         Dim objNominalSpecification As NominalSpecification
@@ -69,7 +69,6 @@ Partial Public Class Form1
         Dim blnUpdateCustomerOrderHeader As Boolean = True
         Dim blnUpdateStock As Boolean = True
 
-        Dim OleCmd As OleDbCommand
         Dim OleReader As OleDbDataReader
         Try
             WriteLog("Starting Loading Sales Orders To Sage", "No", "SalesOrders", "INFO", "", "")
@@ -82,9 +81,8 @@ Partial Public Class Form1
             '==========================
             ' get headers could be multiple headers in here
 
-            Dim STDSOPHeaderSQLCommand As New OleDbCommand
+            Dim STDSOPHeaderSQLCommand As OleDbCommand = ExcelSOHeaderConnection()
 
-            STDSOPHeaderSQLCommand = ExcelSOHeaderConnection()
             ' The header reader stays open for the whole run. Each order opens its own detail
             ' reader while it is open.
             Dim SOHeaderReader As OleDbDataReader = STDSOPHeaderSQLCommand.ExecuteReader
@@ -105,9 +103,9 @@ Partial Public Class Form1
                     End If
 
                     If SOHeaderReader.Item("CustOrderNo") Is System.DBNull.Value Then
-                        strCustOderNo = ""
+                        strCustOrderNo = ""
                     Else
-                        strCustOderNo = SOHeaderReader.Item("CustOrderNo")
+                        strCustOrderNo = SOHeaderReader.Item("CustOrderNo")
                     End If
 
                     If SOHeaderReader.Item("DelName") Is System.DBNull.Value Then
@@ -313,7 +311,7 @@ Partial Public Class Form1
                                         objSOPHeader.Warehouse = whStocks.First.WarehouseItem.Warehouse
                                     End If
 
-                                    objSOPHeader.CustomerDocumentNo = strCustOderNo
+                                    objSOPHeader.CustomerDocumentNo = strCustOrderNo
 
 
                                     blnOK = True
@@ -346,9 +344,8 @@ Partial Public Class Form1
 
                                 'update detail lines in SO -----------------------------------------------------------
 
-                                Dim OleCmd1 As New OleDbCommand
+                                Dim OleCmd1 As OleDbCommand = ExcelSODetailConnection(strInvRef, strAccountRef)
 
-                                OleCmd1 = ExcelSODetailConnection(strInvRef, strAccountRef)
 
 
                                 Try
@@ -1004,7 +1001,7 @@ Partial Public Class Form1
 
 
                                         Catch ex As Exception
-                                            WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & " commit failed " & ex.Message.ToString, "Yes", "SalesOrders", "FAIL", strInvRef, "")
+                                            WriteLog("Sales Order " & strAccountRef & " / " & strInvRef & " commit failed " & ex.Message, "Yes", "SalesOrders", "FAIL", strInvRef, "")
                                             txtMessage.Text = "Sales Order " & strAccountRef & " " & strInvRef & " commit failed"
                                             intError = intError + 1
                                             objSOPHeader.Cancel()
@@ -1045,10 +1042,10 @@ Partial Public Class Form1
         Catch ex As Sage.Accounting.Exceptions.SageAccountingException
             ' Any exception not caught within an order ends the whole run here. Later header
             ' rows are not read, and the summary above is not written.
-            WriteLog("Finished loading Sales Orders To Sage with errors " & ex.Message.ToString, "Yes", "SalesOrders", "ERROR", "", "")
+            WriteLog("Finished loading Sales Orders To Sage with errors " & ex.Message, "Yes", "SalesOrders", "ERROR", "", "")
             txtMessage.Text = "Finished loading Sales Orders To Sage with errors "
         Catch ex As Exception
-            WriteLog("Finished loading Sales Orders To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "SalesOrders", "ERROR", "", "")
+            WriteLog("Finished loading Sales Orders To Sage with errors, .Net Error: " & ex.Message, "Yes", "SalesOrders", "ERROR", "", "")
             txtMessage.Text = "Finished loading Sales Orders To Sage with errors "
 
         End Try

@@ -34,12 +34,11 @@ Partial Public Class Form1
             Dim RecCount As Integer
             Dim Errors As Integer
 
-            Dim objCust As Sage.Accounting.SalesLedger.Customers = Sage.Accounting.SalesLedger.CustomersFactory.Factory.CreateNew
+            Dim objCustomers As Sage.Accounting.SalesLedger.Customers = Sage.Accounting.SalesLedger.CustomersFactory.Factory.CreateNew
             count = 0
             RecCount = 0
             Errors = 0
-            Dim MyCommand As New OleDbCommand
-            MyCommand = ExcelCustomerConnection()
+            Dim MyCommand As OleDbCommand = ExcelCustomerConnection()
             Dim dr As OleDb.OleDbDataReader = MyCommand.ExecuteReader()
             If dr.HasRows Then
                 While dr.Read()
@@ -63,9 +62,9 @@ Partial Public Class Form1
 
 
                             Try
-                                ' New accounts are added through objCust, the collection created
+                                ' New accounts are added through objCustomers, the collection created
                                 ' before the loop.
-                                Dim newCust As Sage.Accounting.SalesLedger.Customer = CType(objCust.AddNew(), Sage.Accounting.SalesLedger.Customer)
+                                Dim newCust As Sage.Accounting.SalesLedger.Customer = CType(objCustomers.AddNew(), Sage.Accounting.SalesLedger.Customer)
 
                                 newCust.Reference = dr("AccountRef")
                                 newCust.Name = dr("Name")
@@ -128,14 +127,14 @@ Partial Public Class Form1
                                 ' If the CountryCode cell is empty, the account keeps whatever
                                 ' country it already has.
                                 If Not dr("CountryCode") Is DBNull.Value Then
-                                    Dim CountryCodeS As Sage.Accounting.SystemManager.CountryCode
+                                    Dim myCountryCode As Sage.Accounting.SystemManager.CountryCode
                                     Dim objCountryCodes As Sage.Accounting.SystemManager.CountryCodes = Sage.Accounting.SystemManager.CountryCodesFactory.Factory.CreateNew
                                     ' Only the first two characters are used for the lookup. If no
                                     ' country matches them, the first entry in the CountryCodes
                                     ' collection is used, so an unknown code never stops the row.
-                                    CountryCodeS = Sage.Accounting.SystemManager.CountryCodeFactory.Factory.Fetch(Microsoft.VisualBasic.Left(dr("CountryCode"), 2))
-                                    If Not CountryCodeS Is Nothing Then
-                                        newCust.CountryCode = CountryCodeS
+                                    myCountryCode = Sage.Accounting.SystemManager.CountryCodeFactory.Factory.Fetch(Microsoft.VisualBasic.Left(dr("CountryCode"), 2))
+                                    If Not myCountryCode Is Nothing Then
+                                        newCust.CountryCode = myCountryCode
                                     Else
                                         newCust.CountryCode = objCountryCodes.First
                                     End If
@@ -173,12 +172,12 @@ Partial Public Class Form1
                                     WriteLog("Customer " & Reference & " Posted successfully", "No", "Customers", "SUCCESS", Reference, "")
                                     txtMessage.Text = "Customer " & Reference & " Posted successfully"
                                 Catch ex As Sage.Accounting.Exceptions.SageAccountingException
-                                    WriteLog("Customer " & Reference & " Post Failed " & ex.Message.ToString(), "Yes", "Customers", "FAIL", Reference, "")
+                                    WriteLog("Customer " & Reference & " Post Failed " & ex.Message, "Yes", "Customers", "FAIL", Reference, "")
                                     txtMessage.Text = "Customer " & Reference & " Posted failed"
                                     Errors += 1
                                 Catch ex As Exception
 
-                                    WriteLog("Customer " & Reference & " Post Failed " & ex.Message.ToString(), "Yes", "Customers", "FAIL", Reference, "")
+                                    WriteLog("Customer " & Reference & " Post Failed " & ex.Message, "Yes", "Customers", "FAIL", Reference, "")
                                     txtMessage.Text = "Customer " & Reference & " Posted failed"
                                     Errors += 1
 
@@ -194,7 +193,7 @@ Partial Public Class Form1
                                 ' This catches failures while the fields are being filled in, such
                                 ' as a missing column or a value that cannot be converted. The row
                                 ' is logged and counted, but the on-screen message is not changed.
-                                WriteLog("Customer " & Reference & " Post Failed " & ex.Message.ToString(), "Yes", "Customers", "FAIL", Reference, "")
+                                WriteLog("Customer " & Reference & " Post Failed " & ex.Message, "Yes", "Customers", "FAIL", Reference, "")
                                 Errors += 1
                             End Try
 
@@ -252,11 +251,11 @@ Partial Public Class Form1
                             End If
 
                             If Not dr("CountryCode") Is DBNull.Value Then
-                                Dim CountryCodeS As Sage.Accounting.SystemManager.CountryCode
+                                Dim myCountryCode As Sage.Accounting.SystemManager.CountryCode
                                 Dim objCountryCodes As Sage.Accounting.SystemManager.CountryCodes = Sage.Accounting.SystemManager.CountryCodesFactory.Factory.CreateNew
-                                CountryCodeS = Sage.Accounting.SystemManager.CountryCodeFactory.Factory.Fetch(Microsoft.VisualBasic.Left(dr("CountryCode"), 2))
-                                If Not CountryCodeS Is Nothing Then
-                                    myCust.CountryCode = CountryCodeS
+                                myCountryCode = Sage.Accounting.SystemManager.CountryCodeFactory.Factory.Fetch(Microsoft.VisualBasic.Left(dr("CountryCode"), 2))
+                                If Not myCountryCode Is Nothing Then
+                                    myCust.CountryCode = myCountryCode
                                 Else
                                     myCust.CountryCode = objCountryCodes.First
                                 End If
@@ -284,11 +283,11 @@ Partial Public Class Form1
                                 WriteLog("Customer " & Reference & " Edited successfully", "No", "Customers", "SUCCESS", Reference, "")
                                 txtMessage.Text = "Customer " & Reference & " Edited successfully"
                             Catch ex As Sage.Accounting.Exceptions.SageAccountingException
-                                WriteLog("Customer " & Reference & " Edit Failed " & ex.Message.ToString(), "Yes", "Customers", "FAIL", Reference, "")
+                                WriteLog("Customer " & Reference & " Edit Failed " & ex.Message, "Yes", "Customers", "FAIL", Reference, "")
                                 txtMessage.Text = "Customer " & Reference & " Edit failed"
                                 Errors += 1
                             Catch ex As Exception
-                                WriteLog("Customer " & Reference & " Edit Failed " & ex.Message.ToString(), "Yes", "Customers", "FAIL", Reference, "")
+                                WriteLog("Customer " & Reference & " Edit Failed " & ex.Message, "Yes", "Customers", "FAIL", Reference, "")
                                 txtMessage.Text = "Customer " & Reference & " Edit failed"
                                 Errors += 1
                             End Try
@@ -330,7 +329,7 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
-            WriteLog("Finished loading Customers To Sage With errors, .Net Error:  " & ex.Message.ToString(), "Yes", "Customers", "ERROR", "", "")
+            WriteLog("Finished loading Customers To Sage With errors, .Net Error:  " & ex.Message, "Yes", "Customers", "ERROR", "", "")
             txtMessage.Text = "Finished loading Customers To Sage with errors "
         End Try
         ' Forces a collection once the load ends. The second collection picks up objects that only

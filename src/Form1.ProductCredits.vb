@@ -42,7 +42,7 @@ Partial Public Class Form1
         Dim objReader As OleDbDataReader
         Dim NominalCode As String
         Dim NomSpec As Sage.Accounting.Common.NominalSpecification
-        Dim ProductCode As String
+        Dim WarehouseName As String
         Dim Description As String
         Dim PickingListComment As String
         Dim DespatchNoteComment As String
@@ -57,7 +57,7 @@ Partial Public Class Form1
         Dim NominalGood As Boolean
         Dim allowableWarningType As Type
         Dim CreditNoteReturn As SOPCreditNoteReturn = Nothing
-        Dim SinglestockItem As New StockItem
+        Dim SinglestockItem As StockItem
         Dim StockItemList As New StockItems
         Dim CostCode As String
         Dim DeptCode As String
@@ -287,11 +287,10 @@ Partial Public Class Form1
                                 CreditNoteReturn.Update()
                                 Sage.Accounting.Application.Lock(CreditNoteReturn)
 
-                                Dim myDetailCommand As OleDbCommand = New OleDbCommand
 
                                 ' Detail rows are selected by the truncated InvRef together with
                                 ' the full AccountRef from the header row.
-                                myDetailCommand = ExcelCRNDetailConnection(InvRef, AccountRef)
+                                Dim myDetailCommand As OleDbCommand = ExcelCRNDetailConnection(InvRef, AccountRef)
 
                                 Try
                                     ' Any failure to open the detail reader is logged as a
@@ -432,10 +431,10 @@ Partial Public Class Form1
                                         Catch
                                             SinglestockItem = Nothing
                                         End Try
-                                        ' ProductCode holds the WH column, not the product. It is
+                                        ' WarehouseName holds the WH column, not the product. It is
                                         ' matched against the warehouse name below and printed as
                                         ' the warehouse in error messages.
-                                        ProductCode = Trim(Convert.ToString(objReader("WH")))
+                                        WarehouseName = Trim(Convert.ToString(objReader("WH")))
 
                                         If Not SinglestockItem Is Nothing Then
                                             ' Do something with the stockitem and populate the SOP items
@@ -445,7 +444,7 @@ Partial Public Class Form1
                                             ' Set up the search criteria for the most recent matching item
 
                                             warehouseitem.Query.Filters.Add(New Filter("Item", SinglestockItem.Item))
-                                            warehouseitem.Query.Filters.Add(New Filter("[Warehouse].[Name]", ProductCode))
+                                            warehouseitem.Query.Filters.Add(New Filter("[Warehouse].[Name]", WarehouseName))
                                             warehouseitem.Query.Find()
                                             Dim singlewarehouseitem As Sage.Accounting.Stock.Views.WarehouseStockItemView = Nothing
 
@@ -474,7 +473,7 @@ Partial Public Class Form1
                                                         ' current line.
                                                         If NominalGood Then
                                                             StandardItemLine.NominalSpecification = NomSpec
-                                                            WriteLog("Nominal found : " & NomSpec.Reference.ToString & " / " & NomSpec.Department.ToString & " / " & NomSpec.CostCentre.ToString, "No", "ProductCredits", "INFO", "", "")
+                                                            WriteLog("Nominal found : " & NomSpec.Reference & " / " & NomSpec.Department & " / " & NomSpec.CostCentre, "No", "ProductCredits", "INFO", "", "")
                                                         End If
                                                     Catch
                                                         WriteLog("Error setting Nominal Specification. Default used.", "Yes", "ProductCredits", "INFO", "", "")
@@ -519,10 +518,10 @@ Partial Public Class Form1
                                                         ' pricing unit and the trading unit. The same
                                                         ' MultipleOfBaseUnit is therefore passed for both
                                                         ' multiples.
-                                                        Dim tradeUnit1 As StockItemUnit = SinglestockItem.StockUnitOfMeasure.StockItemUnit
-                                                        picker.StockUnitMultiple = tradeUnit1.MultipleOfBaseUnit
-                                                        picker.PricingUnit = tradeUnit1
-                                                        picker.TradingUnitMultiple = tradeUnit1.MultipleOfBaseUnit
+                                                        Dim stockUnit As StockItemUnit = SinglestockItem.StockUnitOfMeasure.StockItemUnit
+                                                        picker.StockUnitMultiple = stockUnit.MultipleOfBaseUnit
+                                                        picker.PricingUnit = stockUnit
+                                                        picker.TradingUnitMultiple = stockUnit.MultipleOfBaseUnit
 
                                                         picker.TradingCurrency = SalesCustomer.CustomerAccount.Currency
                                                         Dim priceProfile As PriceProfile = picker.Evaluate()
@@ -536,7 +535,7 @@ Partial Public Class Form1
                                                             ' DBNull check alone. The nested Try therefore
                                                             ' handles most cells rather than being a rare
                                                             ' fallback.
-                                                            If CType(objReader("UnitPrice") Is System.DBNull.Value, Boolean) Or objReader("UnitPrice") = "" Then
+                                                            If objReader("UnitPrice") Is System.DBNull.Value Or objReader("UnitPrice") = "" Then
                                                                 StandardItemLine.UnitSellingPrice = priceProfile.Price
                                                                 WriteLog("No UnitPrice provided so best customer price used : " & priceProfile.Price.ToString, "No", "ProductCredits", "INFO", "", "")
                                                             Else
@@ -651,7 +650,7 @@ Partial Public Class Form1
                                             Else
                                                 GoodToPost = False
                                                 NIL = NIL + 1
-                                                WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - Bad WH/Product combination " & ProductCode & "/" & Trim(CStr(objReader("Product"))) & " ", "Yes", "ProductCredits", "ERROR", InvRef, "")
+                                                WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - Bad WH/Product combination " & WarehouseName & "/" & Trim(CStr(objReader("Product"))) & " ", "Yes", "ProductCredits", "ERROR", InvRef, "")
                                                 CreditNoteReturn.Cancel()
                                                 WriteLog("Product Credit Note cancelled", "No", "ProductCredits", "INFO", "", "")
                                             End If
@@ -725,7 +724,7 @@ Partial Public Class Form1
 
 
                                         Catch ex As Exception
-                                            WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & " commit failed " & ex.Message.ToString, "Yes", "ProductCredits", "FAIL", InvRef, "")
+                                            WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & " commit failed " & ex.Message, "Yes", "ProductCredits", "FAIL", InvRef, "")
                                             txtMessage.Text = "Credit Note " & AccountRef & " " & InvRef & " commit failed"
                                             NIL = NIL + 1
 
@@ -763,10 +762,10 @@ Partial Public Class Form1
             End If
 
         Catch sex As Sage.Accounting.Exceptions.SageAccountingException
-            WriteLog("Finished loading Product Credit Notes To Sage with errors" & sex.Message.ToString, "Yes", "ProductCredits", "INFO", "", "")
+            WriteLog("Finished loading Product Credit Notes To Sage with errors" & sex.Message, "Yes", "ProductCredits", "INFO", "", "")
             txtMessage.Text = "Finished loading Product Credit Notes To Sage with errors "
         Catch ex As Exception
-            WriteLog("Finished loading Product Credit Notes To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "ProductCredits", "INFO", "", "")
+            WriteLog("Finished loading Product Credit Notes To Sage with errors, .Net Error: " & ex.Message, "Yes", "ProductCredits", "INFO", "", "")
             txtMessage.Text = "Finished loading Product Credit Notes To Sage with errors "
         End Try
         ' The second collection reclaims objects whose finalizers ran during the first pass.

@@ -68,7 +68,7 @@ Partial Public Class Form1
         Dim SOPInvoice As Sage.Accounting.SOP.SOPInvoiceOrder = Nothing
         ' One stock item collection is created up front and used to look up the product on every
         ' line of every invoice.
-        Dim StockItem As New Sage.Accounting.Stock.StockItem
+        Dim StockItem As Sage.Accounting.Stock.StockItem
         Dim StockItemCollection As New Sage.Accounting.Stock.StockItems
         Dim Recalculate As Boolean = True
         Dim ConfirmRecalculateQuantities As Boolean = True
@@ -84,8 +84,7 @@ Partial Public Class Form1
             Dim warningType As System.Type
 
 
-            Dim sqlCommand As New OleDb.OleDbCommand
-            sqlCommand = ExcelInvHeaderConnection()
+            Dim sqlCommand As OleDb.OleDbCommand = ExcelInvHeaderConnection()
             Dim sqlDataReader As System.Data.OleDb.OleDbDataReader = sqlCommand.ExecuteReader()
             ' With no header rows nothing is processed, and the run reports a clean finish.
             If sqlDataReader.HasRows = True Then
@@ -271,10 +270,9 @@ Partial Public Class Form1
                             ' The header is saved with Update and then locked before any line is
                             ' read, so lines are added to an order that already exists.
                             Sage.Accounting.Application.Lock(SOPInvoice)
-                            Dim sqlCommand2 As New OleDb.OleDbCommand
                             ' The reference passed here is the value truncated to 30 characters,
                             ' together with the account. Line rows are matched on that pair.
-                            sqlCommand2 = ExcelInvDetailConnection(strTransref, strAccount)
+                            Dim sqlCommand2 As OleDb.OleDbCommand = ExcelInvDetailConnection(strTransref, strAccount)
 
                             'initialise sql data reader
                             Try
@@ -393,19 +391,19 @@ Partial Public Class Form1
                                     End If
 
 
-                                    ' slestransspec is only used when lineNominalCodesValid is
+                                    ' salesTransSpec is only used when lineNominalCodesValid is
                                     ' True. That flag is set on every line and becomes True only
                                     ' after a successful fetch, so a stale value from an earlier
                                     ' line is never applied.
-                                    Dim slestransspec As Sage.Accounting.Common.NominalSpecification
+                                    Dim salesTransSpec As Sage.Accounting.Common.NominalSpecification
                                     Try
-                                        slestransspec = NominalSpecificationFactory.Factory.CreateNew(nomCode, costCentre, dept)
+                                        salesTransSpec = NominalSpecificationFactory.Factory.CreateNew(nomCode, costCentre, dept)
 
 
                                         ' An unknown or failing nominal, cost centre or department
                                         ' combination is only logged. The line is still added,
                                         ' with the nominal Sage chooses.
-                                        If NominalCodeFactory.Factory.Fetch(slestransspec) IsNot Nothing Then
+                                        If NominalCodeFactory.Factory.Fetch(salesTransSpec) IsNot Nothing Then
                                             lineNominalCodesValid = True
                                         Else
                                             WriteLog("Nominal code supplied does not exist - ignored (" & nomCode & "/" & costCentre & "/" & dept & ")", "Yes", "ProductInvoices", "ERROR", strTransref, "")
@@ -451,8 +449,8 @@ Partial Public Class Form1
                                                 'Note that if the user fails to specify a valid nominal code, value will be null - error will be generated
                                                 Try
                                                     If lineNominalCodesValid Then
-                                                        orderLine.NominalSpecification = slestransspec
-                                                        WriteLog("Nominal found : " & slestransspec.Reference.ToString() & " / " & slestransspec.Department.ToString() & " / " & slestransspec.CostCentre.ToString(), "No", "ProductInvoices", "INFO", strTransref, "")
+                                                        orderLine.NominalSpecification = salesTransSpec
+                                                        WriteLog("Nominal found : " & salesTransSpec.Reference & " / " & salesTransSpec.Department & " / " & salesTransSpec.CostCentre, "No", "ProductInvoices", "INFO", strTransref, "")
                                                     End If
                                                 Catch ex As Exception
                                                     WriteLog("Error setting Nominal Specification. Default used.", "Yes", "ProductInvoices", "ERROR", strTransref, "")
@@ -512,7 +510,7 @@ Partial Public Class Form1
                                                         ' overrides it.
                                                         If sqlDataReaderInvoice("UnitPrice") Is System.DBNull.Value Or sqlDataReaderInvoice("UnitPrice") = "" Then
                                                             orderLine.UnitSellingPrice = bestInvoicePriceAndDiscount.Price
-                                                            Console.WriteLine(("No UnitPrice provided so best customer price used : " & bestInvoicePriceAndDiscount.Price.ToString()))
+                                                            Console.WriteLine("No UnitPrice provided so best customer price used : " & bestInvoicePriceAndDiscount.Price.ToString())
                                                         Else
                                                             orderLine.UnitSellingPrice = CDbl(sqlDataReaderInvoice("UnitPrice"))
                                                         End If
@@ -525,7 +523,7 @@ Partial Public Class Form1
                                                         Try
                                                             If sqlDataReaderInvoice("UnitPrice") Is System.DBNull.Value Then
                                                                 orderLine.UnitSellingPrice = bestInvoicePriceAndDiscount.Price
-                                                                Console.WriteLine(("No UnitPrice provided so best customer price used : " & bestInvoicePriceAndDiscount.Price.ToString()))
+                                                                Console.WriteLine("No UnitPrice provided so best customer price used : " & bestInvoicePriceAndDiscount.Price.ToString())
                                                             Else
                                                                 orderLine.UnitSellingPrice = CDbl(sqlDataReaderInvoice("UnitPrice"))
                                                             End If
@@ -549,7 +547,7 @@ Partial Public Class Form1
                                                                 orderLine.UnitDiscountValue = sqlDataReaderInvoice("DiscountAmount")
                                                             End If
                                                         End If
-                                                    Catch exrr As Exception
+                                                    Catch ex As Exception
                                                         ' Same retry pattern as the price: the second
                                                         ' attempt skips the "" test, and any further failure
                                                         ' is passed on and fails the line.
@@ -714,7 +712,7 @@ Partial Public Class Form1
                                         Sage.Accounting.Application.AllowableWarnings.Delete(SOPInvoice, GetType(DeliveryDateIsEarlierThanOrderDateException))
                                         Sage.Accounting.Application.AllowableWarnings.Delete(SOPInvoice, GetType(DeliveryDateIsInThePastException))
                                     Catch ex As Exception
-                                        WriteLog("Product Invoice " & strAccount & " / " & strTransref & " commit failed " & ex.Message.ToString(), "Yes", "ProductInvoices", "FAIL", strTransref, "")
+                                        WriteLog("Product Invoice " & strAccount & " / " & strTransref & " commit failed " & ex.Message, "Yes", "ProductInvoices", "FAIL", strTransref, "")
                                         txtMessage.Text = "Product Invoice " & strAccount & " " & strTransref & " commit failed"
                                         ErrorCount = ErrorCount + 1
                                         SOPInvoice.Cancel()
@@ -747,11 +745,11 @@ Partial Public Class Form1
             End If
 
         Catch ex As Sage.Accounting.Exceptions.SageAccountingException
-            WriteLog("Finished loading Product Invoices To Sage with errors" & ex.Message.ToString(), "Yes", "ProductInvoices", "ERROR", "", "")
+            WriteLog("Finished loading Product Invoices To Sage with errors" & ex.Message, "Yes", "ProductInvoices", "ERROR", "", "")
             txtMessage.Text = "Finished loading Product Invoices To Sage with errors "
 
         Catch ex As Exception
-            WriteLog("Finished loading Product Invoices To Sage with errors, .Net Error: " & ex.Message.ToString(), "Yes", "ProductInvoices", "ERROR", "", "")
+            WriteLog("Finished loading Product Invoices To Sage with errors, .Net Error: " & ex.Message, "Yes", "ProductInvoices", "ERROR", "", "")
             txtMessage.Text = "Finished loading Product Invoices To Sage with errors "
         End Try
 

@@ -30,7 +30,7 @@ Partial Public Class Form1
         Dim sCostCentre As String
         Dim sDept As String
         Dim dLineAmount As Double
-        Dim iLineCount As Integer
+        Dim iJournalCount As Integer
         Dim sCompany As String
         Dim iSageCompany As Integer = 99
         Dim sRef As String
@@ -47,13 +47,12 @@ Partial Public Class Form1
 
             WriteLog("Starting Loading Inter Journals To Sage", "No", "InterJournals", "INFO", "", "")
 
-            iLineCount = 0
+            iJournalCount = 0
             Dim iRejects As Integer = 0
 
 
-            Dim oComheader As New OleDb.OleDbCommand()
+            Dim oComheader As OleDb.OleDbCommand = ExcelInterJournalsHeaderConnection()
 
-            oComheader = ExcelInterJournalsHeaderConnection()
 
             Dim dataReaderH As System.Data.OleDb.OleDbDataReader
             dataReaderH = oComheader.ExecuteReader()
@@ -68,7 +67,7 @@ Partial Public Class Form1
                         'missing reference, don't load
                     Else
 
-                        If iLineCount < LoadLimit Then
+                        If iJournalCount < LoadLimit Then
 
                             ' Each journal may belong to a different company, so any open session
                             ' is closed before connecting with this row's company path.
@@ -126,11 +125,10 @@ Partial Public Class Form1
                             WriteLog("Journal No : " & sNextJournalNo & " allocated", "No", "InterJournals", "INFO", sRef, sNextJournalNo)
 
                             'now we know the reference and Journal no, lets get the details.
-                            Dim oComDetail As New OleDb.OleDbCommand()
 
                             ' The detail rows are filtered by this header's company and reference,
                             ' so only lines for this journal are added before the balancing line.
-                            oComDetail = ExcelInterJournalsDetailConnection(sCompany, sRef)
+                            Dim oComDetail As OleDb.OleDbCommand = ExcelInterJournalsDetailConnection(sCompany, sRef)
 
                             Dim dataReaderD As System.Data.OleDb.OleDbDataReader
                             dataReaderD = oComDetail.ExecuteReader()
@@ -145,8 +143,8 @@ Partial Public Class Form1
 
                                 While dataReaderD.Read()
 
-                                    Dim oOrderLine As NominalJournalInstrumentItem = Nothing
-                                    oOrderLine = oJ.CreateNewInstrumentItem()
+                                    Dim oJournalLine As NominalJournalInstrumentItem = Nothing
+                                    oJournalLine = oJ.CreateNewInstrumentItem()
 
                                     dLineAmount = dataReaderD("Value")
 
@@ -172,13 +170,13 @@ Partial Public Class Form1
 
                                     Dim dnspec As Sage.Accounting.Common.NominalSpecification = _
                                     Sage.Accounting.Common.NominalSpecificationFactory.Factory.CreateNew(sNomCode, sCostCentre, sDept)
-                                    oOrderLine.NominalSpecification = dnspec
+                                    oJournalLine.NominalSpecification = dnspec
 
                                     WriteLog("Nominal specification applied to journal instrument", "No", "InterJournals", "INFO", sRef, sNextJournalNo)
 
                                     ' Only the first 20 characters of Details follow the reference
                                     ' in the narrative.
-                                    oOrderLine.Narrative = sRef & " / " & Trim(Strings.Left(Convert.ToString(dataReaderD("Details")), 20))
+                                    oJournalLine.Narrative = sRef & " / " & Trim(Strings.Left(Convert.ToString(dataReaderD("Details")), 20))
 
                                     WriteLog("Journal item narrative : " & sRef & " / " & Trim(Strings.Left(Convert.ToString(dataReaderD("Details")), 20)), "No", "InterJournals", "INFO", sRef, sNextJournalNo)
 
@@ -187,23 +185,23 @@ Partial Public Class Form1
                                     ' the whole journal is counted as a reject. If no tax code is
                                     ' found, the line keeps its default.
                                     oTaxCode = Sage.Accounting.TaxModule.TaxCodeFactory.Factory.FetchTaxCodeWithCode(CInt(Trim(dataReaderD("TaxCode"))))
-                                    If Not (oTaxCode Is Nothing) Then oOrderLine.TaxCode = oTaxCode
+                                    If Not (oTaxCode Is Nothing) Then oJournalLine.TaxCode = oTaxCode
 
                                     ' A negative value becomes a credit for its absolute amount,
                                     ' and zero or positive becomes a debit. For example, -120
                                     ' posts as a credit of 120.
                                     If dLineAmount < 0 Then
                                         dLineAmount = dLineAmount * -1
-                                        oOrderLine.CreditAmount = dLineAmount
+                                        oJournalLine.CreditAmount = dLineAmount
                                     Else
-                                        oOrderLine.DebitAmount = dLineAmount
+                                        oJournalLine.DebitAmount = dLineAmount
                                     End If
 
                                 End While
 
                                 'finally create and add our balance line
-                                Dim oOrderLineBal As NominalJournalInstrumentItem = Nothing
-                                oOrderLineBal = oJ.CreateNewInstrumentItem()
+                                Dim oJournalLineBal As NominalJournalInstrumentItem = Nothing
+                                oJournalLineBal = oJ.CreateNewInstrumentItem()
 
                                 dLineAmount = dBalAmount
 
@@ -211,19 +209,19 @@ Partial Public Class Form1
 
                                 Dim dnspecBal As Sage.Accounting.Common.NominalSpecification = _
                                 Sage.Accounting.Common.NominalSpecificationFactory.Factory.CreateNew(sBalNominalCode, sBalCostCentre, sBalDepartment)
-                                oOrderLineBal.NominalSpecification = dnspecBal
+                                oJournalLineBal.NominalSpecification = dnspecBal
 
                                 WriteLog("Nominal specification applied to journal balancing instrument", "No", "InterJournals", "INFO", sRef, sNextJournalNo)
 
-                                oOrderLineBal.Narrative = "Balancing Nominal Journal Line - " & sRef
+                                oJournalLineBal.Narrative = "Balancing Nominal Journal Line - " & sRef
 
                                 WriteLog("Journal item narrative : Balancing Nominal Journal Line - " & sRef, "No", "InterJournals", "INFO", sRef, sNextJournalNo)
 
                                 If dLineAmount < 0 Then
                                     dLineAmount = dLineAmount * -1
-                                    oOrderLineBal.CreditAmount = dLineAmount
+                                    oJournalLineBal.CreditAmount = dLineAmount
                                 Else
-                                    oOrderLineBal.DebitAmount = dLineAmount
+                                    oJournalLineBal.DebitAmount = dLineAmount
                                 End If
 
                                 WriteLog("Validating Journal before posting", "No", "InterJournals", "INFO", sRef, sNextJournalNo)
@@ -245,12 +243,12 @@ Partial Public Class Form1
                                 txtMessage.Text = "Journal " & sNextJournalNo & " / " & sRef & " Posted successfully"
 
                             Catch ex As Sage.Accounting.Exceptions.SageAccountingException
-                                WriteLog("Journal " & sNextJournalNo & " / " & sRef & " Post Failed " & ex.Message.ToString, "Yes", "InterJournals", "FAIL", sRef, sNextJournalNo)
+                                WriteLog("Journal " & sNextJournalNo & " / " & sRef & " Post Failed " & ex.Message, "Yes", "InterJournals", "FAIL", sRef, sNextJournalNo)
                                 txtMessage.Text = "Journal " & sNextJournalNo & " / " & sRef & " Posted failed"
                                 iRejects = iRejects + 1
 
                             Catch ex As Exception
-                                WriteLog("Journal " & sNextJournalNo & " / " & sRef & " Post Failed " & ex.Message.ToString, "Yes", "InterJournals", "FAIL", sRef, sNextJournalNo)
+                                WriteLog("Journal " & sNextJournalNo & " / " & sRef & " Post Failed " & ex.Message, "Yes", "InterJournals", "FAIL", sRef, sNextJournalNo)
                                 txtMessage.Text = "Journal " & sNextJournalNo & " / " & sRef & " Posted failed"
                                 iRejects = iRejects + 1
                             Finally
@@ -268,14 +266,14 @@ Partial Public Class Form1
 
 
                         End If
-                        ' iLineCount counts every referenced header row, including failed posts.
+                        ' iJournalCount counts every referenced header row, including failed posts.
                         ' With LoadLimit 5, rows 0 to 4 are loaded, the sixth row logs this
                         ' message once, and later rows are skipped without a log entry.
-                        If iLineCount = LoadLimit Then
+                        If iJournalCount = LoadLimit Then
                             WriteLog("You have reached the record load limit for this license code", "Yes", "InterJournals", "INFO", "", "")
                         End If
 
-                        iLineCount = iLineCount + 1
+                        iJournalCount = iJournalCount + 1
 
                     End If
                     iSageCompany = 99
@@ -299,7 +297,7 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
-            WriteLog("Finished loading Inter Journals To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "InterJournals", "ERROR", "", "")
+            WriteLog("Finished loading Inter Journals To Sage with errors, .Net Error: " & ex.Message, "Yes", "InterJournals", "ERROR", "", "")
             txtMessage.Text = "Finished loading Inter Journals To Sage with errors "
         End Try
 

@@ -41,8 +41,7 @@ Partial Public Class Form1
             rec1 = 0
             ErrCount = 0
 
-            Dim oOleDbCommand As New OleDbCommand
-            oOleDbCommand = ExcelSupplierConnection()
+            Dim oOleDbCommand As OleDbCommand = ExcelSupplierConnection()
 
             Dim oDr As OleDbDataReader = oOleDbCommand.ExecuteReader
             If oDr.HasRows Then
@@ -167,11 +166,11 @@ Partial Public Class Form1
                                     WriteLog("Supplier " & Acref & " Posted successfully", "No", "Suppliers", "SUCCESS", Acref, "")
                                     txtMessage.Text = "Supplier " & Acref & " Posted successfully"
                                 Catch ex As SageAccountingException
-                                    WriteLog("Supplier " & Acref & " Post Failed " & ex.Message.ToString, "Yes", "Suppliers", "FAIL", Acref, "")
+                                    WriteLog("Supplier " & Acref & " Post Failed " & ex.Message, "Yes", "Suppliers", "FAIL", Acref, "")
                                     txtMessage.Text = "Supplier " & Acref & " Posted failed"
                                     ErrCount = ErrCount + 1
                                 Catch ex As Exception
-                                    WriteLog("Supplier " & Acref & " Post Failed " & ex.Message.ToString, "Yes", "Suppliers", "FAIL", Acref, "")
+                                    WriteLog("Supplier " & Acref & " Post Failed " & ex.Message, "Yes", "Suppliers", "FAIL", Acref, "")
                                     txtMessage.Text = "Supplier " & Acref & " Posted failed"
                                     ErrCount = ErrCount + 1
                                 End Try
@@ -182,7 +181,7 @@ Partial Public Class Form1
                                 oSupplier = Nothing
 
                             Catch ex As Exception
-                                WriteLog("Supplier " & Acref & " Post Failed " & ex.Message.ToString, "Yes", "Suppliers", "FAIL", Acref, "")
+                                WriteLog("Supplier " & Acref & " Post Failed " & ex.Message, "Yes", "Suppliers", "FAIL", Acref, "")
                                 ErrCount = ErrCount + 1
                                 ' Jumping to NextRec means a row that failed while mapping still
                                 ' counts toward the progress refresh.
@@ -261,11 +260,11 @@ Partial Public Class Form1
                                 WriteLog("Supplier " & Acref & " Edited successfully", "No", "Suppliers", "SUCCESS", Acref, "")
                                 txtMessage.Text = "Supplier " & Acref & " Edited successfully"
                             Catch ex As SageAccountingException
-                                WriteLog("Supplier " & Acref & " Edit Failed " & ex.Message.ToString, "Yes", "Suppliers", "FAIL", Acref, "")
+                                WriteLog("Supplier " & Acref & " Edit Failed " & ex.Message, "Yes", "Suppliers", "FAIL", Acref, "")
                                 txtMessage.Text = "Supplier " & Acref & " Edit failed"
                                 ErrCount = ErrCount + 1
                             Catch ex As Exception
-                                WriteLog("Supplier " & Acref & " Edit Failed " & ex.Message.ToString, "Yes", "Suppliers", "FAIL", Acref, "")
+                                WriteLog("Supplier " & Acref & " Edit Failed " & ex.Message, "Yes", "Suppliers", "FAIL", Acref, "")
                                 txtMessage.Text = "Supplier " & Acref & " Edit failed"
                                 ErrCount = ErrCount + 1
                             End Try
@@ -304,7 +303,7 @@ NextRec:
                 txtMessage.Text = "Finished loading Suppliers To Sage"
             End If
         Catch ex As Exception
-            WriteLog("Finished loading Suppliers To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "Suppliers", "ERROR", "", "")
+            WriteLog("Finished loading Suppliers To Sage with errors, .Net Error: " & ex.Message, "Yes", "Suppliers", "ERROR", "", "")
             txtMessage.Text = "Finished loading Suppliers To Sage with errors "
         End Try
         ' Collecting twice with a finalizer wait in between also reclaims objects that only become
@@ -334,9 +333,8 @@ NextRec:
             Dim ErrCount As Integer = 0
             Dim InstrumentNo As String
             Dim oDr As OleDbDataReader
-            Dim oOleDbCommand As New OleDbCommand
+            Dim oOleDbCommand As OleDbCommand = ExcelJournalsHeaderConnection()
 
-            oOleDbCommand = ExcelJournalsHeaderConnection()
             oDr = oOleDbCommand.ExecuteReader
 
             If oDr.HasRows Then
@@ -368,8 +366,7 @@ NextRec:
                         NominalManualJournalInstrument.InstrumentNo = InstrumentNo
 
                         ' read journal detail 
-                        Dim oOleDbCommand1 As New OleDbCommand
-                        oOleDbCommand1 = ExcelJournalsDetailConnection(Ref)
+                        Dim oOleDbCommand1 As OleDbCommand = ExcelJournalsDetailConnection(Ref)
                         Dim oDrDetail As OleDbDataReader = oOleDbCommand1.ExecuteReader
 
                         ' All lines of a journal are built inside one transaction and committed
@@ -439,11 +436,11 @@ NextRec:
                             WriteLog("Journal " & InstrumentNo & " / " & Ref & " Posted successfully", "No", "Journals", "SUCCESS", Ref, InstrumentNo)
                             txtMessage.Text = "Journal " & InstrumentNo & " / " & Ref & " Posted successfully"
                         Catch ex As SageAccountingException
-                            WriteLog("Journal " & InstrumentNo & " / " & Ref & " Post Failed " & ex.Message.ToString, "Yes", "Journals", "FAIL", Ref, InstrumentNo)
+                            WriteLog("Journal " & InstrumentNo & " / " & Ref & " Post Failed " & ex.Message, "Yes", "Journals", "FAIL", Ref, InstrumentNo)
                             txtMessage.Text = "Journal " & InstrumentNo & " / " & Ref & " Posted failed"
                             ErrCount = ErrCount + 1
                         Catch ex As Exception
-                            WriteLog("Journal " & InstrumentNo & " / " & Ref & " Post Failed " & ex.Message.ToString, "Yes", "Journals", "FAIL", Ref, InstrumentNo)
+                            WriteLog("Journal " & InstrumentNo & " / " & Ref & " Post Failed " & ex.Message, "Yes", "Journals", "FAIL", Ref, InstrumentNo)
                             txtMessage.Text = "Journal " & InstrumentNo & " / " & Ref & " Posted failed"
                             ErrCount = ErrCount + 1
                         Finally
@@ -478,7 +475,7 @@ NextRec:
                 txtMessage.Text = "Finished loading Journals To Sage"
             End If
         Catch ex As Exception
-            WriteLog("Finished loading Journals To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "Journals", "INFO", "", "")
+            WriteLog("Finished loading Journals To Sage with errors, .Net Error: " & ex.Message, "Yes", "Journals", "INFO", "", "")
             txtMessage.Text = "Finished loading Journals To Sage with errors "
         End Try
         GC.Collect()

@@ -39,7 +39,7 @@ Partial Public Class Form1
         Dim SupplierCode As String
         Dim WHCode As String
         Dim NominalCode, CostCentre, Dept As String
-        Dim Qty, UnitSellPrice, Dis As Decimal
+        Dim Qty, UnitBuyPrice, Dis As Decimal
         Dim TaxCode As Integer
         Dim DelTaxCode As Integer
         Dim DelName, DelAdd1, DelAdd2, DelAdd3, DelAdd4, DelPostCode, DelCountryCode As String
@@ -60,13 +60,12 @@ Partial Public Class Form1
 
 
             'get order header records from excel and loop thru each entry 
-            Dim ExcelHeaderConn As New OleDbCommand
-            ExcelHeaderConn = ExcelPOHeaderConnection()
+            Dim ExcelHeaderConn As OleDbCommand = ExcelPOHeaderConnection()
             Dim ExcelHeadersrdr As OleDbDataReader
             ExcelHeadersrdr = ExcelHeaderConn.ExecuteReader()
             Dim DetailDataOK = False
             Dim POPOrderNo As String
-            Dim NomCode200 As Boolean = False
+            Dim NomCodeOK As Boolean = False
 
             ' When there are no header rows, nothing is created and only the start and completion
             ' entries are logged.
@@ -205,10 +204,9 @@ Partial Public Class Form1
                         ' Get Items Details for order
                         '+++++++++++++++++++++++++++++++++++++++++++++++++
 
-                        Dim ExcelDetailConn As New OleDbCommand
                         ' Detail rows are selected by the header's InvRef and AccountRef. Every line
                         ' for an order must carry the same InvRef and AccountRef as its header row.
-                        ExcelDetailConn = ExcelPODetailConnection(InvRef, ExcelHeadersrdr.Item("AccountRef"))
+                        Dim ExcelDetailConn As OleDbCommand = ExcelPODetailConnection(InvRef, ExcelHeadersrdr.Item("AccountRef"))
                         Dim ExcelDetailsrdr As OleDbDataReader
 
                         Try
@@ -283,7 +281,7 @@ Partial Public Class Form1
                                         '-----------------------------------------------------
                                         'Get Price if supplied if not use the best supplier price from the stock record
                                         '-----------------------------------------------------
-                                        UnitSellPrice = 0
+                                        UnitBuyPrice = 0
 
                                         ' Price parsing is tried twice. The first attempt also
                                         ' compares the cell with "", and that comparison can throw
@@ -298,7 +296,7 @@ Partial Public Class Form1
                                                 'dont assign a price from here if price not supplier line value is nothing then stock item best supplier price is taken.
                                                 WriteLine("No UnitPrice provided so best supplier price used : ")
                                             Else
-                                                UnitSellPrice = Trim(CDec(ExcelDetailsrdr.Item("UnitPrice")))
+                                                UnitBuyPrice = Trim(CDec(ExcelDetailsrdr.Item("UnitPrice")))
                                             End If
 
                                         Catch ex As Exception
@@ -307,7 +305,7 @@ Partial Public Class Form1
                                                     'dont assign a price from here if price not supplier line value is nothing then stock item best supplier price is taken.
                                                     WriteLine("No UnitPrice provided so best supplier price used : ")
                                                 Else
-                                                    UnitSellPrice = Trim(CDec(ExcelDetailsrdr.Item("UnitPrice")))
+                                                    UnitBuyPrice = Trim(CDec(ExcelDetailsrdr.Item("UnitPrice")))
                                                 End If
                                             Catch ex2 As Exception
                                                 If Not ExcelDetailsrdr.Item("UnitPrice") Is DBNull.Value Then
@@ -371,14 +369,14 @@ Partial Public Class Form1
 
                                         If ExcelDetailsrdr.Item("NomCode") Is DBNull.Value Then
                                             NominalCode = ""
-                                            NomCode200 = False
+                                            NomCodeOK = False
                                         Else
                                             ' Nominal code, cost centre and department are each
                                             ' cut to 8 characters and then trimmed. For example,
                                             ' "40001234XX" becomes "40001234". Cost centre and
                                             ' department may be empty.
                                             NominalCode = Trim(Strings.Left(ExcelDetailsrdr.Item("NomCode"), 8))
-                                            NomCode200 = True
+                                            NomCodeOK = True
                                         End If
                                         If ExcelDetailsrdr.Item("CostCentre") Is DBNull.Value Then CostCentre = "" Else CostCentre = Trim(Strings.Left(ExcelDetailsrdr.Item("CostCentre"), 8))
                                         If ExcelDetailsrdr.Item("Dept") Is DBNull.Value Then Dept = "" Else Dept = Trim(Strings.Left(ExcelDetailsrdr.Item("Dept"), 8))
@@ -387,7 +385,7 @@ Partial Public Class Form1
                                         '-----------------------------------------------------
                                         ' Use Nominal Code if they are supplied
                                         '-----------------------------------------------------
-                                        If NomCode200 Then
+                                        If NomCodeOK Then
 
                                             Try
 
@@ -399,15 +397,15 @@ Partial Public Class Form1
                                                 ' line is built below.
                                                 Nspec = Sage.Accounting.Common.NominalSpecificationFactory.Factory.CreateNew(NominalCode, CostCentre, Dept)
                                                 If Not NominalCodeFactory.Factory.Fetch(Nspec) Is Nothing Then
-                                                    NomCode200 = True
+                                                    NomCodeOK = True
                                                 Else
                                                     WriteLog("Nominal code supplied does not exist - ignored (" & NominalCode & "/" & CostCentre & "/" & Dept & ")", "Yes", "PurchaseOrders", "Error", InvRef, "")
-                                                    NomCode200 = False
+                                                    NomCodeOK = False
                                                 End If
 
                                             Catch ex As Exception
                                                 WriteLog("Nominal code supplied does not exist - ignored (" & NominalCode & "/" & CostCentre & "/" & Dept & ")", "Yes", "PurchaseOrders", "Error", InvRef, "")
-                                                NomCode200 = False
+                                                NomCodeOK = False
                                             End Try
 
                                         End If
@@ -468,7 +466,7 @@ Partial Public Class Form1
                                                 ' Nominal Code
                                                 '-----------------------------------------------------
                                                 Try
-                                                    If NomCode200 = True Then
+                                                    If NomCodeOK = True Then
                                                         ol.NominalSpecification = Nspec
 
                                                     End If
@@ -490,7 +488,7 @@ Partial Public Class Form1
                                                 ' A price of 0 is never written, so the line keeps
                                                 ' the price it already has. This covers a missing
                                                 ' price and a price of 0 given in the sheet.
-                                                If UnitSellPrice <> 0 Then ol.UnitBuyingPrice = UnitSellPrice
+                                                If UnitBuyPrice <> 0 Then ol.UnitBuyingPrice = UnitBuyPrice
 
                                                 ' DiscountAmount is applied per unit. A missing cell
                                                 ' gives 0.
@@ -675,7 +673,7 @@ Partial Public Class Form1
 
                                 Catch ex As SageAccountingException
 
-                                    WriteLog("Purchase Order " & InvRef & " posting failed - DocNo " & order.DocumentNo.ToString & " " & ex.Message.ToString, "Yes", "PurchaseOrders", "FAIL", InvRef, order.DocumentNo.ToString)
+                                    WriteLog("Purchase Order " & InvRef & " posting failed - DocNo " & order.DocumentNo.ToString & " " & ex.Message, "Yes", "PurchaseOrders", "FAIL", InvRef, order.DocumentNo.ToString)
                                     ' The same UnallocateBanking value, always True, is passed to
                                     ' every Cancel call.
                                     order.Cancel(UnallocateBanking)
@@ -683,7 +681,7 @@ Partial Public Class Form1
 
 
                                 Catch ex As Exception
-                                    WriteLog("Purchase Order " & InvRef & " posting failed - DocNo " & order.DocumentNo.ToString & " " & ex.Message.ToString, "Yes", "PurchaseOrders", "FAIL", InvRef, order.DocumentNo.ToString)
+                                    WriteLog("Purchase Order " & InvRef & " posting failed - DocNo " & order.DocumentNo.ToString & " " & ex.Message, "Yes", "PurchaseOrders", "FAIL", InvRef, order.DocumentNo.ToString)
 
                                     order.Cancel(UnallocateBanking)
                                     PostHeader = False
@@ -753,10 +751,10 @@ Partial Public Class Form1
         Catch ex As SageAccountingException
 
             ' InvRef here is the one from the last header reached before the failure.
-            WriteLog("InvRef " & InvRef & " Post Failed " & ex.Message.ToString, "Yes", "PurchaseOrders", "FAIL", InvRef, "")
+            WriteLog("InvRef " & InvRef & " Post Failed " & ex.Message, "Yes", "PurchaseOrders", "FAIL", InvRef, "")
 
         Catch ex As Exception
-            WriteLog("InvRef " & InvRef & " Post Failed " & ex.Message.ToString, "Yes", "PurchaseOrders", "FAIL", InvRef, "")
+            WriteLog("InvRef " & InvRef & " Post Failed " & ex.Message, "Yes", "PurchaseOrders", "FAIL", InvRef, "")
 
         Finally
             ' This releases the lock if an exception left the loop while an order was held.

@@ -31,14 +31,14 @@ Partial Public Class Form1
         ' rows split each item's cost. Detail and nominal rows are matched to the header by InvRef
         ' and AccountRef.
         Dim ErrorLoadingPurchaseInvoiceBatch As Integer
-        Dim ErrorPurchaseInvoice As Boolean = False
-        Dim DetailsErrorPurchaseInvoice As Boolean = False
+        Dim PurchaseInvoiceOK As Boolean = False
+        Dim DetailsQueryOK As Boolean = False
         Dim PurchaseInvoiceBatch As PendingPurchaseUnspecifiedBatchEntry
         Dim PurchaseInvoice As PurchaseInvoiceInstrument
         Dim PurchaseInvoiceBatchItem As PendingPurchaseInvoiceBatchItem
         Dim reader As OleDbDataReader
-        Dim NominalCode, CC, Dept, desc, PONumber As String
-        Dim GoodsValueTotalnet As String
+        Dim NominalCode, CC, Dept, desc, SupplierRef As String
+        Dim ExtRef As String
         Dim VATValueTotal As Double
         Dim GrossTotal As Double
         Dim NominalValue As Double
@@ -56,31 +56,30 @@ Partial Public Class Form1
             'create a new PI Batch
             PurchaseInvoiceBatch = Nothing
             PurchaseInvoice = Nothing
-            Dim errorCount As Integer = 0
+            Dim processedCount As Integer = 0
             Dim LoadCount As Integer = 0
             Dim linecount As Integer = 1
-            Dim ExcelQeryOK As Boolean
-            Dim cmd As New OleDbCommand
-            cmd = ExcelPIHeaderConnection()
+            Dim ExcelQueryOK As Boolean
+            Dim cmd As OleDbCommand = ExcelPIHeaderConnection()
             reader = cmd.ExecuteReader()
-            ExcelQeryOK = False
+            ExcelQueryOK = False
             If reader.HasRows Then
                 While reader.Read
-                    ExcelQeryOK = True
+                    ExcelQueryOK = True
                     ' Rows that fail these checks are skipped without a log entry and do not count
                     ' toward LoadLimit.
                     If reader("InvRef") Is DBNull.Value Or reader("InvRef").ToString = "" Then
-                        ExcelQeryOK = False
+                        ExcelQueryOK = False
                     End If
                     If reader("AccountRef") Is DBNull.Value Then
-                        ExcelQeryOK = False
+                        ExcelQueryOK = False
                     End If
 
                     If reader("Date") Is DBNull.Value Then
-                        ExcelQeryOK = False
+                        ExcelQueryOK = False
                     End If
 
-                    If ExcelQeryOK Then
+                    If ExcelQueryOK Then
 
                         ' InvRef is cut to 30 characters. The cut value is used as the batch
                         ' title, the InstrumentNo and the key for the detail and nominal queries,
@@ -88,7 +87,7 @@ Partial Public Class Form1
                         PInumber = Strings.Left(Convert.ToString(reader("InvRef")), 30)
                         ' This holds AccountRef. It is used as the supplier reference and as the
                         ' second key for the detail and nominal queries.
-                        PONumber = reader("AccountRef")
+                        SupplierRef = reader("AccountRef")
 
                         ' LoadCount goes up for every valid header row, including those past the
                         ' limit. With LoadLimit 5, rows 1 to 5 are posted, row 6 logs the limit
@@ -114,53 +113,52 @@ Partial Public Class Form1
 
                             'get the batch details
                             Dim itemEntry As PendingPurchaseInvoiceBatchEntry = PurchaseInvoiceBatch.SpecifiedEntry
-                            ExcelQeryOK = True
+                            ExcelQueryOK = True
                             '=======================================================
-                            cmd2 = New OleDbCommand
-                            cmd2 = ExcelPIDetailConnection(PInumber, PONumber)
+                            cmd2 = ExcelPIDetailConnection(PInumber, SupplierRef)
                             ' A detail query that fails, such as on a numeric format in Excel, is
                             ' logged here. No items are added and no commit happens for this
                             ' invoice.
                             Try
                                 reader2 = cmd2.ExecuteReader()
-                                DetailsErrorPurchaseInvoice = True
+                                DetailsQueryOK = True
                             Catch ex As Exception
-                                DetailsErrorPurchaseInvoice = False
+                                DetailsQueryOK = False
                                 WriteLog("Purchase Batch Invoice " + PInumber + " Error getting data from Excel - numeric format ", "Yes", "PurchaseInvoices", "Error", PInumber, "")
                                 txtMessage.Text = "Purchase Batch Invoice " + PInumber + " Error getting data from Excel - numeric format"
                             End Try
-                            If DetailsErrorPurchaseInvoice Then
+                            If DetailsQueryOK Then
                                 ' This flag is True while every detail line so far has VATAmount,
                                 ' Value and TaxCode, and known nominal codes. It is never reset
                                 ' inside the loop, so one bad line skips every later line and the
                                 ' commit below.
-                                ErrorPurchaseInvoice = True
+                                PurchaseInvoiceOK = True
                                 While reader2.Read 'this will loop thrugh the lines
                                     ' The detail and nominal queries match InvRef and AccountRef
                                     ' only: rows of another Date belong to that date's own header.
                                     If Not reader2("Date").Equals(reader("Date")) Then Continue While
                                     If Strings.Left(Convert.ToString(reader2("ExtRef")), 30) Is DBNull.Value Then
-                                        GoodsValueTotalnet = ""
+                                        ExtRef = ""
                                     Else
-                                        GoodsValueTotalnet = Strings.Left(Convert.ToString(reader2("ExtRef")), 30)
+                                        ExtRef = Strings.Left(Convert.ToString(reader2("ExtRef")), 30)
                                     End If
                                     If reader2("VATAmount") Is DBNull.Value Then
                                         WriteLog("Error loading Purchase Batch Invoices To Sage - missing VATAmount", "Yes", "PurchaseInvoices", "Error", PInumber, "")
                                         txtMessage.Text = "Error loading Purchase Batch Invoices To Sage - missing VATAmount"
-                                        ErrorPurchaseInvoice = False
+                                        PurchaseInvoiceOK = False
                                     End If
                                     If reader2("Value") Is DBNull.Value Then
                                         WriteLog("Error loading Purchase Batch Invoices To Sage  - missing Value", "Yes", "PurchaseInvoices", "Error", PInumber, "")
                                         txtMessage.Text = "Error loading Purchase Batch Invoices To Sage - missing Value"
-                                        ErrorPurchaseInvoice = False
+                                        PurchaseInvoiceOK = False
                                     End If
                                     If reader2("TaxCode") Is DBNull.Value Then
                                         WriteLog("Error loading Purchase Batch Invoices To Sage - missing TaxCode", "Yes", "PurchaseInvoices", "Error", PInumber, "")
                                         txtMessage.Text = "Error loading Purchase Batch Invoices To Sage - missing TaxCode"
-                                        ErrorPurchaseInvoice = False
+                                        PurchaseInvoiceOK = False
                                     End If
 
-                                    If ErrorPurchaseInvoice Then
+                                    If PurchaseInvoiceOK Then
 
 
                                         'set the properties for this batch item
@@ -171,11 +169,11 @@ Partial Public Class Form1
                                         ' suppressed so they do not throw during entry.
                                         PurchaseInvoice.SuppressExceedsCreditLimitException = True
                                         PurchaseInvoice.SuppressZeroGoodsTaxException = True
-                                        Dim SupplCode As Supplier = SupplierFactory.Factory.Fetch(PONumber)
-                                        PurchaseInvoice.Supplier = SupplCode
+                                        Dim InvoiceSupplier As Supplier = SupplierFactory.Factory.Fetch(SupplierRef)
+                                        PurchaseInvoice.Supplier = InvoiceSupplier
 
                                         PurchaseInvoice.InstrumentNo = PInumber
-                                        PurchaseInvoice.SecondReferenceNo = GoodsValueTotalnet
+                                        PurchaseInvoice.SecondReferenceNo = ExtRef
                                         ' Every item takes its date from the header row, not the
                                         ' detail row.
                                         PurchaseInvoice.InstrumentDate = reader("Date")
@@ -198,8 +196,7 @@ Partial Public Class Form1
                                             taxAnalysis1.TaxAmount = CDbl(reader2("VATAmount"))
                                         End If
                                         'Get the nominal information
-                                        Dim cmd1 As New OleDbCommand
-                                        cmd1 = ExcelPINominalConnection(PInumber, PONumber)
+                                        Dim cmd1 As OleDbCommand = ExcelPINominalConnection(PInumber, SupplierRef)
                                         Dim reader1 As OleDbDataReader = cmd1.ExecuteReader()
                                         'read from column 3 in excel which has the analysis line
                                         linecount = 1
@@ -240,14 +237,14 @@ Partial Public Class Form1
                                                 Dim nominal As Sage.Accounting.TradeLedger.NominalAnalysisItem = PurchaseInvoice.NominalAnalysisItems(0)
                                                 Try
                                                     nominal.NominalSpecification = nominalfilter.First.NominalSpecification
-                                                    desc = "PI / " + SupplCode.Reference + " " + Trim(reader1("Details"))
+                                                    desc = "PI / " + InvoiceSupplier.Reference + " " + Trim(reader1("Details"))
                                                     nominal.Narrative = desc
 
 
                                                 Catch ex As System.Exception
 
                                                     WriteLog("Nominal information Is Not valid", "Yes", "PurchaseInvoices", "Error", PInumber, "")
-                                                    If nominalfilter.First Is Nothing Then ErrorPurchaseInvoice = False
+                                                    If nominalfilter.First Is Nothing Then PurchaseInvoiceOK = False
                                                     desc = ""
 
                                                 End Try
@@ -265,14 +262,14 @@ Partial Public Class Form1
                                                 Try
 
                                                     nominal1.NominalSpecification = nominalfilter.First.NominalSpecification
-                                                    desc = "PI / " + SupplCode.Reference + " " + Trim(reader1("Details"))
+                                                    desc = "PI / " + InvoiceSupplier.Reference + " " + Trim(reader1("Details"))
                                                     ' Narratives on added analysis lines are capped at
                                                     ' 60 characters.
                                                     nominal1.Narrative = Strings.Left(desc, 60)
 
                                                 Catch ex As System.Exception
                                                     WriteLog("Nominal information Is Not valid", "Yes", "PurchaseInvoices", "Error", PInumber, "")
-                                                    If nominalfilter.First Is Nothing Then ErrorPurchaseInvoice = False
+                                                    If nominalfilter.First Is Nothing Then PurchaseInvoiceOK = False
                                                     desc = ""
 
                                                 End Try
@@ -306,24 +303,24 @@ Partial Public Class Form1
                                 cmd2.Dispose()
                                 'Commits the batch
 
-                                If ErrorPurchaseInvoice = True Then
+                                If PurchaseInvoiceOK = True Then
                                     WriteLog("Post invoice transaction started", "No", "PurchaseInvoices", "INFO", PInumber, "")
                                     Try
 
                                         PurchaseInvoiceBatch.Commit()
-                                        WriteLog("Purchase Invoice " + PONumber + " " + PInumber + " committed ", "No", "PurchaseInvoices", "SUCCESS", PInumber, "")
+                                        WriteLog("Purchase Invoice " + SupplierRef + " " + PInumber + " committed ", "No", "PurchaseInvoices", "SUCCESS", PInumber, "")
 
 
                                     Catch exSage As Sage.Accounting.Exceptions.SageAccountingException
 
-                                        WriteLog("Purchase Invoice " + PONumber + " " + PInumber + " commit failed " + exSage.Message.ToString, "Yes", "PurchaseInvoices", "Error", PInumber, "")
-                                        txtMessage.Text = "Purchase Invoice " + PONumber + " " + PInumber + " commit failed"
+                                        WriteLog("Purchase Invoice " + SupplierRef + " " + PInumber + " commit failed " + exSage.Message, "Yes", "PurchaseInvoices", "Error", PInumber, "")
+                                        txtMessage.Text = "Purchase Invoice " + SupplierRef + " " + PInumber + " commit failed"
                                         ErrorLoadingPurchaseInvoiceBatch = ErrorLoadingPurchaseInvoiceBatch + 1
 
                                     Catch ex As Exception
 
-                                        WriteLog("Purchase Invoice " + PONumber + " " + PInumber + " commit failed" + ex.Message.ToString, "Yes", "PurchaseInvoices", "Error", PInumber, "")
-                                        txtMessage.Text = "Purchase Invoice " + PONumber + " " + PInumber + " commit failed"
+                                        WriteLog("Purchase Invoice " + SupplierRef + " " + PInumber + " commit failed" + ex.Message, "Yes", "PurchaseInvoices", "Error", PInumber, "")
+                                        txtMessage.Text = "Purchase Invoice " + SupplierRef + " " + PInumber + " commit failed"
                                         ErrorLoadingPurchaseInvoiceBatch = ErrorLoadingPurchaseInvoiceBatch + 1
 
                                     End Try
@@ -333,12 +330,12 @@ Partial Public Class Form1
                             ' This counts processed invoices, not errors. Every 10th one refreshes
                             ' the message, and DoEvents lets the form repaint during the long
                             ' loop.
-                            errorCount = errorCount + 1
+                            processedCount = processedCount + 1
 
-                            If (errorCount = 10) Then
+                            If (processedCount = 10) Then
                                 txtMessage.Text = "Uploaded " + LoadCount.ToString + " Purchase Invoices To Sage"
                                 System.Windows.Forms.Application.DoEvents()
-                                errorCount = 0
+                                processedCount = 0
                             End If
 
                         Else
@@ -373,12 +370,12 @@ Partial Public Class Form1
 
         Catch exSage As Sage.Accounting.Exceptions.SageAccountingException
 
-            WriteLog("Finished loading Purchase Invoices To Sage With errors" + exSage.Message.ToString, "Yes", "PurchaseInvoices", "Error", "", "")
+            WriteLog("Finished loading Purchase Invoices To Sage With errors" + exSage.Message, "Yes", "PurchaseInvoices", "Error", "", "")
             txtMessage.Text = "Finished loading Purchase Invoices To Sage With errors "
 
         Catch ex As Exception
 
-            WriteLog("Finished loading Purchase Invoices To Sage With errors, .Net Error:  " + ex.Message.ToString, "Yes", "PurchaseInvoices", "ERROR", "", "")
+            WriteLog("Finished loading Purchase Invoices To Sage With errors, .Net Error:  " + ex.Message, "Yes", "PurchaseInvoices", "ERROR", "", "")
             txtMessage.Text = "Finished loading Purchase Invoices To Sage with errors "
 
         End Try

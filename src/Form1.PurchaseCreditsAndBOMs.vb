@@ -45,8 +45,7 @@ Partial Public Class Form1
             Dim ProgressTotal As Integer = 0
             Dim TotalRecords As Integer = 0
             Dim NomLines As Integer = 1
-            Dim PCHeader As New OleDbCommand
-            PCHeader = ExcelPCHeaderConnection()
+            Dim PCHeader As OleDbCommand = ExcelPCHeaderConnection()
             Dim PCHeaderReader As OleDbDataReader = PCHeader.ExecuteReader()
             If PCHeaderReader.HasRows Then
                 Do While PCHeaderReader.Read()
@@ -90,8 +89,7 @@ Partial Public Class Form1
                             POBatch.Update()
                             POSPLHeader = CType(POBatch.SpecifiedEntry, PendingPurchaseCreditNoteBatchEntry)
                             ' Read in PC Detail for current PC from Excel
-                            Dim PCDetail As New OleDbCommand
-                            PCDetail = ExcelPCDetailConnection(POReference, SupplierReference)
+                            Dim PCDetail As OleDbCommand = ExcelPCDetailConnection(POReference, SupplierReference)
                             Dim PCDetailReader As OleDbDataReader
                             ' Reading the detail sheet can fail on a badly formatted numeric cell.
                             ' The credit is then skipped without a commit and is not added to
@@ -170,11 +168,10 @@ Partial Public Class Form1
                                             TaxAnalysisItem.TaxAmount = CDbl(PCDetailReader("VATAmount"))
                                         End If
                                         ' Read in PC Nominals from Excel for this detail record
-                                        Dim PCNominal As New OleDbCommand
                                         ' The nominal query takes the same reference and supplier
                                         ' for every detail row. So each detail row of one credit
                                         ' reads the same set of nominal rows.
-                                        PCNominal = ExcelPCNominalConnection(POReference, SupplierReference)
+                                        Dim PCNominal As OleDbCommand = ExcelPCNominalConnection(POReference, SupplierReference)
                                         Dim PCNominalReader As OleDbDataReader = PCNominal.ExecuteReader()
                                         ' NomLines restarts for each detail row. The first nominal
                                         ' row fills the analysis item that already exists at index
@@ -252,7 +249,7 @@ Partial Public Class Form1
                                         Loop
                                         PCNominalReader.Close() : PCNominal.Dispose()
                                         ' Credits are saved as not authorised.
-                                        PCCredit.Authorised = (Sage.Accounting.AuthorisationTypeEnum.NotAuthorised)
+                                        PCCredit.Authorised = Sage.Accounting.AuthorisationTypeEnum.NotAuthorised
                                         ' The item is saved and added to the header's item list.
                                         ' The item, the header and the batch are then updated in
                                         ' that order before moving to the next detail row.
@@ -273,11 +270,11 @@ Partial Public Class Form1
                                         POBatch.Commit()
                                         WriteLog("Purchase Credit " & SupplierReference & " " & POReference & " committed ", "No", "PurchaseCredits", "SUCCESS", POReference, "")
                                     Catch oExSC As SageAccountingException
-                                        WriteLog("Purchase Credit " & SupplierReference & " " & POReference & " commit failed " & oExSC.Message.ToString, "Yes", "PurchaseCredits", "ERROR", POReference, "")
+                                        WriteLog("Purchase Credit " & SupplierReference & " " & POReference & " commit failed " & oExSC.Message, "Yes", "PurchaseCredits", "ERROR", POReference, "")
                                         txtMessage.Text = "Purchase Credit " & SupplierReference & " " & POReference & " commit failed"
                                         ErrorTotal = ErrorTotal + 1
                                     Catch ex As Exception
-                                        WriteLog("Purchase Credit " & SupplierReference & " " & POReference & " commit failed" & ex.Message.ToString, "Yes", "PurchaseCredits", "ERROR", POReference, "")
+                                        WriteLog("Purchase Credit " & SupplierReference & " " & POReference & " commit failed" & ex.Message, "Yes", "PurchaseCredits", "ERROR", POReference, "")
                                         txtMessage.Text = "Purchase Credit " & SupplierReference & " " & POReference & " commit failed"
                                         ErrorTotal = ErrorTotal + 1
                                     End Try
@@ -314,10 +311,10 @@ Partial Public Class Form1
                 txtMessage.Text = "Finished loading Purchase Credits To Sage"
             End If
         Catch oEx As Sage.Accounting.Exceptions.SageAccountingException
-            WriteLog("Finished loading Purchase Credits To Sage with errors" & oEx.Message.ToString, "Yes", "PurchaseCredits", "ERROR", "", "")
+            WriteLog("Finished loading Purchase Credits To Sage with errors" & oEx.Message, "Yes", "PurchaseCredits", "ERROR", "", "")
             txtMessage.Text = "Finished loading Purchase Credits To Sage with errors "
         Catch ex As Exception
-            WriteLog("Finished loading Purchase Credits To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "PurchaseCredits", "ERROR", "", "")
+            WriteLog("Finished loading Purchase Credits To Sage with errors, .Net Error: " & ex.Message, "Yes", "PurchaseCredits", "ERROR", "", "")
             txtMessage.Text = "Finished loading Purchase Credits To Sage with errors "
         End Try
         ' The second collect picks up objects released by finalizers that ran after the first
@@ -338,7 +335,7 @@ Partial Public Class Form1
         Dim BOMDescription As String
         Dim BOMCompCode As String
         Dim BOMCompQty As Decimal
-        Dim BOMComments As String
+        Dim BOMOperationCode As String
         Dim ValidBOM As Boolean
         Dim DetailData As Boolean
         Dim ErrorTotal As Integer
@@ -349,8 +346,7 @@ Partial Public Class Form1
             ErrorTotal = 0
             ProgressTotal = 0
             TotalRecords = 0
-            Dim BOMHeader As New OleDbCommand
-            BOMHeader = ExcelBOMHeaderConnection()
+            Dim BOMHeader As OleDbCommand = ExcelBOMHeaderConnection()
             Dim BOMHeaderReader As OleDbDataReader = BOMHeader.ExecuteReader()
             If BOMHeaderReader.HasRows Then
                 Do While BOMHeaderReader.Read()
@@ -403,8 +399,7 @@ Partial Public Class Form1
                             Dim newBOM As Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomRecord = Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories.BomRecordFactory.Factory.CreateNew(BOMReference, True, True)
                             newBOM.Reference = BOMReference
                             newBOM.Description = BOMDescription
-                            Dim BOMDetail As New OleDbCommand
-                            BOMDetail = ExcelBOMDetailConnection(BOMReference)
+                            Dim BOMDetail As OleDbCommand = ExcelBOMDetailConnection(BOMReference)
                             Dim BOMDetailReader As OleDbDataReader
                             Try
                                 BOMDetailReader = BOMDetail.ExecuteReader
@@ -446,9 +441,9 @@ Partial Public Class Form1
 
                                     End If
                                     If BOMDetailReader("Operation") Is DBNull.Value Then
-                                        BOMComments = ""
+                                        BOMOperationCode = ""
                                     Else
-                                        BOMComments = Trim(BOMDetailReader("Operation"))
+                                        BOMOperationCode = Trim(BOMDetailReader("Operation"))
                                     End If
                                     If ValidBOM = True Then
                                         'Create components record
@@ -466,9 +461,9 @@ Partial Public Class Form1
                                         End Try
 
                                         'Create Operation record (if any)
-                                        If BOMComments <> "" Then
+                                        If BOMOperationCode <> "" Then
                                             Try
-                                                Dim MSEOp As Sage.Manufacturing.BusinessObjects.Operations.Operation = Sage.Manufacturing.BusinessObjects.Operations.Factories.OperationFactory.Factory.Fetch(BOMComments)
+                                                Dim MSEOp As Sage.Manufacturing.BusinessObjects.Operations.Operation = Sage.Manufacturing.BusinessObjects.Operations.Factories.OperationFactory.Factory.Fetch(BOMOperationCode)
                                                 Dim BOMOp As BillOfMaterials.BomOperation = BillOfMaterials.Factories.BomOperationFactory.Factory.CreateNew()
                                                 BOMOp.PopulateFromOperationsRegister(MSEOp)
 
@@ -479,7 +474,7 @@ Partial Public Class Form1
                                                 BOMOperationLine.OPOperationID = MSEOp.PrimaryKey.GetDbKey()
                                                 newBOM.BuildPackageSelector.DefaultBuildPackage.BomOperationLineCollection.Add(BOMOperationLine)
                                             Catch ex As Exception
-                                                WriteLog("Operation " & BOMComments & " for BOM record " & BOMReference & " does not exist in Sage. Ignored.", "Yes", "BOMs", "ERROR", BOMReference, "")
+                                                WriteLog("Operation " & BOMOperationCode & " for BOM record " & BOMReference & " does not exist in Sage. Ignored.", "Yes", "BOMs", "ERROR", BOMReference, "")
                                             End Try
                                         End If
                                     End If
@@ -537,10 +532,10 @@ Partial Public Class Form1
                 txtMessage.Text = "Finished loading BOMs To Sage"
             End If
         Catch oEx As Sage.Accounting.Exceptions.SageAccountingException
-            WriteLog("Finished loading BOMs To Sage with errors" & oEx.Message.ToString, "Yes", "BOMs", "ERROR", "", "")
+            WriteLog("Finished loading BOMs To Sage with errors" & oEx.Message, "Yes", "BOMs", "ERROR", "", "")
             txtMessage.Text = "Finished loading BOMs To Sage with errors "
         Catch ex As Exception
-            WriteLog("Finished loading BOMs To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "BOMs", "ERROR", "", "")
+            WriteLog("Finished loading BOMs To Sage with errors, .Net Error: " & ex.Message, "Yes", "BOMs", "ERROR", "", "")
             txtMessage.Text = "Finished loading BOMs To Sage with errors "
         End Try
         GC.Collect()

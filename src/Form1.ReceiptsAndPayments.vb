@@ -37,9 +37,7 @@ Partial Public Class Form1
             Dim erroredRecords As Integer = 0
             Dim savedRecords As Integer = 0
             Dim totalRecords As Integer = 0
-            Dim olecmdSHtoSI As OleDbCommand
-            olecmdSHtoSI = New OleDbCommand
-            olecmdSHtoSI = ExcelSRHeaderConnection()
+            Dim olecmdSHtoSI As OleDbCommand = ExcelSRHeaderConnection()
             Dim rdr As OleDbDataReader = olecmdSHtoSI.ExecuteReader
 
             If rdr.HasRows = True Then
@@ -194,12 +192,12 @@ Partial Public Class Form1
                                 End If
 
                             Catch SDOex As SageAccountingException
-                                WriteLog("Sales Receipt " & customerAccount & " " & reference & " save failed " & SDOex.Message.ToString, "Yes", "SalesReceipts", "ERROR", reference, "")
+                                WriteLog("Sales Receipt " & customerAccount & " " & reference & " save failed " & SDOex.Message, "Yes", "SalesReceipts", "ERROR", reference, "")
 
                                 txtMessage.Text = "Sales Receipt " & customerAccount & " " & reference & " save failed"
                                 erroredRecords = erroredRecords + 1
                             Catch ex As Exception
-                                WriteLog("Sales Receipt " & customerAccount & " " & reference & " save failed" & ex.Message.ToString, "Yes", "SalesReceipts", "ERROR", reference, "")
+                                WriteLog("Sales Receipt " & customerAccount & " " & reference & " save failed" & ex.Message, "Yes", "SalesReceipts", "ERROR", reference, "")
 
                                 txtMessage.Text = "Sales Receipt " & customerAccount & " " & reference & " save failed"
                                 erroredRecords = erroredRecords + 1
@@ -237,10 +235,10 @@ Partial Public Class Form1
             End If
 
         Catch SDOex As SageAccountingException
-            WriteLog("Finished loading Sales Receipts To Sage with errors" & SDOex.Message.ToString, "Yes", "SalesReceipts", "ERROR", "", "")
+            WriteLog("Finished loading Sales Receipts To Sage with errors" & SDOex.Message, "Yes", "SalesReceipts", "ERROR", "", "")
             txtMessage.Text = "Finished loading Sales Receipts To Sage with errors "
         Catch ex As Exception
-            WriteLog("Finished loading Sales Receipts To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "SalesReceipts", "ERROR", "", "")
+            WriteLog("Finished loading Sales Receipts To Sage with errors, .Net Error: " & ex.Message, "Yes", "SalesReceipts", "ERROR", "", "")
             txtMessage.Text = "Finished loading Sales Receipts To Sage with errors "
         End Try
 
@@ -261,7 +259,6 @@ Partial Public Class Form1
     ''' </summary>
     Public Sub UploadSalesPaymentsToSage()
         Dim blnData As Boolean = False
-        Const salesPayments As Integer = 128
 
         Dim invoiceNumber As String
         Dim reference As String
@@ -280,9 +277,7 @@ Partial Public Class Form1
             Dim erroredRecords As Integer = 0
             Dim savedRecords As Integer = 0
             Dim totalRecords As Integer = 0
-            Dim olecmdPHtoSI As OleDbCommand
-            olecmdPHtoSI = New OleDbCommand
-            olecmdPHtoSI = ExcelSPHeaderConnection()
+            Dim olecmdPHtoSI As OleDbCommand = ExcelSPHeaderConnection()
             Dim rdr As OleDbDataReader = olecmdPHtoSI.ExecuteReader
 
             If rdr.HasRows = True Then
@@ -412,12 +407,12 @@ Partial Public Class Form1
                                 End If
 
                             Catch SDOex As SageAccountingException
-                                WriteLog("Sales Payment " & customerAccount & " " & reference & " save failed " & SDOex.Message.ToString, "Yes", "SalesPayments", "ERROR", reference, "")
+                                WriteLog("Sales Payment " & customerAccount & " " & reference & " save failed " & SDOex.Message, "Yes", "SalesPayments", "ERROR", reference, "")
 
                                 txtMessage.Text = "Sales Payment " & customerAccount & " " & reference & " save failed"
                                 erroredRecords = erroredRecords + 1
                             Catch ex As Exception
-                                WriteLog("Sales Payment " & customerAccount & " " & reference & " save failed" & ex.Message.ToString, "Yes", "SalesPayments", "ERROR", reference, "")
+                                WriteLog("Sales Payment " & customerAccount & " " & reference & " save failed" & ex.Message, "Yes", "SalesPayments", "ERROR", reference, "")
 
                                 txtMessage.Text = "Sales Payment " & customerAccount & " " & reference & " save failed"
                                 erroredRecords = erroredRecords + 1
@@ -452,10 +447,10 @@ Partial Public Class Form1
             End If
 
         Catch SDOex As SageAccountingException
-            WriteLog("Finished loading Sales Payments To Sage with errors" & SDOex.Message.ToString, "Yes", "SalesPayments", "ERROR", "", "")
+            WriteLog("Finished loading Sales Payments To Sage with errors" & SDOex.Message, "Yes", "SalesPayments", "ERROR", "", "")
             txtMessage.Text = "Finished loading Sales Payments To Sage with errors "
         Catch ex As Exception
-            WriteLog("Finished loading Sales Payments To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "SalesPayments", "ERROR", "", "")
+            WriteLog("Finished loading Sales Payments To Sage with errors, .Net Error: " & ex.Message, "Yes", "SalesPayments", "ERROR", "", "")
             txtMessage.Text = "Finished loading Sales Payments To Sage with errors "
         End Try
 

@@ -38,15 +38,15 @@ Partial Public Class Form1
         Dim NOMCode As String
         Dim CCode As String
         Dim DCode As String
-        Dim ErrFlag As Boolean
+        Dim ValidFlag As Boolean
         Dim DetailFlag As Boolean
-        Dim HeaderFount As Boolean
+        Dim HeaderFound As Boolean
 
         Try
 
-            ErrFlag = False
+            ValidFlag = False
             DetailFlag = False
-            HeaderFount = False
+            HeaderFound = False
 
 
             WriteLog("Starting Loading Sales Credit Note To Sage", "No", "SalesCredits", "INFO", "", "")
@@ -69,8 +69,7 @@ Partial Public Class Form1
             LineRecordCount = 1
 
             'Script to open Excel Worksheet and import Sales Credit header details
-            Dim excelSCHeadercon As New OleDb.OleDbCommand
-            excelSCHeadercon = ExcelSCHeaderConnection()
+            Dim excelSCHeadercon As OleDb.OleDbCommand = ExcelSCHeaderConnection()
             Dim SCHeaderReader As OleDbDataReader
             'Start SCHeaderReader connection
 
@@ -80,23 +79,23 @@ Partial Public Class Form1
 
                 While SCHeaderReader.Read()
 
-                    HeaderFount = True
+                    HeaderFound = True
 
                     ' Headers with no InvRef, AccountRef or Date are skipped without a log entry
                     ' and do not count towards the limit.
                     If SCHeaderReader("InvRef") Is DBNull.Value Or SCHeaderReader("InvRef").ToString = "" Then
-                        HeaderFount = False
+                        HeaderFound = False
                     End If
 
                     If SCHeaderReader("AccountRef") Is DBNull.Value Then
-                        HeaderFount = False
+                        HeaderFound = False
                     End If
 
                     If SCHeaderReader("Date") Is DBNull.Value Then
-                        HeaderFount = False
+                        HeaderFound = False
                     End If
 
-                    If HeaderFount Then
+                    If HeaderFound Then
 
                         ' The reference is cut to 30 characters, and the cut value is used both as
                         ' the instrument number and as the key for the detail, tax and nominal
@@ -120,12 +119,12 @@ Partial Public Class Form1
                             LineRecordCount = SCHeaderReader("Lines")
 
                             Dim NetValue As Double = SCHeaderReader("NETTot")
-                            Dim GrossValue As Double = SCHeaderReader("VATTot")
+                            Dim VATValue As Double = SCHeaderReader("VATTot")
                             Dim TotalValue As Double
 
                             ' The expected batch total is the NETTot column plus the VATTot
                             ' column, e.g. 100 + 20 gives 120.
-                            TotalValue = NetValue + GrossValue
+                            TotalValue = NetValue + VATValue
 
                             ActiveBatchEntry.ExpectedBatchTotal = TotalValue
                             ActiveBatchEntry.CreationDate = Date.Today
@@ -139,8 +138,7 @@ Partial Public Class Form1
                             SCNoteSpecifiedEntry = ActiveBatchEntry.SpecifiedEntry
 
                             'Begin looping through Lines for this credit
-                            Dim excelSCDetailCon As New OleDb.OleDbCommand
-                            excelSCDetailCon = ExcelSCDetailConnection(SIH_Ref, SIH_AcctRef)
+                            Dim excelSCDetailCon As OleDb.OleDbCommand = ExcelSCDetailConnection(SIH_Ref, SIH_AcctRef)
 
                             Dim SCDetailReader As OleDbDataReader
                             ' If the detail query fails, no items are created and nothing is
@@ -155,10 +153,10 @@ Partial Public Class Form1
                             End Try
 
                             If DetailFlag Then
-                                ' ErrFlag is set only here and cleared by any detail row missing
+                                ' ValidFlag is set only here and cleared by any detail row missing
                                 ' VATAmount, Value or TaxCode. Once cleared, later rows of this
                                 ' credit are skipped and the batch is not committed.
-                                ErrFlag = True
+                                ValidFlag = True
 
                                 While SCDetailReader.Read()
                                     ' The detail, tax and nominal queries match InvRef and AccountRef
@@ -177,22 +175,22 @@ Partial Public Class Form1
                                     If SCDetailReader("VATAmount") Is DBNull.Value Then
                                         WriteLog("Error loading Sales Credits To Sage - missing VATAmount", "Yes", "SalesCredits", "ERROR", SIH_Ref, "")
                                         txtMessage.Text = "Error loading Sales Credits To Sage - missing VATAmount"
-                                        ErrFlag = False
+                                        ValidFlag = False
                                     End If
 
                                     If SCDetailReader("Value") Is DBNull.Value Then
                                         WriteLog("Error loading Sales Credits To Sage  - missing Value", "Yes", "SalesCredits", "ERROR", SIH_Ref, "")
                                         txtMessage.Text = "Error loading Sales Credits To Sage - missing Value"
-                                        ErrFlag = False
+                                        ValidFlag = False
                                     End If
 
                                     If SCDetailReader("TaxCode") Is DBNull.Value Then
                                         WriteLog("Error loading Sales Credits To Sage - missing TaxCode", "Yes", "SalesCredits", "ERROR", SIH_Ref, "")
                                         txtMessage.Text = "Error loading Sales Credits To Sage - missing TaxCode"
-                                        ErrFlag = False
+                                        ValidFlag = False
                                     End If
 
-                                    If ErrFlag Then
+                                    If ValidFlag Then
 
                                         'Create a new pending batch item
                                         SCNoteBatchItem = SCNoteSpecifiedEntry.CreateBatchItem()
@@ -228,8 +226,7 @@ Partial Public Class Form1
                                         SCNoteInstrument.TaxValue = SCDetailReader("VATAmount")
 
                                         'Script to open Excel Worksheet and import Sales Credit tax code details
-                                        Dim excelSCTaxCodeCon As New OleDb.OleDbCommand
-                                        excelSCTaxCodeCon = ExcelSCTaxCodeConnection(SIH_Ref, SIH_AcctRef)
+                                        Dim excelSCTaxCodeCon As OleDb.OleDbCommand = ExcelSCTaxCodeConnection(SIH_Ref, SIH_AcctRef)
 
                                         Dim SCTaxCodeReader As OleDbDataReader
                                         'Start SCTaxCodeReader connection
@@ -293,8 +290,7 @@ Partial Public Class Form1
                                         SCTaxCodeReader.Close()
 
                                         'Script to open Excel Worksheet and import Sales Credit nominal details
-                                        Dim excelSCNominalCon As New OleDb.OleDbCommand
-                                        excelSCNominalCon = ExcelSCNominalConnection(SIH_Ref, SIH_AcctRef)
+                                        Dim excelSCNominalCon As OleDb.OleDbCommand = ExcelSCNominalConnection(SIH_Ref, SIH_AcctRef)
 
                                         Dim SCNominalReader As OleDbDataReader
 
@@ -401,7 +397,7 @@ Partial Public Class Form1
                                 excelSCDetailCon.Dispose()
                                 SCDetailReader.Close()
 
-                                If ErrFlag Then
+                                If ValidFlag Then
                                     WriteLog("Post Credit transaction started", "No", "SalesCredits", "INFO", SIH_Ref, "")
 
                                     Try
@@ -412,12 +408,12 @@ Partial Public Class Form1
                                         WriteLog("Sales Credit " & SIH_AcctRef & " " & SIH_Ref & " committed ", "Yes", "SalesCredits", "INFO", SIH_Ref, "")
 
                                     Catch cex As Sage.Accounting.Exceptions.SageAccountingException
-                                        WriteLog("Sales Credit " & SIH_AcctRef & " " & SIH_Ref & " commit failed " & cex.Message.ToString(), "Yes", "SalesCredits", "FAIL", SIH_Ref, "")
+                                        WriteLog("Sales Credit " & SIH_AcctRef & " " & SIH_Ref & " commit failed " & cex.Message, "Yes", "SalesCredits", "FAIL", SIH_Ref, "")
                                         txtMessage.Text = "Sales Credit " & SIH_AcctRef & " " & SIH_Ref & " commit failed"
                                         NumberOfBatchErrors = NumberOfBatchErrors + 1
 
                                     Catch ex As Exception
-                                        WriteLog("Sales Credit " & SIH_AcctRef & " " & SIH_Ref & " commit failed" & ex.Message.ToString(), "Yes", "SalesCredits", "FAIL", SIH_Ref, "")
+                                        WriteLog("Sales Credit " & SIH_AcctRef & " " & SIH_Ref & " commit failed" & ex.Message, "Yes", "SalesCredits", "FAIL", SIH_Ref, "")
                                         txtMessage.Text = "Sales Credit " & SIH_AcctRef & " " & SIH_Ref & " commit failed"
                                         NumberOfBatchErrors = NumberOfBatchErrors + 1
 
@@ -469,10 +465,10 @@ Partial Public Class Form1
                 txtMessage.Text = "Finished loading Sales Credits To Sage"
             End If
         Catch cex As Sage.Accounting.Exceptions.SageAccountingException
-            WriteLog("Finished loading Sales Credits To Sage with errors" & cex.Message.ToString, "Yes", "SalesCredits", "ERROR", "", "")
+            WriteLog("Finished loading Sales Credits To Sage with errors" & cex.Message, "Yes", "SalesCredits", "ERROR", "", "")
             txtMessage.Text = "Finished loading Sales Credits To Sage with errors "
         Catch nex As Exception
-            WriteLog("Finished loading Sales Credits To Sage with errors, .Net Error: " & nex.Message.ToString, "Yes", "SalesCredits", "ERROR", "", "")
+            WriteLog("Finished loading Sales Credits To Sage with errors, .Net Error: " & nex.Message, "Yes", "SalesCredits", "ERROR", "", "")
             txtMessage.Text = "Finished loading Sales Credits To Sage with errors "
         End Try
         ' The second collect picks up objects whose finalizers ran in the first pass, releasing

@@ -12,8 +12,8 @@ Partial Public Class Form1
         Dim ValidDetails As Boolean = False
         Dim ValidBatch As Boolean = False
         Dim ValidTrans As Boolean = False
-        Dim SOrderBatch As Sage.Accounting.SalesLedger.PendingSalesUnspecifiedBatchEntry = Nothing
-        Dim newOrder As Sage.Accounting.SalesLedger.SalesInvoiceInstrument = Nothing
+        Dim SInvBatch As Sage.Accounting.SalesLedger.PendingSalesUnspecifiedBatchEntry = Nothing
+        Dim newInvoice As Sage.Accounting.SalesLedger.SalesInvoiceInstrument = Nothing
         Dim GetSInvHeader As System.Data.OleDb.OleDbCommand
         Dim GetSInvHeaderReader As System.Data.OleDb.OleDbDataReader
         Dim GetSInvTaxCodes As System.Data.OleDb.OleDbCommand
@@ -31,14 +31,13 @@ Partial Public Class Form1
 
         Try
             WriteLog("Starting Loading Sales Invoices To Sage", "No", "SalesInvoices", "INFO", "", "")
-            SOrderBatch = Nothing
-            newOrder = Nothing
+            SInvBatch = Nothing
+            newInvoice = Nothing
             ErrorCount = 0
             count = 0
             LoadCount = 0
             nLine = 1
             'get the SOrder headder 
-            GetSInvHeader = New System.Data.OleDb.OleDbCommand
             ' Create the batch header 
             GetSInvHeader = ExcelSIHeaderConnection()
             GetSInvHeaderReader = GetSInvHeader.ExecuteReader
@@ -74,30 +73,29 @@ Partial Public Class Form1
 
                         ' Check load limit on demo version
                         If LoadCount < LoadLimit Then
-                            SOrderBatch = Sage.Accounting.SalesLedger.PendingSalesUnspecifiedBatchEntriesFactory.Factory.FetchAllBatches.AddNew 'create a new instance of Sales orders batch object
-                            SOrderBatch.BatchTitle = "Invoice Batch " & SInvRef
-                            SOrderBatch.BatchType = Sage.Accounting.TradingAccountEntryTypeEnum.FinancialSalesInvoice
+                            SInvBatch = Sage.Accounting.SalesLedger.PendingSalesUnspecifiedBatchEntriesFactory.Factory.FetchAllBatches.AddNew 'create a new instance of Sales orders batch object
+                            SInvBatch.BatchTitle = "Invoice Batch " & SInvRef
+                            SInvBatch.BatchType = Sage.Accounting.TradingAccountEntryTypeEnum.FinancialSalesInvoice
                             ' Each valid header row gets its own batch, titled with its invoice
                             ' reference.
-                            SOrderBatch.ExpectedBatchItemCount = 1 'at this stage only adding 1 SOrder per batch 
+                            SInvBatch.ExpectedBatchItemCount = 1 'at this stage only adding 1 SOrder per batch 
                             Lines = CInt(GetSInvHeaderReader.Item("Lines"))
                             NetTotal = CDbl(GetSInvHeaderReader.Item("NETTot"))
                             VATTotal = CDbl(GetSInvHeaderReader.Item("VATTot"))
                             ' This is the expected batch total, header net plus header VAT. For
                             ' example, NETTot 100.00 and VATTot 20.00 give 120.00.
                             AllTotal = NetTotal + VATTotal ' the total of all details in the detail table
-                            SOrderBatch.ExpectedBatchTotal = CDec(AllTotal)
-                            SOrderBatch.CreationDate = Date.Today
-                            SOrderBatch.BatchUserName = Sage.Accounting.Application.ActiveUserName
-                            SOrderBatch.UserNumber = Sage.Accounting.Application.ActiveUserNumber
+                            SInvBatch.ExpectedBatchTotal = CDec(AllTotal)
+                            SInvBatch.CreationDate = Date.Today
+                            SInvBatch.BatchUserName = Sage.Accounting.Application.ActiveUserName
+                            SInvBatch.UserNumber = Sage.Accounting.Application.ActiveUserNumber
 
-                            SOrderBatch.Update()
+                            SInvBatch.Update()
                             ' The cast to an invoice batch entry matches the FinancialSalesInvoice
                             ' type set above. Both have to change together.
-                            pendingInvoiceEntry = CType(SOrderBatch.SpecifiedEntry, Sage.Accounting.SalesLedger.PendingSalesInvoiceBatchEntry)
+                            pendingInvoiceEntry = CType(SInvBatch.SpecifiedEntry, Sage.Accounting.SalesLedger.PendingSalesInvoiceBatchEntry)
 
                             ' Now create the batch details - the transaction details 
-                            GetSInvDetails = New System.Data.OleDb.OleDbCommand
                             ' if we have success on header create the details
                             GetSInvDetails = ExcelSIDetailConnection(SInvRef, CustomerAcc)
                             'Try Catch - the numeric digits can cause errors in Excel import where foramt set to text
@@ -152,38 +150,37 @@ Partial Public Class Form1
 
                                         pendingInvoiceItem = CType(pendingInvoiceEntry.CreateBatchItem, Sage.Accounting.SalesLedger.PendingSalesInvoiceBatchItem)
 
-                                        newOrder = pendingInvoiceItem.Instrument
+                                        newInvoice = pendingInvoiceItem.Instrument
                                         ' These two exceptions are suppressed so that an invoice
                                         ' is not stopped for a customer over their credit limit or
                                         ' for zero goods with tax.
-                                        newOrder.SuppressExceedsCreditLimitException = True
-                                        newOrder.SuppressZeroGoodsTaxException = True
+                                        newInvoice.SuppressExceedsCreditLimitException = True
+                                        newInvoice.SuppressZeroGoodsTaxException = True
 
                                         Dim cust As Sage.Accounting.SalesLedger.Customer = Sage.Accounting.SalesLedger.CustomerFactory.Factory.Fetch(CustomerAcc)
-                                        newOrder.Customer = cust
+                                        newInvoice.Customer = cust
 
-                                        newOrder.InstrumentNo = SInvRef
-                                        newOrder.SecondReferenceNo = ExtRef
+                                        newInvoice.InstrumentNo = SInvRef
+                                        newInvoice.SecondReferenceNo = ExtRef
 
 
                                         ' The header reader is still on the current invoice row
                                         ' while the detail rows are read, so the dates come from
                                         ' that header. DueDate is optional and is set only when
                                         ' present.
-                                        newOrder.InstrumentDate = CDate(GetSInvHeaderReader.Item("Date"))
+                                        newInvoice.InstrumentDate = CDate(GetSInvHeaderReader.Item("Date"))
                                         If Not GetSInvHeaderReader.Item("DueDate") Is DBNull.Value Then
-                                            newOrder.DueDate = CDate(GetSInvHeaderReader.Item("DueDate"))
+                                            newInvoice.DueDate = CDate(GetSInvHeaderReader.Item("DueDate"))
                                         End If
 
 
                                         ' Sheet values are read as Double and then converted to
                                         ' Decimal for the instrument.
-                                        newOrder.NetValue = CDec(CDbl(GetSInvDetailsReader.Item("Value"))) 'VatRate not stored in Excel file
-                                        newOrder.TaxValue = CDec(CDbl(GetSInvDetailsReader.Item("VATAmount")))
+                                        newInvoice.NetValue = CDec(CDbl(GetSInvDetailsReader.Item("Value"))) 'VatRate not stored in Excel file
+                                        newInvoice.TaxValue = CDec(CDbl(GetSInvDetailsReader.Item("VATAmount")))
 
                                         'Load the tax analysis details records
 
-                                        GetSInvTaxCodes = New System.Data.OleDb.OleDbCommand
                                         GetSInvTaxCodes = ExcelSITaxCodeConnection(SInvRef, CustomerAcc)
                                         GetSInvTaxCodesReader = GetSInvTaxCodes.ExecuteReader
 
@@ -204,7 +201,7 @@ Partial Public Class Form1
                                                     ' If no tax code matches, the first analysis item is
                                                     ' left as the instrument created it.
                                                     If Not TaxCodeRef Is Nothing Then
-                                                        objTaxAnalysis = newOrder.TaxAnalysisItems.First
+                                                        objTaxAnalysis = newInvoice.TaxAnalysisItems.First
                                                         TaxCodeDetails = "SI / " & cust.Reference & " " & Trim(GetSInvTaxCodesReader.Item("TaxCode"))
                                                         objTaxAnalysis.TaxCode = TaxCodeRef
                                                         objTaxAnalysis.Goods = CDec(CDbl(GetSInvTaxCodesReader("Value")))
@@ -217,7 +214,7 @@ Partial Public Class Form1
                                             Else
 
                                                 Try
-                                                    objTaxAnalysis = newOrder.TaxAnalysisItems.AddNew
+                                                    objTaxAnalysis = newInvoice.TaxAnalysisItems.AddNew
                                                     TaxCodeDetails = "SI / " & cust.Reference & " " & Trim(GetSInvTaxCodesReader.Item("TaxCode"))
                                                     objTaxAnalysis.TaxCode = TaxCodeRef
                                                     objTaxAnalysis.Goods = CDec(CDbl(GetSInvTaxCodesReader("Value")))
@@ -236,8 +233,7 @@ Partial Public Class Form1
                                         GetSInvTaxCodes.Dispose()
                                         GetSInvTaxCodesReader.Close()
 
-                                        Dim GetSInvNomCodes As New System.Data.OleDb.OleDbCommand
-                                        GetSInvNomCodes = ExcelSINominalConnection(SInvRef, CustomerAcc)
+                                        Dim GetSInvNomCodes As System.Data.OleDb.OleDbCommand = ExcelSINominalConnection(SInvRef, CustomerAcc)
                                         Dim GetSInvNomCodesReader As System.Data.OleDb.OleDbDataReader = GetSInvNomCodes.ExecuteReader
 
                                         nLine = 1
@@ -281,7 +277,7 @@ Partial Public Class Form1
                                             ' detail row's nominal query.
                                             If nLine = 1 Then
                                                 Try
-                                                    Dim FirstNomAnalysis As Sage.Accounting.TradeLedger.NominalAnalysisItem = newOrder.NominalAnalysisItems(0)
+                                                    Dim FirstNomAnalysis As Sage.Accounting.TradeLedger.NominalAnalysisItem = newInvoice.NominalAnalysisItems(0)
 
                                                     ' A row whose code combination cannot be resolved
                                                     ' fails inside this Try. It is logged and skipped
@@ -301,7 +297,7 @@ Partial Public Class Form1
 
                                                 Try
                                                     Dim NextNomAnalysis As Sage.Accounting.TradeLedger.NominalAnalysisItem
-                                                    NextNomAnalysis = newOrder.NominalAnalysisItems.AddNew
+                                                    NextNomAnalysis = newInvoice.NominalAnalysisItems.AddNew
                                                     NextNomAnalysis.NominalSpecification = NomAnalysisFilter.First.NominalSpecification
                                                     TaxCodeDetails = "SI / " & cust.Reference & " " & Trim(GetSInvNomCodesReader.Item("Details"))
                                                     NextNomAnalysis.Narrative = Microsoft.VisualBasic.Strings.Left(TaxCodeDetails, 60)
@@ -329,7 +325,7 @@ Partial Public Class Form1
 
                                         pendingInvoiceItem.Update()
                                         pendingInvoiceEntry.Update()
-                                        SOrderBatch.Update()
+                                        SInvBatch.Update()
                                     End If
                                 End While
                                 GetSInvDetails.Dispose()
@@ -344,18 +340,18 @@ Partial Public Class Form1
                                     Try
 
                                         'Paste or Save the order batch
-                                        SOrderBatch.Commit()
+                                        SInvBatch.Commit()
 
                                         WriteLog("Sales Invoice " & CustomerAcc & " " & SInvRef & " committed ", "No", "SalesInvoices", "SUCCESS", SInvRef, "")
                                     Catch ex As Sage.Accounting.Exceptions.SageAccountingException
 
-                                        WriteLog("Sales Invoice " & CustomerAcc & " " & SInvRef & " commit failed " & ex.Message.ToString, "Yes", "SalesInvoices", "ERROR", SInvRef, "")
+                                        WriteLog("Sales Invoice " & CustomerAcc & " " & SInvRef & " commit failed " & ex.Message, "Yes", "SalesInvoices", "ERROR", SInvRef, "")
                                         txtMessage.Text = "Sales Invoice " & CustomerAcc & " " & SInvRef & " commit failed"
                                         ErrorCount += 1
 
                                     Catch ex As Exception
 
-                                        WriteLog("Sales Invoice " & CustomerAcc & " " & SInvRef & " commit failed" & ex.Message.ToString, "Yes", "SalesInvoices", "ERROR", SInvRef, "")
+                                        WriteLog("Sales Invoice " & CustomerAcc & " " & SInvRef & " commit failed" & ex.Message, "Yes", "SalesInvoices", "ERROR", SInvRef, "")
                                         txtMessage.Text = "Sales Invoice " & CustomerAcc & " " & SInvRef & " commit failed"
                                         ErrorCount += 1
 
@@ -401,11 +397,11 @@ Partial Public Class Form1
 
         Catch ex As Sage.Accounting.Exceptions.SageAccountingException
 
-            WriteLog("Finished loading Sales Invoices To Sage with errors" & ex.Message.ToString, "Yes", "", "", "", "")
+            WriteLog("Finished loading Sales Invoices To Sage with errors" & ex.Message, "Yes", "", "", "", "")
             txtMessage.Text = "Finished loading Sales Invoices To Sage with errors "
         Catch ex As Exception
 
-            WriteLog("Finished loading Sales Invoices To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "", "", "", "")
+            WriteLog("Finished loading Sales Invoices To Sage with errors, .Net Error: " & ex.Message, "Yes", "", "", "", "")
             txtMessage.Text = "Finished loading Sales Invoices To Sage with errors "
 
         End Try

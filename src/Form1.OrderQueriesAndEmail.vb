@@ -554,7 +554,6 @@ Partial Public Class Form1
             SmtpServer.Port = ConfigurationManager.AppSettings("SMTP_Port")
             SmtpServer.Host = ConfigurationManager.AppSettings("SMTP_Host")
 
-            Message = New MailMessage()
             Message.From = New MailAddress(ConfigurationManager.AppSettings("SMTP_From_Address"))
 
             'Overriding the To Email Address if they have put an email address into the program

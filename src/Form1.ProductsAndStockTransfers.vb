@@ -22,7 +22,7 @@ Partial Public Class Form1
         Dim SkipRecord As Boolean = False
         Dim HasWarehouse As Boolean
 
-        Dim PurchaselineCmd As New OleDb.OleDbCommand
+        Dim PurchaselineCmd As OleDb.OleDbCommand
         Dim PurchaseLineDR As OleDb.OleDbDataReader
 
         Try
@@ -195,7 +195,7 @@ Partial Public Class Form1
                                                 Try
                                                     Product.Update(CType(4, Sage.ObjectStore.UpdateFlags))
                                                 Catch ex As Exception
-                                                    WriteLog("Product " & CStr(ProdCode) & " Error " & ex.Message.ToString, "Yes", "Products", "ERROR", ProdCode, "")
+                                                    WriteLog("Product " & ProdCode & " Error " & ex.Message, "Yes", "Products", "ERROR", ProdCode, "")
                                                     Throw
                                                 End Try
                                             End If
@@ -203,14 +203,14 @@ Partial Public Class Form1
                                             ' Commit runs only when nothing above it in the Using
                                             ' block has thrown.
                                             Transaction.Commit()
-                                            WriteLog("Product " & CStr(ProdCode) & " Posted successfully", "No", "Products", "SUCCESS", ProdCode, "")
-                                            txtMessage.Text = "Product " & CStr(ProdCode) & " Posted successfully"
+                                            WriteLog("Product " & ProdCode & " Posted successfully", "No", "Products", "SUCCESS", ProdCode, "")
+                                            txtMessage.Text = "Product " & ProdCode & " Posted successfully"
                                         End Using
                                     Catch ex As SageAccountingException
-                                        WriteLog("Product " & CStr(ProdCode) & " Post Failed " & ex.Message.ToString, "Yes", "Products", "FAIL", ProdCode, "")
+                                        WriteLog("Product " & ProdCode & " Post Failed " & ex.Message, "Yes", "Products", "FAIL", ProdCode, "")
                                         FailedProductsCounter += 1
                                     Catch ex As Exception
-                                        WriteLog("Product " & CStr(ProdCode) & " Post Failed " & ex.Message.ToString, "Yes", "Products", "FAIL", ProdCode, "")
+                                        WriteLog("Product " & ProdCode & " Post Failed " & ex.Message, "Yes", "Products", "FAIL", ProdCode, "")
                                         FailedProductsCounter += 1
                                     End Try
 
@@ -222,10 +222,10 @@ Partial Public Class Form1
 
                                 End If
                             Catch ex As SageAccountingException
-                                WriteLog("Product " & CStr(ProdCode) & " Post Failed " & ex.Message.ToString, "Yes", "Products", "FAIL", ProdCode, "")
+                                WriteLog("Product " & ProdCode & " Post Failed " & ex.Message, "Yes", "Products", "FAIL", ProdCode, "")
                                 FailedProductsCounter += 1
                             Catch ex As Exception
-                                WriteLog("Product " & CStr(ProdCode) & " Post Failed " & ex.Message.ToString, "Yes", "Products", "FAIL", ProdCode, "")
+                                WriteLog("Product " & ProdCode & " Post Failed " & ex.Message, "Yes", "Products", "FAIL", ProdCode, "")
                                 FailedProductsCounter += 1
                             Finally
 
@@ -263,8 +263,8 @@ Partial Public Class Form1
             ' The error count covers rows that reached a FAIL handler. Rows skipped by the limit
             ' are not counted.
             If FailedProductsCounter > 0 Then
-                WriteLog("Finished loading Products To Sage with " & CStr(FailedProductsCounter.ToString) & " errors.", "Yes", "Products", "ERROR", "", "")
-                txtMessage.Text = "Finished loading Products To Sage with " & CStr(FailedProductsCounter.ToString) & " errors. Check log file."
+                WriteLog("Finished loading Products To Sage with " & FailedProductsCounter.ToString & " errors.", "Yes", "Products", "ERROR", "", "")
+                txtMessage.Text = "Finished loading Products To Sage with " & FailedProductsCounter.ToString & " errors. Check log file."
             Else
                 WriteLog("Finished loading Products To Sage", "No", "", "", "", "")
                 txtMessage.Text = "Finished loading Products To Sage"
@@ -272,7 +272,7 @@ Partial Public Class Form1
 
         Catch ex As Exception
 
-            WriteLog("Finished loading Products To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "Products", "ERROR", "", "")
+            WriteLog("Finished loading Products To Sage with errors, .Net Error: " & ex.Message, "Yes", "Products", "ERROR", "", "")
             txtMessage.Text = "Finished loading Products To Sage with errors "
 
         End Try
@@ -294,7 +294,7 @@ Partial Public Class Form1
         Dim CreditAmount As Double
         Dim DebitAmount As Double
         Dim ProdCode As String
-        Dim Description As String
+        Dim DestProdCode As String
 
 
         Try
@@ -304,7 +304,7 @@ Partial Public Class Form1
 
             Dim StockTransQty As String
 
-            Dim proTrander As String
+            Dim secondRef As String
 
             Dim stdRef As String
             Dim atQty As String
@@ -321,10 +321,9 @@ Partial Public Class Form1
             ' Instantiate movement globals
             movementBalances = New Sage.Accounting.Stock.MovementBalances
 
-            Dim StockTransCmd As New OleDb.OleDbCommand
+            Dim StockTransCmd As OleDb.OleDbCommand = ExcelStkTransConnection()
             Dim StockTransDR As OleDb.OleDbDataReader
 
-            StockTransCmd = ExcelStkTransConnection()
             StockTransDR = StockTransCmd.ExecuteReader()
 
             ' Read returns False at once on an empty sheet, so no HasRows check is needed here.
@@ -333,29 +332,29 @@ Partial Public Class Form1
 
                 Dim creditMovements As Sage.Accounting.Stock.StockGoodsOutMovementActivity = Nothing
                 Dim debitMovements As Sage.Accounting.Stock.StockGoodsInMovementActivity = Nothing
-                Dim feItems1 As Sage.Accounting.Stock.StockItems = Nothing
-                Dim feItem2 As Sage.Accounting.Stock.StockItem = Nothing
-                Dim feItems4 As Sage.Accounting.Stock.StockItems = Nothing
-                Dim feItems5 As Sage.Accounting.Stock.StockItem = Nothing
+                Dim creditItems As Sage.Accounting.Stock.StockItems = Nothing
+                Dim creditItem As Sage.Accounting.Stock.StockItem = Nothing
+                Dim debitItems As Sage.Accounting.Stock.StockItems = Nothing
+                Dim debitItem As Sage.Accounting.Stock.StockItem = Nothing
 
-                Dim beitems As Sage.ObjectStore.Query = Nothing
-                Dim ueitems As Sage.ObjectStore.Query = Nothing
+                Dim creditQuery As Sage.ObjectStore.Query = Nothing
+                Dim debitQuery As Sage.ObjectStore.Query = Nothing
 
-                Dim trans1 As Sage.Accounting.Stock.Views.BinItemWarehouseViews = Nothing
-                Dim tran1 As Sage.Accounting.Stock.Views.BinItemWarehouseView = Nothing
-                Dim trans2 As Sage.Accounting.Stock.Views.BinItemWarehouseViews = Nothing
-                Dim tran2 As Sage.Accounting.Stock.Views.BinItemWarehouseView = Nothing
+                Dim creditViews As Sage.Accounting.Stock.Views.BinItemWarehouseViews = Nothing
+                Dim creditView As Sage.Accounting.Stock.Views.BinItemWarehouseView = Nothing
+                Dim debitViews As Sage.Accounting.Stock.Views.BinItemWarehouseViews = Nothing
+                Dim debitView As Sage.Accounting.Stock.Views.BinItemWarehouseView = Nothing
 
                 Try
 
                     ProdCode = Trim(Convert.ToString(StockTransDR("Product")))
                     ' Both values come from the Product column, so the out and in movements always
                     ' use the same stock item code.
-                    Description = Trim(Convert.ToString(StockTransDR("Product")))
+                    DestProdCode = Trim(Convert.ToString(StockTransDR("Product")))
 
                     ' Rows with a blank Product are skipped without a log entry and without
                     ' counting as failed.
-                    If ProdCode <> "" And Description <> "" Then
+                    If ProdCode <> "" And DestProdCode <> "" Then
 
                         atQty = Convert.ToString(StockTransDR("Qty"))
                         ' Both quantities come from the same Qty cell, so the out and in
@@ -364,7 +363,7 @@ Partial Public Class Form1
                         StockTransQty = Convert.ToString(StockTransDR("Qty"))
                         stdRef = Convert.ToString(StockTransDR("Ref"))
                         ' Every movement from this loader carries E2S as its second reference.
-                        proTrander = "E2S"
+                        secondRef = "E2S"
 
                         atSrcLo = Trim(Convert.ToString(StockTransDR("BinFrom")))
                         atLo = Trim(Convert.ToString(StockTransDR("BinTo")))
@@ -375,52 +374,52 @@ Partial Public Class Form1
                         debitMovements = New Sage.Accounting.Stock.StockGoodsInMovementActivity()
 
                         ' Get credit product
-                        feItems1 = New Sage.Accounting.Stock.StockItems()
-                        feItem2 = feItems1.Item(ProdCode)
+                        creditItems = New Sage.Accounting.Stock.StockItems()
+                        creditItem = creditItems.Item(ProdCode)
 
                         ' Get debit product
-                        feItems4 = New Sage.Accounting.Stock.StockItems()
-                        feItems5 = feItems4.Item(Description)
+                        debitItems = New Sage.Accounting.Stock.StockItems()
+                        debitItem = debitItems.Item(DestProdCode)
 
                         ' Instantiate query 
-                        beitems = New Sage.ObjectStore.Query()
-                        ueitems = New Sage.ObjectStore.Query()
+                        creditQuery = New Sage.ObjectStore.Query()
+                        debitQuery = New Sage.ObjectStore.Query()
 
                         ' Add filters for item, warehouse and bin
-                        beitems.Filters.Add(New Sage.ObjectStore.Filter("ItemDbKey", feItem2.PrimaryKey.GetDbKey()))
+                        creditQuery.Filters.Add(New Sage.ObjectStore.Filter("ItemDbKey", creditItem.PrimaryKey.GetDbKey()))
                         ' "Name" filters on the warehouse name and "BinName" on the bin. A match
                         ' exists only if the item is already set up in that warehouse and bin, for
                         ' example by the product upload.
-                        beitems.Filters.Add(New Sage.ObjectStore.Filter("Name", atWh))
-                        beitems.Filters.Add(New Sage.ObjectStore.Filter("BinName", atSrcLo))
+                        creditQuery.Filters.Add(New Sage.ObjectStore.Filter("Name", atWh))
+                        creditQuery.Filters.Add(New Sage.ObjectStore.Filter("BinName", atSrcLo))
 
                         ' Load view collection
-                        trans1 = New Sage.Accounting.Stock.Views.BinItemWarehouseViews()
-                        trans1.Find(beitems)
+                        creditViews = New Sage.Accounting.Stock.Views.BinItemWarehouseViews()
+                        creditViews.Find(creditQuery)
                         ' If several views match, the first is used.
-                        tran1 = trans1.First
+                        creditView = creditViews.First
 
-                        ueitems.Filters.Add(New Sage.ObjectStore.Filter("ItemDbKey", feItems5.PrimaryKey.GetDbKey()))
-                        ueitems.Filters.Add(New Sage.ObjectStore.Filter("Name", atDestWh))
-                        ueitems.Filters.Add(New Sage.ObjectStore.Filter("BinName", atLo))
+                        debitQuery.Filters.Add(New Sage.ObjectStore.Filter("ItemDbKey", debitItem.PrimaryKey.GetDbKey()))
+                        debitQuery.Filters.Add(New Sage.ObjectStore.Filter("Name", atDestWh))
+                        debitQuery.Filters.Add(New Sage.ObjectStore.Filter("BinName", atLo))
 
                         ' Load view collection
-                        trans2 = New Sage.Accounting.Stock.Views.BinItemWarehouseViews()
-                        trans2.Find(ueitems)
-                        tran2 = trans2.First
+                        debitViews = New Sage.Accounting.Stock.Views.BinItemWarehouseViews()
+                        debitViews.Find(debitQuery)
+                        debitView = debitViews.First
                         ' These three cases log an error and are added to FailedTransferCount.
-                        If tran1 Is Nothing And tran2 Is Nothing Then
+                        If creditView Is Nothing And debitView Is Nothing Then
                             WriteLog("Stock Trans error - Failed to setup both in & out transactions/locations", "Yes", "StockTrans", "ERROR", stdRef, "")
                             FailedTransferCount += 1
-                        ElseIf tran1 Is Nothing Then
+                        ElseIf creditView Is Nothing Then
                             WriteLog("Stock Trans error - Failed to setup out transaction/location", "Yes", "StockTrans", "ERROR", stdRef, "")
                             FailedTransferCount += 1
-                        ElseIf tran2 Is Nothing Then
+                        ElseIf debitView Is Nothing Then
                             WriteLog("Stock Trans error - Failed to setup in transaction/location", "Yes", "StockTrans", "ERROR", stdRef, "")
                             FailedTransferCount += 1
                         Else
                             ' set allowable warnings
-                            Dim QQuantityExceedsFreeStockAvailableException_type As Type = GetType(Sage.Accounting.Exceptions.QuantityExceedsFreeStockAvailableException)
+                            Dim QuantityExceedsFreeStockAvailableException_type As Type = GetType(Sage.Accounting.Exceptions.QuantityExceedsFreeStockAvailableException)
                             Dim StockItemHasNoFreeStockException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHasNoFreeStockException)
                             Dim StockItemHoldingBelowMinimumLevelException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHoldingBelowMinimumLevelException)
                             Dim StockItemHoldingBelowReorderLevelException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHoldingBelowReorderLevelException)
@@ -432,7 +431,7 @@ Partial Public Class Form1
                             ' removed in Finally. This lets the goods-out post go ahead when free
                             ' stock is short or the level would drop below zero, minimum or
                             ' reorder level.
-                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, QQuantityExceedsFreeStockAvailableException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, QuantityExceedsFreeStockAvailableException_type)
                             Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, StockItemHasNoFreeStockException_type)
                             Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, StockItemHoldingBelowMinimumLevelException_type)
                             Sage.Accounting.Application.AllowableWarnings.Add(creditMovements, StockItemHoldingBelowReorderLevelException_type)
@@ -450,15 +449,15 @@ Partial Public Class Form1
                             Dim StockItemHoldingExceedsMaximumException_type As Type = GetType(Sage.Accounting.Exceptions.StockItemHoldingExceedsMaximumException)
                             ' This holds IdenticalCreditDebitCodesException, the same type allowed
                             ' on the credit side.
-                            Dim UnresolvedTransferException_type As Type = GetType(Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException)
+                            Dim DebitIdenticalCreditDebitCodesException_type As Type = GetType(Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException)
 
                             Sage.Accounting.Application.AllowableWarnings.Add(debitMovements, StockItemHoldingExceedsMaximumException_type)
-                            Sage.Accounting.Application.AllowableWarnings.Add(debitMovements, UnresolvedTransferException_type)
+                            Sage.Accounting.Application.AllowableWarnings.Add(debitMovements, DebitIdenticalCreditDebitCodesException_type)
 
                             ' Set key values on stock activity objects
                             ' Credit movement
-                            creditMovements.StockItem = feItem2
-                            creditMovements.Location = tran1.BinItem
+                            creditMovements.StockItem = creditItem
+                            creditMovements.Location = creditView.BinItem
                             creditMovements.Quantity = CDbl(atQty)
                             creditMovements.CostPrice = CreditAmount
                             creditMovements.IssuePrice = CreditAmount
@@ -466,16 +465,16 @@ Partial Public Class Form1
                             ' with no time.
                             creditMovements.ActivityDate = DateTime.Now.Date
                             creditMovements.Reference = Trim(stdRef)
-                            creditMovements.SecondReference = Trim(proTrander)
+                            creditMovements.SecondReference = Trim(secondRef)
 
                             ' Debit movement
-                            debitMovements.StockItem = feItems5
-                            debitMovements.Location = tran2.BinItem
+                            debitMovements.StockItem = debitItem
+                            debitMovements.Location = debitView.BinItem
                             debitMovements.Quantity = CDbl(StockTransQty)
                             debitMovements.CostPrice = DebitAmount
                             debitMovements.ActivityDate = DateTime.Now.Date
                             debitMovements.Reference = Trim(stdRef)
-                            debitMovements.SecondReference = Trim(proTrander)
+                            debitMovements.SecondReference = Trim(secondRef)
 
                             ' Update stock activities
                             Try
@@ -486,13 +485,13 @@ Partial Public Class Form1
                                     creditMovements.Update()
                                     debitMovements.Update()
                                     trans.Commit()
-                                    WriteLog("Stock Trans from " & Trim(atWh) & " - " & Trim(atSrcLo) & " - " & Trim(ProdCode) & " - " & Trim(atQty) & "... to " & Trim(atDestWh) & " - " & Trim(atLo) & " - " & Trim(Description) & " - " & Trim(StockTransQty) & " added", "No", "StockTrans", "SUCCESS", stdRef, "")
+                                    WriteLog("Stock Trans from " & Trim(atWh) & " - " & Trim(atSrcLo) & " - " & Trim(ProdCode) & " - " & Trim(atQty) & "... to " & Trim(atDestWh) & " - " & Trim(atLo) & " - " & Trim(DestProdCode) & " - " & Trim(StockTransQty) & " added", "No", "StockTrans", "SUCCESS", stdRef, "")
                                 End Using
                             Catch SAEx As SageAccountingException
-                                WriteLog("Stock Trans from " & Trim(atWh) & " - " & Trim(atSrcLo) & " - " & Trim(ProdCode) & " - " & Trim(atQty) & "... to " & Trim(atDestWh) & " - " & Trim(atLo) & " - " & Trim(Description) & " - " & Trim(StockTransQty) & " failed " + SAEx.Message.ToString, "Yes", "StockTrans", "FAIL", stdRef, "")
+                                WriteLog("Stock Trans from " & Trim(atWh) & " - " & Trim(atSrcLo) & " - " & Trim(ProdCode) & " - " & Trim(atQty) & "... to " & Trim(atDestWh) & " - " & Trim(atLo) & " - " & Trim(DestProdCode) & " - " & Trim(StockTransQty) & " failed " + SAEx.Message, "Yes", "StockTrans", "FAIL", stdRef, "")
                                 FailedTransferCount += 1
                             Catch ex As Exception
-                                WriteLog("Stock Trans from " & Trim(atWh) & " - " & Trim(atSrcLo) & " - " & Trim(ProdCode) & " - " & Trim(atQty) & "... to " & Trim(atDestWh) & " - " & Trim(atLo) & " - " & Trim(Description) & " - " & Trim(StockTransQty) & " failed " + ex.Message.ToString, "Yes", "StockTrans", "FAIL", stdRef, "")
+                                WriteLog("Stock Trans from " & Trim(atWh) & " - " & Trim(atSrcLo) & " - " & Trim(ProdCode) & " - " & Trim(atQty) & "... to " & Trim(atDestWh) & " - " & Trim(atLo) & " - " & Trim(DestProdCode) & " - " & Trim(StockTransQty) & " failed " + ex.Message, "Yes", "StockTrans", "FAIL", stdRef, "")
                                 FailedTransferCount += 1
                             End Try
                         End If 'end in
@@ -519,40 +518,40 @@ Partial Public Class Form1
                         DirectCast(debitMovements, Sage.ObjectStore.MetaDataObject).Dispose()
                     End If
 
-                    If feItem2 IsNot Nothing Then
-                        DirectCast(feItem2, Sage.ObjectStore.MetaDataObject).Dispose()
+                    If creditItem IsNot Nothing Then
+                        DirectCast(creditItem, Sage.ObjectStore.MetaDataObject).Dispose()
                     End If
 
-                    If feItems1 IsNot Nothing Then
-                        DirectCast(feItems1, Sage.ObjectStore.PersistentObjectCollection).Dispose()
+                    If creditItems IsNot Nothing Then
+                        DirectCast(creditItems, Sage.ObjectStore.PersistentObjectCollection).Dispose()
                     End If
 
-                    If feItems5 IsNot Nothing Then
-                        DirectCast(feItems5, Sage.ObjectStore.MetaDataObject).Dispose()
+                    If debitItem IsNot Nothing Then
+                        DirectCast(debitItem, Sage.ObjectStore.MetaDataObject).Dispose()
                     End If
 
-                    If feItems4 IsNot Nothing Then
-                        DirectCast(feItems4, Sage.ObjectStore.PersistentObjectCollection).Dispose()
+                    If debitItems IsNot Nothing Then
+                        DirectCast(debitItems, Sage.ObjectStore.PersistentObjectCollection).Dispose()
                     End If
 
-                    If trans1 IsNot Nothing Then
-                        DirectCast(trans1, Sage.ObjectStore.PersistentObjectCollection).Dispose()
+                    If creditViews IsNot Nothing Then
+                        DirectCast(creditViews, Sage.ObjectStore.PersistentObjectCollection).Dispose()
                     End If
 
-                    If tran1 IsNot Nothing Then
-                        DirectCast(tran1, Sage.ObjectStore.MetaDataObject).Dispose()
+                    If creditView IsNot Nothing Then
+                        DirectCast(creditView, Sage.ObjectStore.MetaDataObject).Dispose()
                     End If
 
-                    If trans2 IsNot Nothing Then
-                        DirectCast(trans2, Sage.ObjectStore.PersistentObjectCollection).Dispose()
+                    If debitViews IsNot Nothing Then
+                        DirectCast(debitViews, Sage.ObjectStore.PersistentObjectCollection).Dispose()
                     End If
 
-                    If tran2 IsNot Nothing Then
-                        DirectCast(tran2, Sage.ObjectStore.MetaDataObject).Dispose()
+                    If debitView IsNot Nothing Then
+                        DirectCast(debitView, Sage.ObjectStore.MetaDataObject).Dispose()
                     End If
 
-                    beitems = Nothing
-                    ueitems = Nothing
+                    creditQuery = Nothing
+                    debitQuery = Nothing
                 End Try
 
 
@@ -564,8 +563,8 @@ Partial Public Class Form1
             StockTransCmd.Dispose()
 
             If FailedTransferCount > 0 Then
-                WriteLog("Finished loading Stock Trans To Sage with " & CStr(FailedTransferCount.ToString) & " errors.", "Yes", "StockTrans", "ERROR", "", "")
-                txtMessage.Text = "Finished loading Stock Trans To Sage with " & CStr(FailedTransferCount.ToString) & " errors. Check log file."
+                WriteLog("Finished loading Stock Trans To Sage with " & FailedTransferCount.ToString & " errors.", "Yes", "StockTrans", "ERROR", "", "")
+                txtMessage.Text = "Finished loading Stock Trans To Sage with " & FailedTransferCount.ToString & " errors. Check log file."
             Else
                 WriteLog("Finished loading Stock Trans To Sage", "No", "StockTrans", "INFO", "", "")
                 txtMessage.Text = "Finished loading Stock Trans To Sage"
@@ -574,7 +573,7 @@ Partial Public Class Form1
 
         Catch ex As Exception
 
-            WriteLog("Finished loading Stock Trans To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "StockTrans", "ERROR", "", "")
+            WriteLog("Finished loading Stock Trans To Sage with errors, .Net Error: " & ex.Message, "Yes", "StockTrans", "ERROR", "", "")
             txtMessage.Text = "Finished loading Stock Trans To Sage with errors "
 
         End Try

@@ -21,7 +21,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub UploadStockAdjsToSage()
         Dim myStockCode As String
-        Dim mySageCmd As New OleDbCommand
+        Dim mySageCmd As OleDbCommand = Nothing
 
         Try
             WriteLog("Starting Stock Adjustment process", "No", "StockAdjs", "INFO", "", "")
@@ -34,7 +34,7 @@ Partial Public Class Form1
             Dim myWarehouseName As String
             ' Counts failed rows across the whole sheet. Any nonzero value switches the final log
             ' and message to the error form.
-            Dim OutputCounter As Integer = 0
+            Dim FailedAdjustmentsCounter As Integer = 0
             Dim myCostPrice As Double
             Dim myQty As Double
 
@@ -191,12 +191,12 @@ Partial Public Class Form1
 
                             Catch ex As SageAccountingException
                                 'Log error and move on to the next
-                                WriteLog("Stock Adjustment out from " & Trim(myWarehouseName) & " - " & Trim(myBinName) & " - " & Trim(myStockCode) & " - " & Trim(myQty) & " failed " & ex.Message.ToString, "Yes", "StockAdjs", "FAIL", myStockCode, "")
-                                OutputCounter += 1
+                                WriteLog("Stock Adjustment out from " & Trim(myWarehouseName) & " - " & Trim(myBinName) & " - " & Trim(myStockCode) & " - " & Trim(myQty) & " failed " & ex.Message, "Yes", "StockAdjs", "FAIL", myStockCode, "")
+                                FailedAdjustmentsCounter += 1
                             Catch ex As Exception
                                 'Log error and move on to the next
-                                WriteLog("Stock Adjustment out from " & Trim(myWarehouseName) & " - " & Trim(myBinName) & " - " & Trim(myStockCode) & " - " & Trim(myQty) & " failed " & ex.Message.ToString, "Yes", "StockAdjs", "FAIL", myStockCode, "")
-                                OutputCounter += 1
+                                WriteLog("Stock Adjustment out from " & Trim(myWarehouseName) & " - " & Trim(myBinName) & " - " & Trim(myStockCode) & " - " & Trim(myQty) & " failed " & ex.Message, "Yes", "StockAdjs", "FAIL", myStockCode, "")
+                                FailedAdjustmentsCounter += 1
                             End Try
 
                         Else
@@ -264,12 +264,12 @@ Partial Public Class Form1
 
                             Catch ex As SageAccountingException
                                 'Log error and move on to the next
-                                WriteLog("Stock Adjustment in to " & Trim(myWarehouseName) & " - " & Trim(myBinName) & " - " & Trim(myStockCode) & " - " & Trim(myQty) & " failed " & ex.Message.ToString, "Yes", "StockAdjs", "ERROR", myStockCode, "")
-                                OutputCounter += 1
+                                WriteLog("Stock Adjustment in to " & Trim(myWarehouseName) & " - " & Trim(myBinName) & " - " & Trim(myStockCode) & " - " & Trim(myQty) & " failed " & ex.Message, "Yes", "StockAdjs", "ERROR", myStockCode, "")
+                                FailedAdjustmentsCounter += 1
                             Catch ex As Exception
                                 'Log error and move on to the next
-                                WriteLog("Stock Adjustment in to " & Trim(myWarehouseName) & " - " & Trim(myBinName) & " - " & Trim(myStockCode) & " - " & Trim(myQty) & " failed " & ex.Message.ToString, "Yes", "StockAdjs", "ERROR", myStockCode, "")
-                                OutputCounter += 1
+                                WriteLog("Stock Adjustment in to " & Trim(myWarehouseName) & " - " & Trim(myBinName) & " - " & Trim(myStockCode) & " - " & Trim(myQty) & " failed " & ex.Message, "Yes", "StockAdjs", "ERROR", myStockCode, "")
+                                FailedAdjustmentsCounter += 1
                             End Try
 
                         End If
@@ -281,7 +281,7 @@ Partial Public Class Form1
                     ' Catches anything raised outside the posting Try, such as a bad Qty or a
                     ' failed item or bin lookup. Each such row adds exactly one to the count.
                     WriteLog("Stock Adjustment error - " & ex.Message, "Yes", "StockAdjs", "ERROR", myStockCode, "")
-                    OutputCounter += 1
+                    FailedAdjustmentsCounter += 1
                 Finally
                     ' Clears the allowable warnings for both directions before the activities are
                     ' disposed, so none carry over to a later row.
@@ -340,9 +340,9 @@ Partial Public Class Form1
 
             ' A nonzero count writes an ERROR summary and points the user to the log file. A zero
             ' count writes INFO.
-            If OutputCounter > 0 Then
-                WriteLog("Finished loading Stock Adjustment To Sage with " & OutputCounter.ToString & " errors.", "Yes", "StockAdjs", "ERROR", "", "")
-                txtMessage.Text = "Finished loading Stock Adjustment To Sage with " & OutputCounter.ToString & " errors. Check log file."
+            If FailedAdjustmentsCounter > 0 Then
+                WriteLog("Finished loading Stock Adjustment To Sage with " & FailedAdjustmentsCounter.ToString & " errors.", "Yes", "StockAdjs", "ERROR", "", "")
+                txtMessage.Text = "Finished loading Stock Adjustment To Sage with " & FailedAdjustmentsCounter.ToString & " errors. Check log file."
             Else
 
                 WriteLog("Finished loading Stock Adjustment To Sage", "No", "StockAdjs", "INFO", "", "")
@@ -350,7 +350,7 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
-            WriteLog("Finished loading Stock Adjustment To Sage with errors, .Net Error: " & ex.Message.ToString, "Yes", "StockAdjs", "ERROR", "", "")
+            WriteLog("Finished loading Stock Adjustment To Sage with errors, .Net Error: " & ex.Message, "Yes", "StockAdjs", "ERROR", "", "")
             txtMessage.Text = "Finished loading Stock Adjustment To Sage with errors "
         Finally
             If mySageCmd IsNot Nothing AndAlso mySageCmd.Connection IsNot Nothing Then mySageCmd.Connection.Close()

@@ -3,12 +3,6 @@ Imports System.Configuration
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-#Region "Constants"
-
-#End Region
-
-    'Required by the Windows Form Designer
-
     Private Sub SendEmail(BodyText As String)
         Dim SmtpServer As New Net.Mail.SmtpClient
         Dim Mail As New Net.Mail.MailMessage
@@ -108,7 +102,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub ListBox1_DragEnter(sender As Object, e As DragEventArgs) Handles MyBase.DragEnter
+    Private Sub Form1_DragEnter(sender As Object, e As DragEventArgs) Handles MyBase.DragEnter
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             ' The drop is only accepted if this sets an effect other than None. Without that, the
             ' form's DragDrop handler never runs.
@@ -214,7 +208,7 @@ Partial Public Class Form1
         UploadProductsToSage()
     End Sub
 
-    Private Sub btnUoloadStockTransfers_Click(sender As Object, e As EventArgs) Handles btnUploadStockTransfers.Click
+    Private Sub btnUploadStockTransfers_Click(sender As Object, e As EventArgs) Handles btnUploadStockTransfers.Click
         txtMessage.Text = "Starting Upload of Stock Trans To Sage"
         Me.Refresh()
         UploadStockTransToSage()

@@ -100,8 +100,8 @@ Partial Public Class Form1
             ' OLE DB binds ? markers by position and ignores these names, so InvRef must be added
             ' before AccountRef to match the WHERE clause. A Nothing argument becomes an empty
             ' string, so each parameter always has a value.
-            ExcelPCDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelPCDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelPCDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelPCDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelPCDetailSQLCommand
 
@@ -115,8 +115,8 @@ Partial Public Class Form1
 
             Dim PCDetailSQLStatement As String = "SELECT AccountRef, Date, InvRef, max(ExtRef) as ExtRef, count(AccountRef) as Lines, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [PurchaseCredits$] WHERE InvRef = ?  and AccountRef = ? GROUP BY AccountRef, Date, InvRef"
             Dim ExcelPCDetailSQLCommand As OleDbCommand = New OleDbCommand(PCDetailSQLStatement, ExcelPCDetailConnectionString)
-            ExcelPCDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelPCDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelPCDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelPCDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelPCDetailSQLCommand
 
@@ -149,8 +149,8 @@ Partial Public Class Form1
             Dim ExcelPCNominalSQLCommand As OleDbCommand = New OleDbCommand(PCNominalSQLStatement, ExcelPCNominalConnectionString)
             ' Parameters are bound by position: InvRef first, then AccountRef, as in the WHERE
             ' clause.
-            ExcelPCNominalSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelPCNominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelPCNominalSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelPCNominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelPCNominalSQLCommand
 
@@ -162,8 +162,8 @@ Partial Public Class Form1
 
             Dim PCNominalSQLStatement As String = "SELECT * FROM [PurchaseCredits$] WHERE InvRef = ?  and AccountRef = ?"
             Dim ExcelPCNominalSQLCommand As OleDbCommand = New OleDbCommand(PCNominalSQLStatement, ExcelPCNominalConnectionString)
-            ExcelPCNominalSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelPCNominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelPCNominalSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelPCNominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelPCNominalSQLCommand
 
@@ -240,8 +240,8 @@ Partial Public Class Form1
             Dim ExcelPIDetailSQLCommand As OleDbCommand = New OleDbCommand(PIDetailSQLStatement, ExcelPIDetailConnectionString)
             ' The order must match the ? markers, InvRef then AccountRef; the names are not used
             ' for binding.
-            ExcelPIDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelPIDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelPIDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelPIDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelPIDetailSQLCommand
 
@@ -253,8 +253,8 @@ Partial Public Class Form1
 
             Dim PIDetailSQLStatement As String = "SELECT AccountRef, Date, InvRef, max(ExtRef) as ExtRef, count(AccountRef) as Lines, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [PurchaseInvoices$] WHERE InvRef = ?  and AccountRef = ? GROUP BY AccountRef, Date, InvRef"
             Dim ExcelPIDetailSQLCommand As OleDbCommand = New OleDbCommand(PIDetailSQLStatement, ExcelPIDetailConnectionString)
-            ExcelPIDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelPIDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelPIDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelPIDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelPIDetailSQLCommand
 
@@ -284,8 +284,8 @@ Partial Public Class Form1
             ' Returns one row per sheet line, so a document with three lines yields three rows.
             Dim PINominalSQLStatement As String = "SELECT * FROM [PurchaseInvoices$] WHERE InvRef = ?  and AccountRef = ?"
             Dim ExcelPINominalSQLCommand As OleDbCommand = New OleDbCommand(PINominalSQLStatement, ExcelPINominalConnectionString)
-            ExcelPINominalSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelPINominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelPINominalSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelPINominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelPINominalSQLCommand
 
@@ -298,8 +298,8 @@ Partial Public Class Form1
 
             Dim PINominalSQLStatement As String = "SELECT * FROM [PurchaseInvoices$] WHERE InvRef = ?  and AccountRef = ?"
             Dim ExcelPINominalSQLCommand As OleDbCommand = New OleDbCommand(PINominalSQLStatement, ExcelPINominalConnectionString)
-            ExcelPINominalSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelPINominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelPINominalSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelPINominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelPINominalSQLCommand
 
@@ -374,8 +374,8 @@ Partial Public Class Form1
             Dim SIDetailSQLStatement As String = "SELECT AccountRef, Date, InvRef, max(ExtRef) as ExtRef, count(AccountRef) as Lines, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [SalesInvoices$] WHERE InvRef = ?  and AccountRef = ? GROUP BY AccountRef, Date, InvRef"
             Dim ExcelSIDetailSQLCommand As OleDbCommand = New OleDbCommand(SIDetailSQLStatement, ExcelSIDetailConnectionString)
             ' The ? markers bind by position, so InvRef has to come before AccountRef.
-            ExcelSIDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSIDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSIDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSIDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSIDetailSQLCommand
 
@@ -387,8 +387,8 @@ Partial Public Class Form1
 
             Dim SIDetailSQLStatement As String = "SELECT AccountRef, Date, InvRef, max(ExtRef) as ExtRef, count(AccountRef) as Lines, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [SalesInvoices$] WHERE InvRef = ?  and AccountRef = ? GROUP BY AccountRef, Date, InvRef"
             Dim ExcelSIDetailSQLCommand As OleDbCommand = New OleDbCommand(SIDetailSQLStatement, ExcelSIDetailConnectionString)
-            ExcelSIDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSIDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSIDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSIDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSIDetailSQLCommand
 
@@ -415,8 +415,8 @@ Partial Public Class Form1
 
             Dim SINominalSQLStatement As String = "SELECT * FROM [SalesInvoices$] WHERE InvRef = ?  and AccountRef = ?"
             Dim ExcelSINominalSQLCommand As OleDbCommand = New OleDbCommand(SINominalSQLStatement, ExcelSINominalConnectionString)
-            ExcelSINominalSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSINominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSINominalSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSINominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSINominalSQLCommand
 
@@ -429,8 +429,8 @@ Partial Public Class Form1
 
             Dim SINominalSQLStatement As String = "SELECT * FROM [SalesInvoices$] WHERE InvRef = ?  and AccountRef = ?"
             Dim ExcelSINominalSQLCommand As OleDbCommand = New OleDbCommand(SINominalSQLStatement, ExcelSINominalConnectionString)
-            ExcelSINominalSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSINominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSINominalSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSINominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSINominalSQLCommand
 
@@ -463,8 +463,8 @@ Partial Public Class Form1
             Dim SITaxCodeSQLStatement As String = "SELECT AccountRef, Date, InvRef, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [SalesInvoices$] WHERE InvRef = ?  and AccountRef = ? GROUP BY AccountRef, Date, InvRef, TaxCode"
             Dim ExcelSITaxCodeSQLCommand As OleDbCommand = New OleDbCommand(SITaxCodeSQLStatement, ExcelSITaxCodeConnectionString)
             ' Bound by position, so InvRef first and AccountRef second.
-            ExcelSITaxCodeSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSITaxCodeSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSITaxCodeSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSITaxCodeSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSITaxCodeSQLCommand
 
@@ -477,8 +477,8 @@ Partial Public Class Form1
 
             Dim SITaxCodeSQLStatement As String = "SELECT AccountRef, Date, InvRef, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [SalesInvoices$] WHERE InvRef = ?  and AccountRef = ? GROUP BY AccountRef, Date, InvRef, TaxCode"
             Dim ExcelSITaxCodeSQLCommand As OleDbCommand = New OleDbCommand(SITaxCodeSQLStatement, ExcelSITaxCodeConnectionString)
-            ExcelSITaxCodeSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSITaxCodeSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSITaxCodeSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSITaxCodeSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSITaxCodeSQLCommand
 
@@ -639,8 +639,8 @@ Partial Public Class Form1
             Dim SCDetailSQLStatement As String = "SELECT AccountRef, Date, InvRef, max(ExtRef) as ExtRef, count(AccountRef) as Lines, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [SalesCredits$] WHERE InvRef = ?  and AccountRef = ? GROUP BY AccountRef, Date, InvRef"
             Dim ExcelSCDetailSQLCommand As OleDbCommand = New OleDbCommand(SCDetailSQLStatement, ExcelSCDetailConnectionString)
             ' The order must follow the ? markers, InvRef then AccountRef.
-            ExcelSCDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSCDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSCDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSCDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSCDetailSQLCommand
 
@@ -652,8 +652,8 @@ Partial Public Class Form1
 
             Dim SCDetailSQLStatement As String = "SELECT AccountRef, Date, InvRef, max(ExtRef) as ExtRef, count(AccountRef) as Lines, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [SalesCredits$] WHERE InvRef = ?  and AccountRef = ? GROUP BY AccountRef, Date, InvRef"
             Dim ExcelSCDetailSQLCommand As OleDbCommand = New OleDbCommand(SCDetailSQLStatement, ExcelSCDetailConnectionString)
-            ExcelSCDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSCDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSCDetailSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSCDetailSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSCDetailSQLCommand
 
@@ -683,8 +683,8 @@ Partial Public Class Form1
             ' One row per sheet line, unlike the summed detail row.
             Dim SCNominalSQLStatement As String = "SELECT * FROM [SalesCredits$] WHERE InvRef = ?  and AccountRef = ?"
             Dim ExcelSCNominalSQLCommand As OleDbCommand = New OleDbCommand(SCNominalSQLStatement, ExcelSCNominalConnectionString)
-            ExcelSCNominalSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSCNominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSCNominalSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSCNominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSCNominalSQLCommand
 
@@ -696,8 +696,8 @@ Partial Public Class Form1
 
             Dim SCNominalSQLStatement As String = "SELECT * FROM [SalesCredits$] WHERE InvRef = ?  and AccountRef = ?"
             Dim ExcelSCNominalSQLCommand As OleDbCommand = New OleDbCommand(SCNominalSQLStatement, ExcelSCNominalConnectionString)
-            ExcelSCNominalSQLCommand.Parameters.AddWithValue("@InvRef", If(Convert.ToString(InvRef), ""))
-            ExcelSCNominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            ExcelSCNominalSQLCommand.Parameters.AddWithValue("@InvRef", If(InvRef, ""))
+            ExcelSCNominalSQLCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
 
             Return ExcelSCNominalSQLCommand
 

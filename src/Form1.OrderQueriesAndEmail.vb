@@ -35,8 +35,8 @@ Partial Public Class Form1
             ' 10, 20 and 5 give two rows, 30 under code 1 and 5 under code 2. The $ suffix
             ' addresses a whole worksheet, so the sheet must be named exactly SalesCredits.
             Dim sel As String = "SELECT AccountRef, Date, InvRef, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [SalesCredits$]" &
-            " WHERE InvRef = '" & Replace(Convert.ToString(InvRef), "'", "''") & "' " &
-            " and AccountRef = '" & Replace(Convert.ToString(AccountRef), "'", "''") & "'" &
+            " WHERE InvRef = '" & Replace(InvRef, "'", "''") & "' " &
+            " and AccountRef = '" & Replace(AccountRef, "'", "''") & "'" &
             " GROUP BY AccountRef, Date, InvRef, TaxCode"
 
             ' The connection opened above stays open and is reachable only through the returned
@@ -54,8 +54,8 @@ Partial Public Class Form1
             ' This method uses Replace, while the other detail queries go through DoubleChar; both
             ' touch quotes only.
             Dim sel As String = "SELECT AccountRef, Date, InvRef, sum(Value) as [Value], sum(VATAmount) as VATAmount, max(TaxCode) as TaxCode FROM [SalesCredits$]" &
-            " WHERE InvRef = '" & Replace(Convert.ToString(InvRef), "'", "''") & "' " &
-            " and AccountRef = '" & Replace(Convert.ToString(AccountRef), "'", "''") & "'" &
+            " WHERE InvRef = '" & Replace(InvRef, "'", "''") & "' " &
+            " and AccountRef = '" & Replace(AccountRef, "'", "''") & "'" &
             " GROUP BY AccountRef, Date, InvRef, TaxCode"
 
             Return New OleDbCommand(sel, xlsxConnection)
@@ -117,8 +117,8 @@ Partial Public Class Form1
             ' Every component row of the BOM is returned. No ORDER BY is given, so component order
             ' is whatever ACE returns.
             Dim sel As String = "SELECT Reference, CompCode, Qty, Operation FROM [BOMs$]" &
-            " WHERE Reference = '" & Replace(Convert.ToString(Reference), "'", "''") & "' " &
-            " and Reference = '" & Replace(Convert.ToString(Reference), "'", "''") & "'"
+            " WHERE Reference = '" & Replace(Reference, "'", "''") & "' " &
+            " and Reference = '" & Replace(Reference, "'", "''") & "'"
             Return New OleDbCommand(sel, xlsConnection)
 
         ElseIf extension = ".XLSX" Then
@@ -128,8 +128,8 @@ Partial Public Class Form1
             xlsxConnection.Open()
 
             Dim sel As String = "SELECT Reference, CompCode, Qty, Operation FROM [BOMs$]" &
-            " WHERE Reference = '" & Replace(Convert.ToString(Reference), "'", "''") & "' " &
-            " and Reference = '" & Replace(Convert.ToString(Reference), "'", "''") & "'"
+            " WHERE Reference = '" & Replace(Reference, "'", "''") & "' " &
+            " and Reference = '" & Replace(Reference, "'", "''") & "'"
 
             Return New OleDbCommand(sel, xlsxConnection)
 
@@ -195,8 +195,8 @@ Partial Public Class Form1
             ' SELECT * returns every column of each matching line, so the result's columns follow
             ' the worksheet's header row.
             Dim sel As String = "SELECT * FROM [SalesOrders$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "' " &
-            " and AccountRef = '" & DoubleChar(Convert.ToString(AccountRef)) & "' "
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "' " &
+            " and AccountRef = '" & DoubleChar(AccountRef) & "' "
 
             Return New OleDbCommand(sel, xlsConnection)
 
@@ -207,8 +207,8 @@ Partial Public Class Form1
             xlsxConnection.Open()
 
             Dim sel As String = "SELECT * FROM [SalesOrders$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "' " &
-            " and AccountRef = '" & DoubleChar(Convert.ToString(AccountRef)) & "' "
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "' " &
+            " and AccountRef = '" & DoubleChar(AccountRef) & "' "
 
             Return New OleDbCommand(sel, xlsxConnection)
 
@@ -267,12 +267,12 @@ Partial Public Class Form1
             ' The filter is on InvRef and AccountRef, as in the sales detail queries, so rows sharing
             ' an InvRef under two AccountRefs go to their own headers. AccountRef is bound to the ?.
             Dim sel As String = "SELECT * FROM [PurchaseOrders$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "'"
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "'"
             sel &= " and AccountRef = ?"
 
 
             Dim xlsCommand As New OleDbCommand(sel, xlsConnection)
-            xlsCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            xlsCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
             Return xlsCommand
 
         ElseIf extension = ".XLSX" Then
@@ -282,11 +282,11 @@ Partial Public Class Form1
             xlsxConnection.Open()
 
             Dim sel As String = "SELECT * FROM [PurchaseOrders$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "'"
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "'"
             sel &= " and AccountRef = ?"
 
             Dim xlsxCommand As New OleDbCommand(sel, xlsxConnection)
-            xlsxCommand.Parameters.AddWithValue("@AccountRef", If(Convert.ToString(AccountRef), ""))
+            xlsxCommand.Parameters.AddWithValue("@AccountRef", If(AccountRef, ""))
             Return xlsxCommand
 
         Else
@@ -344,8 +344,8 @@ Partial Public Class Form1
             xlsConnection.Open()
 
             Dim sel As String = "SELECT * FROM [SalesOrderReturns$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "' " &
-            " and AccountRef = '" & DoubleChar(Convert.ToString(AccountRef)) & "' "
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "' " &
+            " and AccountRef = '" & DoubleChar(AccountRef) & "' "
 
             Return New OleDbCommand(sel, xlsConnection)
 
@@ -356,8 +356,8 @@ Partial Public Class Form1
             xlsxConnection.Open()
 
             Dim sel As String = "SELECT * FROM [SalesOrderReturns$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "' " &
-            " and AccountRef = '" & DoubleChar(Convert.ToString(AccountRef)) & "' "
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "' " &
+            " and AccountRef = '" & DoubleChar(AccountRef) & "' "
 
             Return New OleDbCommand(sel, xlsxConnection)
 
@@ -414,8 +414,8 @@ Partial Public Class Form1
             xlsConnection.Open()
 
             Dim sel As String = "SELECT * FROM [ProductInvoices$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "' " &
-            " and AccountRef = '" & DoubleChar(Convert.ToString(AccountRef)) & "' "
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "' " &
+            " and AccountRef = '" & DoubleChar(AccountRef) & "' "
 
             Return New OleDbCommand(sel, xlsConnection)
 
@@ -426,8 +426,8 @@ Partial Public Class Form1
             xlsxConnection.Open()
 
             Dim sel As String = "SELECT * FROM [ProductInvoices$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "' " &
-            " and AccountRef = '" & DoubleChar(Convert.ToString(AccountRef)) & "' "
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "' " &
+            " and AccountRef = '" & DoubleChar(AccountRef) & "' "
 
             Return New OleDbCommand(sel, xlsxConnection)
 
@@ -484,8 +484,8 @@ Partial Public Class Form1
             xlsConnection.Open()
 
             Dim sel As String = "SELECT * FROM [ProductCredits$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "' " &
-            " and AccountRef = '" & DoubleChar(Convert.ToString(AccountRef)) & "' "
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "' " &
+            " and AccountRef = '" & DoubleChar(AccountRef) & "' "
 
             Return New OleDbCommand(sel, xlsConnection)
 
@@ -496,8 +496,8 @@ Partial Public Class Form1
             xlsxConnection.Open()
 
             Dim sel As String = "SELECT * FROM [ProductCredits$]" &
-            " WHERE InvRef = '" & DoubleChar(Convert.ToString(InvRef)) & "' " &
-            " and AccountRef = '" & DoubleChar(Convert.ToString(AccountRef)) & "' "
+            " WHERE InvRef = '" & DoubleChar(InvRef) & "' " &
+            " and AccountRef = '" & DoubleChar(AccountRef) & "' "
 
             Return New OleDbCommand(sel, xlsxConnection)
 

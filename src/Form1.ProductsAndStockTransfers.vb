@@ -22,8 +22,8 @@ Partial Public Class Form1
         Dim SkipRecord As Boolean = False
         Dim HasWarehouse As Boolean
 
-        Dim PurchaselineCmd As OleDb.OleDbCommand
-        Dim PurchaseLineDR As OleDb.OleDbDataReader
+        Dim ProductCmd As OleDb.OleDbCommand
+        Dim ProductDR As OleDb.OleDbDataReader
 
         Try
             WriteLog("Starting loading Products To Sage", "No", "Products", "INFO", "", "")
@@ -32,17 +32,17 @@ Partial Public Class Form1
             Counter = 0
             FailedProductsCounter = 0
 
-            PurchaselineCmd = ExcelProductConnection()
-            PurchaseLineDR = PurchaselineCmd.ExecuteReader()
+            ProductCmd = ExcelProductConnection()
+            ProductDR = ProductCmd.ExecuteReader()
 
-            If PurchaseLineDR.HasRows Then
+            If ProductDR.HasRows Then
 
-                While PurchaseLineDR.Read()
+                While ProductDR.Read()
 
                     ' Rows with a null or empty ProductCode are skipped silently and do not count
                     ' toward the load limit.
-                    If Not (PurchaseLineDR("ProductCode") Is DBNull.Value Or PurchaseLineDR("ProductCode").ToString = "") Then 'Check if a key value has been supplied and if so proceed
-                        ProdCode = Trim(CStr(PurchaseLineDR("ProductCode")))
+                    If Not (ProductDR("ProductCode") Is DBNull.Value Or ProductDR("ProductCode").ToString = "") Then 'Check if a key value has been supplied and if so proceed
+                        ProdCode = Trim(CStr(ProductDR("ProductCode")))
 
                         ' ProductsCounter counts attempts, not successes, so failed rows use up
                         ' the limit too. With LoadLimit = 100, the first 100 keyed rows are tried
@@ -59,7 +59,7 @@ Partial Public Class Form1
                                     Product.Code = ProdCode
                                     ' The name is cut to 60 characters before trimming, so leading
                                     ' spaces count toward the 60.
-                                    Product.Name = Trim(Strings.Left(PurchaseLineDR("Name"), 60))
+                                    Product.Name = Trim(Strings.Left(ProductDR("Name"), 60))
 
                                     ' set other supplied properties if they exist
                                     Try
@@ -70,15 +70,15 @@ Partial Public Class Form1
                                         ' swallowed, so a missing column leaves the property unset
                                         ' rather than failing the row. Manufacturer, PartNo, WH
                                         ' and Bin follow the same pattern.
-                                        If Not (PurchaseLineDR("Description") Is DBNull.Value Or PurchaseLineDR("Description") = "") Then
-                                            Product.Description = Trim(PurchaseLineDR("Description"))
+                                        If Not (ProductDR("Description") Is DBNull.Value Or ProductDR("Description") = "") Then
+                                            Product.Description = Trim(ProductDR("Description"))
                                         End If
 
                                     Catch ex As Exception
 
                                         Try
-                                            If Not (PurchaseLineDR("Description") Is DBNull.Value) Then
-                                                Product.Description = Trim(PurchaseLineDR("Description"))
+                                            If Not (ProductDR("Description") Is DBNull.Value) Then
+                                                Product.Description = Trim(ProductDR("Description"))
                                             End If
 
                                         Catch ex2 As Exception
@@ -88,15 +88,15 @@ Partial Public Class Form1
                                     End Try
 
                                     Try
-                                        If Not (PurchaseLineDR("Manufacturer") Is DBNull.Value Or PurchaseLineDR("Manufacturer") = "") Then
-                                            Product.Manufacturer = Trim(CStr(PurchaseLineDR("Manufacturer")))
+                                        If Not (ProductDR("Manufacturer") Is DBNull.Value Or ProductDR("Manufacturer") = "") Then
+                                            Product.Manufacturer = Trim(CStr(ProductDR("Manufacturer")))
                                         End If
 
                                     Catch ex As Exception
 
                                         Try
-                                            If Not (PurchaseLineDR("Manufacturer") Is DBNull.Value) Then
-                                                Product.Manufacturer = Trim(CStr(PurchaseLineDR("Manufacturer")))
+                                            If Not (ProductDR("Manufacturer") Is DBNull.Value) Then
+                                                Product.Manufacturer = Trim(CStr(ProductDR("Manufacturer")))
                                             End If
 
                                         Catch ex2 As Exception
@@ -106,14 +106,14 @@ Partial Public Class Form1
                                     End Try
 
                                     Try
-                                        If Not (PurchaseLineDR("PartNo") Is DBNull.Value Or PurchaseLineDR("PartNo") = "") Then
-                                            Product.PartNumber = Trim(CStr(PurchaseLineDR("PartNo")))
+                                        If Not (ProductDR("PartNo") Is DBNull.Value Or ProductDR("PartNo") = "") Then
+                                            Product.PartNumber = Trim(CStr(ProductDR("PartNo")))
                                         End If
                                     Catch ex As Exception
 
                                         Try
-                                            If Not (PurchaseLineDR("PartNo") Is DBNull.Value) Then
-                                                Product.PartNumber = Trim(CStr(PurchaseLineDR("PartNo")))
+                                            If Not (ProductDR("PartNo") Is DBNull.Value) Then
+                                                Product.PartNumber = Trim(CStr(ProductDR("PartNo")))
                                             End If
 
                                         Catch ex2 As Exception
@@ -127,7 +127,7 @@ Partial Public Class Form1
                                     ' failure here reaches the outer catch, and the whole row is
                                     ' logged as FAIL and counted.
                                     If Not prodGroups.IsEmpty Then
-                                        Product.ProductGroup = prodGroups.Item(Trim(PurchaseLineDR("ProductGroup")))
+                                        Product.ProductGroup = prodGroups.Item(Trim(ProductDR("ProductGroup")))
                                     End If
 
                                     'Set Product Warehouse and Bin
@@ -137,15 +137,15 @@ Partial Public Class Form1
                                         ' HasWarehouse becomes True only after AddWarehouse has
                                         ' run. The bin step needs that warehouse object, so a row
                                         ' with no usable WH never gets a bin.
-                                        If Not (PurchaseLineDR("WH") Is DBNull.Value Or PurchaseLineDR("WH") = "") Then
-                                            warehouse = warehouses.Item(Trim(PurchaseLineDR("WH")))
+                                        If Not (ProductDR("WH") Is DBNull.Value Or ProductDR("WH") = "") Then
+                                            warehouse = warehouses.Item(Trim(ProductDR("WH")))
                                             Product.AddWarehouse(warehouse)
                                             HasWarehouse = True
                                         End If
                                     Catch ex As Exception
                                         Try
-                                            If Not (PurchaseLineDR("WH") Is DBNull.Value) Then
-                                                warehouse = warehouses.Item(Trim(PurchaseLineDR("WH")))
+                                            If Not (ProductDR("WH") Is DBNull.Value) Then
+                                                warehouse = warehouses.Item(Trim(ProductDR("WH")))
                                                 Product.AddWarehouse(warehouse)
                                                 HasWarehouse = True
                                             End If
@@ -156,22 +156,22 @@ Partial Public Class Form1
 
                                     If HasWarehouse Then
                                         Try
-                                            If Not (PurchaseLineDR("Bin") Is DBNull.Value Or PurchaseLineDR("Bin") = "") Then
+                                            If Not (ProductDR("Bin") Is DBNull.Value Or ProductDR("Bin") = "") Then
 
                                                 ' A bin named "unspecified", in any letter case, is
                                                 ' not added as a location.
-                                                If Trim(CStr(PurchaseLineDR("Bin"))).ToLower <> "unspecified" Then
-                                                    Product.AddLocation(Trim(CStr(PurchaseLineDR("Bin"))), warehouse)
+                                                If Trim(CStr(ProductDR("Bin"))).ToLower <> "unspecified" Then
+                                                    Product.AddLocation(Trim(CStr(ProductDR("Bin"))), warehouse)
                                                 End If
 
                                             End If
                                         Catch ex As Exception
 
                                             Try
-                                                If Not (PurchaseLineDR("Bin") Is DBNull.Value) Then
+                                                If Not (ProductDR("Bin") Is DBNull.Value) Then
 
-                                                    If Trim(CStr(PurchaseLineDR("Bin"))).ToLower <> "unspecified" Then
-                                                        Product.AddLocation(Trim(CStr(PurchaseLineDR("Bin"))), warehouse)
+                                                    If Trim(CStr(ProductDR("Bin"))).ToLower <> "unspecified" Then
+                                                        Product.AddLocation(Trim(CStr(ProductDR("Bin"))), warehouse)
                                                     End If
 
                                                 End If
@@ -256,8 +256,8 @@ Partial Public Class Form1
                     End If
                     'End of Account Details
                 End While
-                PurchaseLineDR.Close()
-                PurchaselineCmd.Dispose()
+                ProductDR.Close()
+                ProductCmd.Dispose()
             End If
 
             ' The error count covers rows that reached a FAIL handler. Rows skipped by the limit

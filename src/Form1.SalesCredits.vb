@@ -114,7 +114,7 @@ Partial Public Class Form1
 
                             ActiveBatchEntry.BatchType = Sage.Accounting.TradingAccountEntryTypeEnum.TradingAccountEntryTypeCreditNote
                             ' Each batch is expected to hold one item.
-                            ActiveBatchEntry.ExpectedBatchItemCount = SalesCredits
+                            ActiveBatchEntry.ExpectedBatchItemCount = 1
 
                             LineRecordCount = SCHeaderReader("Lines")
 

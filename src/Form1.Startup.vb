@@ -429,7 +429,7 @@ Partial Public Class Form1
 
 #Region "Form events"
 
-    Private Sub MainForm_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+    Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles Me.Shown
 
         ' Refresh log file text box
         RefreshLogFile()

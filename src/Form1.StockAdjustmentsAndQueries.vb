@@ -601,7 +601,7 @@ Partial Public Class Form1
             ' reference is sent as an empty string.
             mySQLString = "SELECT * FROM [Journals$] WHERE Ref = ? "
             mySageCmd = New OleDbCommand(mySQLString, myExcelConnection)
-            mySageCmd.Parameters.AddWithValue("@Ref", If(Convert.ToString(InvRef), ""))
+            mySageCmd.Parameters.AddWithValue("@Ref", If(InvRef, ""))
 
         ElseIf myExcelFileExtension = ".XLSX" Then
             Dim myExcelConnStr2007 As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & myExcelFilePath & ";Extended Properties='Excel 12.0;IMEX=1'"
@@ -613,7 +613,7 @@ Partial Public Class Form1
             mySageCmd = New OleDbCommand(mySQLString, myExcelConnection2007)
             ' Same binding as the .xls branch: one positional parameter, with Nothing sent as an
             ' empty string.
-            mySageCmd.Parameters.AddWithValue("@Ref", If(Convert.ToString(InvRef), ""))
+            mySageCmd.Parameters.AddWithValue("@Ref", If(InvRef, ""))
 
         Else
             WriteLog("This File Version is not Supported : " & myExcelFilePath & "", "Yes", "Journals", "ERROR", "", "")
@@ -678,8 +678,8 @@ Partial Public Class Form1
             ' AddWithValue lines would swap the values matched.
             mySQLString = "SELECT * FROM [InterJournals$] WHERE Company = ? AND Ref = ? "
             mySageCmd = New OleDbCommand(mySQLString, myExcelConnection)
-            mySageCmd.Parameters.AddWithValue("@Company", If(Convert.ToString(Company), ""))
-            mySageCmd.Parameters.AddWithValue("@Ref", If(Convert.ToString(InvRef), ""))
+            mySageCmd.Parameters.AddWithValue("@Company", If(Company, ""))
+            mySageCmd.Parameters.AddWithValue("@Ref", If(InvRef, ""))
 
         ElseIf myExcelFileExtension = ".XLSX" Then
             Dim myExcelConnStr2007 As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & myExcelFilePath & ";Extended Properties='Excel 12.0;IMEX=1'"
@@ -689,8 +689,8 @@ Partial Public Class Form1
 
             mySQLString = "SELECT * FROM [InterJournals$] WHERE Company = ? AND Ref = ? "
             mySageCmd = New OleDbCommand(mySQLString, myExcelConnection2007)
-            mySageCmd.Parameters.AddWithValue("@Company", If(Convert.ToString(Company), ""))
-            mySageCmd.Parameters.AddWithValue("@Ref", If(Convert.ToString(InvRef), ""))
+            mySageCmd.Parameters.AddWithValue("@Company", If(Company, ""))
+            mySageCmd.Parameters.AddWithValue("@Ref", If(InvRef, ""))
 
         Else
             WriteLog("This File Version is not Supported : " & myExcelFilePath & "", "Yes", "InterJournals", "ERROR", "", "")

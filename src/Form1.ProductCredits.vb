@@ -53,7 +53,7 @@ Partial Public Class Form1
         Dim Analysis5 As String
         Dim Analysis6 As String
         Dim InvRef As String
-        Dim NIL As Integer
+        Dim ErrorCount As Integer
         Dim NominalGood As Boolean
         Dim allowableWarningType As Type
         Dim CreditNoteReturn As SOPCreditNoteReturn = Nothing
@@ -84,20 +84,18 @@ Partial Public Class Form1
             WriteLog("Starting Loading Product Credit Notes To Sage", "No", "ProductCredits", "INFO", "", "")
 
             i = 0
-            NIL = 0
+            ErrorCount = 0
             Dim Readerobj As OleDbDataReader
 
-            Dim myHeaderCommand As OleDbCommand = New OleDbCommand
-            ' The command returned by ExcelCRNHeaderConnection replaces the one just constructed.
-            ' It is disposed once every header row has been read.
-            myHeaderCommand = ExcelCRNHeaderConnection()
+            ' The command is disposed once every header row has been read.
+            Dim myHeaderCommand As OleDbCommand = ExcelCRNHeaderConnection()
             Readerobj = myHeaderCommand.ExecuteReader()
 
             If Readerobj.HasRows Then
                 While Readerobj.Read()
 
                     ' This flag is reset for every header row. A row that fails any mandatory
-                    ' check is skipped without creating a note, logged and counted in NIL.
+                    ' check is skipped without creating a note, logged and counted in ErrorCount.
                     GoodValidationDetail = True
 
                     ' Retrieve the Header information into variables to enable validation
@@ -238,7 +236,7 @@ Partial Public Class Form1
                             CreditNoteReturn = New SOPCreditNoteReturn
 
                             ' Fetch returns Nothing for an unknown account. That case is logged as
-                            ' a missing customer and counted in NIL.
+                            ' a missing customer and counted in ErrorCount.
                             Dim SalesCustomer As Customer = CustomerFactory.Factory.Fetch(AccountRef)
 
                             ' allow credit note to be created regardless of invalid fields
@@ -273,10 +271,10 @@ Partial Public Class Form1
                                     End If
 
                                     LoadCreditNote = False
-                                    NIL = NIL + 1
+                                    ErrorCount = ErrorCount + 1
                                 End Try
                             Else
-                                NIL = NIL + 1
+                                ErrorCount = ErrorCount + 1
                                 LoadCreditNote = False
                                 WriteLog("On InvRef " & InvRef & " Customer " & Readerobj("AccountRef") & "  does Not exist, credit note cannot be processed.", "Yes", "ProductCredits", "ERROR", InvRef, "")
                             End If
@@ -295,12 +293,12 @@ Partial Public Class Form1
                                 Try
                                     ' Any failure to open the detail reader is logged as a
                                     ' numeric-format problem. No lines are added in that case,
-                                    ' and the saved note is cancelled and counted in NIL.
+                                    ' and the saved note is cancelled and counted in ErrorCount.
                                     objReader = myDetailCommand.ExecuteReader()
                                     LoadCreditNoteLine = True
                                 Catch
                                     LoadCreditNoteLine = False
-                                    NIL = NIL + 1
+                                    ErrorCount = ErrorCount + 1
                                     CreditNoteReturn.Cancel()
                                     WriteLog("Product Credit Note " & InvRef & " Error getting data from Excel - numeric format ", "Yes", "ProductCredits", "ERROR", InvRef, "")
                                     txtMessage.Text = "Product Credit Note " & InvRef & " Error getting data from Excel - numeric format"
@@ -316,7 +314,7 @@ Partial Public Class Form1
                                             WriteLog("Error loading ProductCredit Note To Sage - missing TaxCode", "Yes", "ProductCredits", "ERROR", "", "")
                                             txtMessage.Text = "Error loading Product Credit Note To Sage - missing TaxCode"
                                             GoodToPost = False
-                                            NIL = NIL + 1
+                                            ErrorCount = ErrorCount + 1
                                             CreditNoteReturn.Cancel()
                                             Continue While
                                         End If
@@ -589,9 +587,9 @@ Partial Public Class Form1
                                                         ' Integer and then Short before lookup, so " 1 "
                                                         ' fetches code 1. If no tax code matches, the line
                                                         ' keeps the tax code it already had.
-                                                        Dim NewTaxRate As Sage.Accounting.TaxModule.TaxCode = Sage.Accounting.TaxModule.TaxCodeFactory.Factory.FetchTaxCodeWithCode(CShort(CInt(Trim(CStr(objReader("TaxCode"))))))
-                                                        If Not NewTaxRate Is Nothing Then
-                                                            StandardItemLine.TaxCode = NewTaxRate
+                                                        Dim NewTaxCode As Sage.Accounting.TaxModule.TaxCode = Sage.Accounting.TaxModule.TaxCodeFactory.Factory.FetchTaxCodeWithCode(CShort(CInt(Trim(CStr(objReader("TaxCode"))))))
+                                                        If Not NewTaxCode Is Nothing Then
+                                                            StandardItemLine.TaxCode = NewTaxCode
 
                                                         End If
 
@@ -614,7 +612,7 @@ Partial Public Class Form1
                                                     ' DiscountAmount or TaxCode) fails the line: the note
                                                     ' is cancelled and counted, and the next line is read.
                                                     GoodToPost = False
-                                                    NIL = NIL + 1
+                                                    ErrorCount = ErrorCount + 1
                                                     WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - line for " & Trim(Convert.ToString(objReader("Product"))) & " cannot be loaded: " & ex.Message, "Yes", "ProductCredits", "ERROR", InvRef, "")
                                                     CreditNoteReturn.Cancel()
                                                 Finally
@@ -649,14 +647,14 @@ Partial Public Class Form1
 
                                             Else
                                                 GoodToPost = False
-                                                NIL = NIL + 1
+                                                ErrorCount = ErrorCount + 1
                                                 WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - Bad WH/Product combination " & WarehouseName & "/" & Trim(CStr(objReader("Product"))) & " ", "Yes", "ProductCredits", "ERROR", InvRef, "")
                                                 CreditNoteReturn.Cancel()
                                                 WriteLog("Product Credit Note cancelled", "No", "ProductCredits", "INFO", "", "")
                                             End If
                                         Else
                                             GoodToPost = False
-                                            NIL = NIL + 1
+                                            ErrorCount = ErrorCount + 1
                                             WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & "  - Product not found " & Trim(Convert.ToString(objReader("Product"))) & " ", "Yes", "ProductCredits", "ERROR", InvRef, "")
 
                                             CreditNoteReturn.Cancel()
@@ -726,7 +724,7 @@ Partial Public Class Form1
                                         Catch ex As Exception
                                             WriteLog("Product Credit Note " & AccountRef & " / " & InvRef & " commit failed " & ex.Message, "Yes", "ProductCredits", "FAIL", InvRef, "")
                                             txtMessage.Text = "Credit Note " & AccountRef & " " & InvRef & " commit failed"
-                                            NIL = NIL + 1
+                                            ErrorCount = ErrorCount + 1
 
                                             ' After a failed confirm or post the note is
                                             ' cancelled. The run then moves on to the next header
@@ -741,7 +739,7 @@ Partial Public Class Form1
                             i = i + 1
                         End If
                     Else
-                        NIL = NIL + 1
+                        ErrorCount = ErrorCount + 1
                         WriteLog("Product Credit Note " & Convert.ToString(Readerobj("AccountRef")) & " / " & Convert.ToString(Readerobj("InvRef")) & "  - missing InvRef, AccountRef or Date, credit note cannot be processed.", "Yes", "ProductCredits", "ERROR", "", "")
                     End If
 
@@ -751,18 +749,18 @@ Partial Public Class Form1
             Readerobj.Close()
             myHeaderCommand.Dispose()
 
-            ' NIL counts failures across all header rows. A run with no header rows finishes with
+            ' ErrorCount counts failures across all header rows. A run with no header rows finishes with
             ' the plain completion message.
-            If NIL > 0 Then
-                WriteLog("Finished loading Product Credit Notes To Sage with " & NIL.ToString & " errors.", "Yes", "ProductCredits", "INFO", "", "")
-                txtMessage.Text = "Finished loading Product Credit Notes To Sage with " & NIL.ToString & " errors. Check log file."
+            If ErrorCount > 0 Then
+                WriteLog("Finished loading Product Credit Notes To Sage with " & ErrorCount.ToString & " errors.", "Yes", "ProductCredits", "INFO", "", "")
+                txtMessage.Text = "Finished loading Product Credit Notes To Sage with " & ErrorCount.ToString & " errors. Check log file."
             Else
                 WriteLog("Finished loading Product Credit Notes To Sage", "No", "ProductCredits", "INFO", "", "")
                 txtMessage.Text = "Finished loading Product Credit Notes To Sage"
             End If
 
-        Catch sex As Sage.Accounting.Exceptions.SageAccountingException
-            WriteLog("Finished loading Product Credit Notes To Sage with errors" & sex.Message, "Yes", "ProductCredits", "INFO", "", "")
+        Catch exSage As Sage.Accounting.Exceptions.SageAccountingException
+            WriteLog("Finished loading Product Credit Notes To Sage with errors" & exSage.Message, "Yes", "ProductCredits", "INFO", "", "")
             txtMessage.Text = "Finished loading Product Credit Notes To Sage with errors "
         Catch ex As Exception
             WriteLog("Finished loading Product Credit Notes To Sage with errors, .Net Error: " & ex.Message, "Yes", "ProductCredits", "INFO", "", "")

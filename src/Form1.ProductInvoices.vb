@@ -315,8 +315,8 @@ Partial Public Class Form1
                                     If sqlDataReaderInvoice("Description") Is System.DBNull.Value Then
                                         strDescription = ""
                                     Else
-                                        ' Text is cut to 60 characters, and comments at 288 and
-                                        ' 294 to 160. A 75-character description keeps its first
+                                        ' Text is cut to 60 characters, and the two comments below
+                                        ' to 160. A 75-character description keeps its first
                                         ' 60; shorter values pass unchanged.
                                         strDescription = Strings.Left(sqlDataReaderInvoice("Description"), 60)
                                     End If

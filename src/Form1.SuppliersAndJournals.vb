@@ -62,9 +62,9 @@ Partial Public Class Form1
                     If rec < LoadLimit Then
                         WriteLog("AccountRef not null", "No", "Suppliers", "INFO", Acref, "")
 
-                        Dim RecordExists As Supplier = SupplierFactory.Factory.Fetch(Acref)
+                        Dim ExistingSupplier As Supplier = SupplierFactory.Factory.Fetch(Acref)
 
-                        If RecordExists Is Nothing Then   '// It means the record does not exist
+                        If ExistingSupplier Is Nothing Then   '// It means the record does not exist
 
                             Try
                                 ' A failure while mapping any cell into the new supplier is logged
@@ -188,74 +188,74 @@ Partial Public Class Form1
                                 GoTo NextRec
                             End Try
                         Else
-                            RecordExists.Name = oDr.Item("Name")
-                            RecordExists.SupplierAccount.Currency = FinancialCurrenciesFactory.Factory.CreateNew.BaseCurrency
+                            ExistingSupplier.Name = oDr.Item("Name")
+                            ExistingSupplier.SupplierAccount.Currency = FinancialCurrenciesFactory.Factory.CreateNew.BaseCurrency
                             If oDr.Item("ShortName") Is System.DBNull.Value Then
-                                RecordExists.ShortName = ""
+                                ExistingSupplier.ShortName = ""
                             Else
-                                RecordExists.ShortName = Strings.Left(oDr.Item("ShortName"), 8)
+                                ExistingSupplier.ShortName = Strings.Left(oDr.Item("ShortName"), 8)
                             End If
 
                             If oDr.Item("Add1") Is System.DBNull.Value Then
-                                RecordExists.MainAddress.AddressLine1 = ""
+                                ExistingSupplier.MainAddress.AddressLine1 = ""
                             Else
-                                RecordExists.MainAddress.AddressLine1 = Strings.Left(oDr.Item("Add1"), 60)
+                                ExistingSupplier.MainAddress.AddressLine1 = Strings.Left(oDr.Item("Add1"), 60)
                             End If
                             If oDr.Item("Add2") Is System.DBNull.Value Then
-                                RecordExists.MainAddress.AddressLine2 = ""
+                                ExistingSupplier.MainAddress.AddressLine2 = ""
                             Else
-                                RecordExists.MainAddress.AddressLine2 = Strings.Left(oDr.Item("Add2"), 60)
+                                ExistingSupplier.MainAddress.AddressLine2 = Strings.Left(oDr.Item("Add2"), 60)
                             End If
                             If oDr.Item("Add3") Is System.DBNull.Value Then
-                                RecordExists.MainAddress.AddressLine3 = ""
+                                ExistingSupplier.MainAddress.AddressLine3 = ""
                             Else
-                                RecordExists.MainAddress.AddressLine3 = Strings.Left(oDr.Item("Add3"), 60)
+                                ExistingSupplier.MainAddress.AddressLine3 = Strings.Left(oDr.Item("Add3"), 60)
                             End If
                             If oDr.Item("Add4") Is System.DBNull.Value Then
-                                RecordExists.MainAddress.AddressLine4 = ""
+                                ExistingSupplier.MainAddress.AddressLine4 = ""
                             Else
-                                RecordExists.MainAddress.AddressLine4 = Strings.Left(oDr.Item("Add4"), 60)
+                                ExistingSupplier.MainAddress.AddressLine4 = Strings.Left(oDr.Item("Add4"), 60)
                             End If
                             If oDr.Item("Telephone") Is System.DBNull.Value Then
-                                RecordExists.MainTelephoneSubscriberNumber = ""
+                                ExistingSupplier.MainTelephoneSubscriberNumber = ""
                             Else
-                                RecordExists.MainTelephoneSubscriberNumber = Strings.Left(oDr.Item("Telephone"), 30)
+                                ExistingSupplier.MainTelephoneSubscriberNumber = Strings.Left(oDr.Item("Telephone"), 30)
                             End If
                             If oDr.Item("Fax") Is System.DBNull.Value Then
-                                RecordExists.MainFaxSubscriberNumber = ""
+                                ExistingSupplier.MainFaxSubscriberNumber = ""
                             Else
-                                RecordExists.MainFaxSubscriberNumber = Strings.Left(oDr.Item("Fax"), 30)
+                                ExistingSupplier.MainFaxSubscriberNumber = Strings.Left(oDr.Item("Fax"), 30)
                             End If
 
                             If oDr.Item("DefNomCode") Is System.DBNull.Value Then
-                                RecordExists.DefaultNominalAccountNumber = ""
+                                ExistingSupplier.DefaultNominalAccountNumber = ""
                             Else
-                                RecordExists.DefaultNominalAccountNumber = Strings.Left(oDr.Item("DefNomCode"), 8)
+                                ExistingSupplier.DefaultNominalAccountNumber = Strings.Left(oDr.Item("DefNomCode"), 8)
                             End If
 
                             If oDr.Item("CountryCode") IsNot System.DBNull.Value Then
                                 Dim newCountrycode As CountryCode = CountryCodeFactory.Factory.Fetch(Strings.Left(oDr.Item("CountryCode"), 2))
                                 If newCountrycode IsNot Nothing Then
-                                    RecordExists.CountryCode = newCountrycode
+                                    ExistingSupplier.CountryCode = newCountrycode
                                 Else
-                                    RecordExists.CountryCode = CountryCodes.First
+                                    ExistingSupplier.CountryCode = CountryCodes.First
                                 End If
                             End If
 
                             If oDr.Item("Terms") IsNot System.DBNull.Value AndAlso IsNumeric(oDr.Item("Terms")) Then
-                                RecordExists.PaymentTermsBasis = TraderPaymentDueFromEnum.Fixed
-                                RecordExists.PaymentTermsDays = CInt(oDr.Item("Terms"))
+                                ExistingSupplier.PaymentTermsBasis = TraderPaymentDueFromEnum.Fixed
+                                ExistingSupplier.PaymentTermsDays = CInt(oDr.Item("Terms"))
                             End If
 
                             If oDr.Item("CreditLimit") IsNot System.DBNull.Value AndAlso IsNumeric(oDr.Item("CreditLimit")) Then
-                                RecordExists.SupplierAccount.CreditLimit = CDec(oDr.Item("CreditLimit"))
+                                ExistingSupplier.SupplierAccount.CreditLimit = CDec(oDr.Item("CreditLimit"))
                             End If
 
                             Dim oTxnupdate As New PersistentObjectTransaction
 
                             Try 'create transaction 
 
-                                RecordExists.Update()
+                                ExistingSupplier.Update()
                                 oTxnupdate.Commit()
                                 WriteLog("Supplier " & Acref & " Edited successfully", "No", "Suppliers", "SUCCESS", Acref, "")
                                 txtMessage.Text = "Supplier " & Acref & " Edited successfully"
@@ -270,7 +270,7 @@ Partial Public Class Form1
                             End Try
 
                             oTxnupdate.Dispose()
-                            RecordExists = Nothing
+                            ExistingSupplier = Nothing
 
                         End If
 NextRec:
